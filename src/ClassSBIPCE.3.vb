@@ -75,7 +75,7 @@ RL0:
 
                     ''デバッグの為追加　210818
 
-                    Await EdgeComplete(確認文:=0, タイプ:=0)
+                    Await EdgeComplete(確認文, 0, 0)
                     Await Sleep(m_option_sleep)
 
                     '' 現在の画面イメージを取得する
@@ -96,7 +96,7 @@ RL0:
 
                     ''デバッグの為追加　210818
 
-                    Await EdgeComplete(確認文:=0, タイプ:=0)
+                    Await EdgeComplete(確認文, 0, 0)
                     Await Sleep(m_option_sleep)
                 End If
 
@@ -142,7 +142,7 @@ RL0:
 
                 '' 国内株式ボタンを押下する
                 Await view2.ExecuteScriptAsync($"document.querySelector('#domestic-global-nav')?.click();")
-                Await EdgeComplete(確認文:=0, タイプ:=0)
+                Await EdgeComplete(確認文, 0, 0)
                 Await Sleep(m_option_sleep)
 
             End If
@@ -154,7 +154,7 @@ RL0:
             '' 国内株式/IPO・PO取引申込タブを表示
             Await NavigateSbiIpoTradeT()
 
-            Await EdgeComplete(確認文:=0, タイプ:=0)
+            Await EdgeComplete(確認文, 0, 0)
 
             If ReturnCd = 8 Then
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング timeout", "Log.txt")

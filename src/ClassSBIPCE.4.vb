@@ -22,7 +22,7 @@ Partial Public Class ClassSBIPCE
                 GoTo hoge0
             End If
 
-            Call Await InitializeAsync()
+            Await InitializeAsync()
 
 hoge0:
             connected = 0
@@ -46,18 +46,18 @@ hoge0:
                 html = Await CType(view2.CoreWebView2, Microsoft.Web.WebView2.Core.CoreWebView2).ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
                 ' If the home page markers are missing, navigate home first.
                 If Not (InStr(html, "ログイン履歴") <> 0 And InStr(html, "保有資産評価") <> 0 And InStr(html, "重要なお知らせ") <> 0) Then
-                    Call Await view2.ExecuteScriptAsync("document.querySelector('#home-global-nav')?.click();")
-                    Call Await EdgeComplete(確認文, 0, 0)
-                    Call Await Sleep(m_option_sleep)
+                    Await view2.ExecuteScriptAsync("document.querySelector('#home-global-nav')?.click();")
+                    Await EdgeComplete(確認文, 0, 0)
+                    Await Sleep(m_option_sleep)
                     html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
                 End If
 
 
                 If InStr(html, "国内株式") <> 0 Then
                     '成功
-                    Call Await view2.ExecuteScriptAsync("document.querySelector('#domestic-global-nav')?.click();")
-                    Call Await EdgeComplete(確認文, 0, 0)
-                    Call Await Sleep(m_option_sleep)
+                    Await view2.ExecuteScriptAsync("document.querySelector('#domestic-global-nav')?.click();")
+                    Await EdgeComplete(確認文, 0, 0)
+                    Await Sleep(m_option_sleep)
                 End If
 
                 Dim html2 As String
@@ -87,10 +87,10 @@ hoge0:
                     GoTo function_return
                 End If
 
-                Call Await Sleep(m_option_sleep)
-                Call Await view2.ExecuteScriptAsync("document.querySelector('#domestic-global-nav')?.click();")
-                Call Await EdgeComplete(確認文, 0, 0)
-                Call Await Sleep(m_option_sleep)
+                Await Sleep(m_option_sleep)
+                Await view2.ExecuteScriptAsync("document.querySelector('#domestic-global-nav')?.click();")
+                Await EdgeComplete(確認文, 0, 0)
+                Await Sleep(m_option_sleep)
 
             End If
 
@@ -98,7 +98,7 @@ hoge0:
             ' Clear errmess here, so an empty errmess at return means nothing below failed.
             errmess = ""
             Await NavigateSbiIpoTradeT()
-            Call Await EdgeComplete(確認文, 0, 0)
+            Await EdgeComplete(確認文, 0, 0)
             If ReturnCd = 8 Then
                 DebugPrint("ClassSBIPCE::OrderAllCancelIPOPOT 新規上場株式ブックビルディング timeout","Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング timeout)"
@@ -110,7 +110,7 @@ hoge0:
                 GoTo function_return
             End If
 
-            Call Await Sleep(m_option_sleep)
+            Await Sleep(m_option_sleep)
 
             ' If the list is not showing, click a link matching one of the pipe-separated labels,
             ' then wait again.
@@ -119,7 +119,7 @@ hoge0:
                     errmess = "失敗(IPO申込一覧が見つかりません)"
                     GoTo function_return
                 End If
-                Call Await EdgeComplete("", 0, 0)
+                Await EdgeComplete("", 0, 0)
                 If Await WaitForSbiIpoListT() = False Then
                     errmess = "失敗(IPO申込一覧の表示 timeout)"
                     GoTo function_return
@@ -164,7 +164,7 @@ hoge0:
                     GoTo function_return
                 End If
 
-                Call Await EdgeComplete("", 0, 0)
+                Await EdgeComplete("", 0, 0)
                 If ReturnCd = 8 Then
                     errmess = "失敗(cancel timeout)"
                     GoTo function_return
@@ -174,7 +174,7 @@ hoge0:
                     GoTo function_return
                 End If
 
-                Call Await Sleep(m_option_sleep)
+                Await Sleep(m_option_sleep)
 
                 ' Serialize the PIN as a JSON string literal for safe embedding in the script.
                 Dim cancelPasswordJSON As String = JsonConvert.SerializeObject(m_pin)
@@ -217,8 +217,8 @@ hoge0:
                     GoTo repeat_return
                 End If
 
-                Call Await EdgeComplete("", 0, 0)
-                Call Await Sleep(m_option_sleep)
+                Await EdgeComplete("", 0, 0)
+                Await Sleep(m_option_sleep)
 
                 Dim html1 As String = ""
                 Dim finishedWaitCount As Integer = 0
@@ -247,8 +247,8 @@ repeat_return:
                     GoTo function_return
                 End If
 
-                Call Await EdgeComplete("", 0, 0)
-                Call Await Sleep(m_option_sleep)
+                Await EdgeComplete("", 0, 0)
+                Await Sleep(m_option_sleep)
                 Dim ipoListReturned As Boolean = False
                 Dim returnWaitCount As Integer = 0
                 Do

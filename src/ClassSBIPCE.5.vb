@@ -84,4 +84,27 @@ Partial Public Class ClassSBIPCE
         })();
         ")).Trim().ToLowerInvariant().Contains("true")
     End Function
+
+    ' The SBI account that this process last logged in: SBI takes one account per browser, so another
+    ' account's LoginT first logs that one out.
+    Public Shared m_lastSbiProcessLoginAccount As String = ""
+    Public Shared m_lastSbiProcessFormAccount As String = ""
+
+    Private Sub RememberCurrentSbiProcessAccount()
+        m_lastSbiProcessLoginAccount = m_userid
+        m_lastSbiProcessFormAccount = account
+    End Sub
+
+    Private Function IsLastSbiProcessLoginAccountDifferent() As Boolean
+        Return m_lastSbiProcessLoginAccount <> "" AndAlso m_lastSbiProcessLoginAccount <> m_userid
+    End Function
+
+    Private Async Function LogoutLastSbiProcessAccountIfDifferentT() As Task
+        If Not IsLastSbiProcessLoginAccountDifferent() Then Return
+        Dim last As New ClassSBIPCE With {.m_userid = m_lastSbiProcessLoginAccount}
+        If AssignForm("SBI", last.m_userid, "", "", last) Then
+            Await InitializeAsync()
+        End If
+        Await last.LogoutSelectedSbiFormT()
+    End Function
 End Class

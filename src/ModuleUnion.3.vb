@@ -80,6 +80,7 @@ Partial Module ModuleUnion
 
 
     Function DebugPrint(ByVal msg As String, Optional ByVal fname As String = "") As String
+        If fname <> "" Then System.IO.File.AppendAllText(fname, msg & vbCrLf)
     End Function
 
 

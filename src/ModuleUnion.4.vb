@@ -464,7 +464,7 @@ Partial Module ModuleUnion
         Return sLog
     End Function
 
-    Public Sub GetTableCells1(tbl As String, ByRef TDtext(,) As String, ByVal TDalt(,) As String, ByRef imax As Integer) 'ADD 2010/01/21
+    Public Sub GetTableCells1(tbl As String, ByRef TDtext(,) As String, ByVal TDalt(,) As String, ByRef imax As Integer, Optional attr As String = "alt=") 'ADD 2010/01/21
 
         Dim TR As String, TRsw As Integer, TDsw As Integer, TD As String
         Dim TRtop As Integer, TRend As Integer, TDtop As Integer, TDend As Integer
@@ -520,7 +520,7 @@ redo:
                 If TDend = 0 Then Exit Do
                 TDsw = TDend
                 TDtext(TRi, TDj) = GetText(TD)
-                TDalt(TRi, TDj) = Replace(cutoff(TD, "alt=", ">", 1, 0, 0), Chr(34), "", , , vbTextCompare)
+                TDalt(TRi, TDj) = Replace(cutoff(TD, attr, ">", 1, 0, 0), Chr(34), "", , , vbTextCompare)
                 If InStr(TDalt(TRi, TDj), " ", vbTextCompare) > 0 Then
                     TDalt(TRi, TDj) = cutoff(TDalt(TRi, TDj), "", " ", 1, 0, 0)
                 End If
@@ -574,4 +574,90 @@ redo:
             End If
         End If
     End Function
+    ' The window and browser control of the account that the running job works on (ClassBase.AssignForm).
+    Public Form As System.Windows.Forms.Form
+    Public view2 As Microsoft.Web.WebView2.WinForms.WebView2
+    ' Status of the last step: 1 done, 8 timed out or failed.
+    Public ReturnCd As Integer
+    Public ErrCd As Integer
+    ' 1 when the last DispatchBy* helper found and clicked its element.
+    Public stat As Integer
+    ' The href that GetHrefByText found, and the index that FindTagByText found.
+    Public PUrl As String = ""
+    Public TagNo As Integer
+    Public tm As Long
+    Public pdfsw As Integer
+    ' Clicks the element in e. It begins with ";" so that it also ends an element expression (QueryDispatch).
+    Public Dispatch As String = ";var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);"
+
+    ' Saved login names and passwords of CheckLogininfo, beside the g_*_tmp_* ones of ModuleUnion.3.vb.
+    Public g_sbi_username As String, g_sbi_password As String,
+        g_gmo_username As String, g_gmo_password As String,
+        g_livestar_username As String, g_livestar_password As String,
+        g_kabucom_username As String, g_kabucom_password As String,
+        g_okasan_username As String, g_okasan_password As String,
+        g_monex_username As String, g_monex_password As String,
+        g_rakuten_username As String, g_rakuten_password As String,
+        g_smbc_username As String, g_smbc_password As String,
+        g_matsui_username As String, g_matsui_password As String,
+        g_Nomura_username As String, g_Nomura_password As String,
+        g_Daiwa_username As String, g_Daiwa_password As String,
+        g_Mizuho_username As String, g_Mizuho_password As String,
+        g_Ando_username As String, g_Ando_password As String,
+        g_dmm_username As String, g_dmm_password As String,
+        g_Iwai_username As String, g_Iwai_password As String,
+        g_Tokai_username As String, g_Tokai_password As String,
+        g_Tachibana_username As String, g_Tachibana_password As String
+    Public g_option_ダイアログ非表示 As Boolean
+
+    ' Win32 calls of the Internet Explorer helpers.
+    Public IID_Iaccessible As New Guid("618736E0-3C3D-11CF-810C-00AA00389B71")
+    Declare Auto Function FindWindowEx Lib "user32" (hWnd1 As IntPtr, hWnd2 As IntPtr, lpsz1 As String, lpsz2 As String) As IntPtr
+    Declare Auto Function FindWindow Lib "user32" (lpClassName As String, lpWindowName As String) As IntPtr
+    Declare Auto Function SendMessage Lib "user32" (hWnd As IntPtr, wMsg As Integer, wParam As IntPtr, lParam As IntPtr) As IntPtr
+    Declare Function SetForegroundWindow Lib "user32" (hWnd As IntPtr) As Boolean
+    Declare Function AccessibleObjectFromWindow Lib "oleacc" (hwnd As IntPtr, dwId As Integer, ByRef riid As Guid, <MarshalAs(UnmanagedType.IUnknown)> ByRef ppvObject As Object) As Integer
+    Declare Function AccessibleChildren Lib "oleacc" (paccContainer As IAccessible, iChildStart As Integer, cChildren As Integer, <Out> rgvarChildren As Object(), ByRef pcObtained As Integer) As Integer
+    Declare Function EnumWindows Lib "user32" (lpEnumFunc As EnumWindowsDelegate, lParam As IntPtr) As Boolean
+    Declare Auto Function GetWindowTextLength Lib "user32" (hWnd As IntPtr) As Integer
+    Declare Auto Function GetWindowText Lib "user32" (hWnd As IntPtr, lpString As StringBuilder, nMaxCount As Integer) As Integer
+
+    ''' <summary>Milliseconds since the system started, as winmm's timeGetTime gives them.</summary>
+    Public Function timeGetTime() As UInteger
+        Return CUInt(Environment.TickCount And &H7FFFFFFF)
+    End Function
+
+    ''' <summary>Nothing: InitializeAsync then starts the browser in its default environment.</summary>
+    Public Function CreateEnv() As Object
+        Return Nothing
+    End Function
+
+    ''' <summary>The visible text of a cell, from the markup between "&lt;TD" and "/TD&gt;": attributes and tags dropped.</summary>
+    Public Function GetText(TD As String) As String
+        Return Trim(System.Text.RegularExpressions.Regex.Replace(Mid(TD, InStr(TD, ">") + 1), "<[^>]*>?", ""))
+    End Function
+
+    ''' <summary>GetTableCells1 with the href of each cell's link in the second array.</summary>
+    Public Sub GetTableCells(tbl As String, ByRef TDtext(,) As String, ByVal TDhref(,) As String, ByRef imax As Integer)
+        GetTableCells1(tbl, TDtext, TDhref, imax, "href=")
+    End Sub
+
+    ''' <summary>A cell's text for a "label,value" or "code,status" line: line breaks, tabs and the spaces at both ends dropped.</summary>
+    Public Function Trimt(s As String) As String
+        Return System.Text.RegularExpressions.Regex.Replace(s, "\\[nrt]|[\r\n\t]", "").Trim(" "c, "　"c)
+    End Function
+
+    ''' <summary>
+    ''' Writes row idx of OutTbl for one pairing of TradeMatching: the closing row k in columns 1-17, its
+    ''' opening row m1 (when there is one) in columns 18-34, and the paired quantity fm in the quantity
+    ''' column (9) of both.
+    ''' </summary>
+    Public Sub PutOutTBL(meisai(,) As String, k As Integer, m1 As Integer, fm As Integer, ByRef OutTbl(,) As String, idx As Integer)
+        For c As Integer = 1 To 17
+            OutTbl(idx, c) = meisai(k, c)
+            If m1 > 0 Then OutTbl(idx, 17 + c) = meisai(m1, c)
+        Next
+        OutTbl(idx, 9) = fm
+        If m1 > 0 Then OutTbl(idx, 26) = fm
+    End Sub
 End Module
