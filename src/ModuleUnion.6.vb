@@ -41,7 +41,7 @@ Partial Module ModuleUnion
         sb.AppendLine("    }")
         sb.AppendLine("}")
         ' The script returns its last expression, and e is the element the loop stopped on.
-        sb.AppendLine("e.href;")
+        sb.AppendLine("sw==1 ? e.href : '';")
         st = Await view2.ExecuteScriptAsync(sb.ToString)
         PUrl = Replace(st, Chr(34), "")
     End Function
@@ -93,7 +93,7 @@ Partial Module ModuleUnion
         stat = 0
         sb = New StringBuilder
         sb.AppendLine("sw=0;no=0;")
-        sb.AppendLine("for (let i = 0; i < document.getElementsByTagName('" & tag & "').length; i++)")
+        sb.AppendLine("for (i = 0; i < document.getElementsByTagName('" & tag & "').length; i++)")
         sb.AppendLine("{")
         sb.AppendLine("    e=document.getElementsByTagName('" & tag & "')[i];")
         sb.AppendLine("    if(e.innerText=='" & txt & "') {")
@@ -126,7 +126,6 @@ Partial Module ModuleUnion
         sb.AppendLine("        break;")
         sb.AppendLine("    }")
         sb.AppendLine("}")
-        sb.AppendLine(Dispatch)
         Await view2.ExecuteScriptAsync(sb.ToString)
     End Function
 

@@ -1,0 +1,87 @@
+' The page helpers of ModuleUnion, in the browser control, each on a page where its element is and on
+' one where it is not.
+Public Class HelperTests
+    Private Const WithAll As String =
+        "<div onclick=""log('div')"">総合口座</div><button onclick=""log('button')"">Go</button>" &
+        "<a id=""x"" href=""#anchor"" onclick=""log('a')"">Orders</a>" &
+        "<table><tr><td>A</td><td>抽選結果</td></tr></table>" &
+        "<input type=""button"" name=""go"" onclick=""log('input')""><div onclick=""log('last')"">ready</div>"
+    Private Const WithNone As String = "<a href=""#other"" onclick=""log('other')"">Other</a><div onclick=""log('last')"">last</div>"
+    Private Shared ReadOnly owner As New ClassBase
+
+    ''' <summary>Shows the markup in the test window and runs the helper on it; returns what was clicked.</summary>
+    Private Shared Function Clicked(markup As String, helper As Func(Of Task)) As String
+        Return Host.Run(Async Function()
+                            If owner.AssignForm("test", "helpers", "", "", owner) Then Await InitializeAsync()
+                            view2.CoreWebView2.Navigate("data:text/html;charset=utf-8," & Uri.EscapeDataString("<script>var clicks=[];function log(s){clicks.push(s)}</script>" & markup))
+                            Await helper()
+                            Return Await view2.ExecuteScriptAsync("clicks.join(',')")
+                        End Function).Trim(""""c)
+    End Function
+
+    <Fact>
+    Sub EdgeComplete_waits_for_the_keyword_or_times_out()
+        Clicked(WithAll, Function() EdgeComplete("ready", 0, 0))
+        Assert.Equal(1, ReturnCd)
+        Dim timeout As Integer = ClassBase.m_option_timeout
+        ClassBase.m_option_timeout = 2000
+        Try
+            Clicked(WithNone, Function() EdgeComplete("ready", 0, 0))
+            Assert.Equal(8, ReturnCd)
+        Finally
+            ClassBase.m_option_timeout = timeout
+        End Try
+    End Sub
+
+    <Fact>
+    Sub DispatchByText_clicks_the_element_with_that_text()
+        Assert.Equal("button", Clicked(WithAll, Function() DispatchByText("button", "Go")))
+        Assert.Equal(1, stat)
+        Assert.Equal("", Clicked(WithNone, Function() DispatchByText("button", "Go")))
+        Assert.Equal(0, stat)
+    End Sub
+
+    <Fact>
+    Sub DispatchByTextA_clicks_the_link_with_that_text()
+        Assert.Equal("a", Clicked(WithAll, Function() DispatchByText("a", "Orders")))
+        Assert.Equal(1, stat)
+        Assert.Equal("", Clicked(WithNone, Function() DispatchByTextA("Orders")))
+        Assert.Equal(0, stat)
+    End Sub
+
+    <Fact>
+    Sub DispatchByHTML_clicks_the_element_whose_markup_fits()
+        Assert.Equal("a", Clicked(WithAll, Function() DispatchByHTML("a", "*id=x*")))
+        Assert.Equal(1, stat)
+        Assert.Equal("", Clicked(WithNone, Function() DispatchByHTML("a", "*id=x*")))
+        Assert.Equal(0, stat)
+    End Sub
+
+    <Fact>
+    Sub GetHrefByText_gives_the_link_target_or_nothing()
+        Clicked(WithAll, Function() GetHrefByText("a", "Orders"))
+        Assert.EndsWith("#anchor", PUrl)
+        Clicked(WithNone, Function() GetHrefByText("a", "Orders"))
+        Assert.Equal("", PUrl)
+    End Sub
+
+    <Fact>
+    Sub FindTagByText_gives_the_index_of_the_cell()
+        Clicked(WithAll, Function() FindTagByText("td", "抽選結果"))
+        Assert.Equal(1, TagNo)
+        Clicked(WithNone, Function() FindTagByText("td", "抽選結果"))
+        Assert.Equal(0, TagNo)
+    End Sub
+
+    <Fact>
+    Sub ClickByText_clicks_the_element_once_and_nothing_else()
+        Assert.Equal("div", Clicked(WithAll, Function() ClickByText("div", "総合口座")))
+        Assert.Equal("", Clicked(WithNone, Function() ClickByText("div", "総合口座")))
+    End Sub
+
+    <Fact>
+    Sub Input_click_byName_clicks_the_named_input()
+        Assert.Equal("input", Clicked(WithAll, Function() Input_click_byName("go")))
+        Assert.Equal("", Clicked(WithNone, Function() Input_click_byName("go")))
+    End Sub
+End Class
