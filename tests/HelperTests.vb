@@ -8,12 +8,18 @@ Public Class HelperTests
         "<input type=""button"" name=""go"" onclick=""log('input')""><div onclick=""log('last')"">ready</div>"
     Private Const WithNone As String = "<a href=""#other"" onclick=""log('other')"">Other</a><div onclick=""log('last')"">last</div>"
     Private Shared ReadOnly owner As New ClassBase
+    Private Shared shown As Integer
 
     ''' <summary>Shows the markup in the test window and runs the helper on it; returns what was clicked.</summary>
     Private Shared Function Clicked(markup As String, helper As Func(Of Task)) As String
+        shown += 1
         Return Host.Run(Async Function()
                             If owner.AssignForm("test", "helpers", "", "", owner) Then Await InitializeAsync()
-                            view2.CoreWebView2.Navigate("data:text/html;charset=utf-8," & Uri.EscapeDataString("<script>var clicks=[];function log(s){clicks.push(s)}</script>" & markup))
+                            view2.CoreWebView2.Navigate("data:text/html;charset=utf-8," & Uri.EscapeDataString("<script>var shown=" & shown & ",clicks=[];function log(s){clicks.push(s)}</script>" & markup))
+                            ' Navigate does not wait for the new page, as in WebView2.
+                            Do Until Await view2.ExecuteScriptAsync("shown==" & shown & " && document.readyState=='complete'") = "true"
+                                Await Task.Delay(50)
+                            Loop
                             Await helper()
                             Return Await view2.ExecuteScriptAsync("clicks.join(',')")
                         End Function).Trim(""""c)
@@ -83,5 +89,31 @@ Public Class HelperTests
     Sub Input_click_byName_clicks_the_named_input()
         Assert.Equal("input", Clicked(WithAll, Function() Input_click_byName("go")))
         Assert.Equal("", Clicked(WithNone, Function() Input_click_byName("go")))
+    End Sub
+    <Fact>
+    Sub AssignForm_keeps_one_window_per_account_while_it_lives()
+        Dim first As New ClassBase, again As New ClassBase, other As New ClassBase
+        Host.Run(Async Function()
+                     Assert.True(first.AssignForm("test", "one", "", "", first))
+                     Await InitializeAsync()
+                     Dim window As Form = Form
+                     Assert.False(again.AssignForm("test", "one", "", "", again))
+                     Assert.Same(window, Form)
+                     Assert.True(Form.Visible)
+                     Assert.True(other.AssignForm("test", "two", "", "", other))
+                     Assert.NotSame(window, Form)
+                     ' Close hides the window and leaves its browser working; the next AssignForm shows it again.
+                     Assert.False(first.AssignForm("test", "one", "", "", first))
+                     first.Close()
+                     Assert.False(Form.Visible)
+                     Assert.Equal("2", Await view2.ExecuteScriptAsync("1+1"))
+                     Assert.False(first.AssignForm("test", "one", "", "", first))
+                     Assert.True(Form.Visible)
+                     ' A window closed, or a slot that logoutT blanked, gets a new window.
+                     Form.Close()
+                     Assert.True(first.AssignForm("test", "one", "", "", first))
+                     ClassBase.Accounts(ClassBase.Accounts.IndexOf(first.account)) = ""
+                     Assert.True(first.AssignForm("test", "one", "", "", first))
+                 End Function)
     End Sub
 End Class
