@@ -13,7 +13,7 @@ Partial Public Class ClassSBIPCE
     Public Async Function Check_ErrorDisplay() As Task
         ' ExecuteScriptAsync returns JSON, so a found string arrives wrapped in double quotes and
         ' an absent result arrives as the text null; the quotes are stripped before comparing.
-        txt = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.getElementsByClassName('fl01.fRed01.boldy')[0];e.innerText;")
+        txt = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.getElementsByClassName('fl01 fRed01 bold')[0];e.innerText;")
         If Replace(txt, Chr(34), "", , , vbTextCompare) <> "null" Then
             result = 0
             errmess = "失敗(" & Replace(txt, Chr(34), "", , , vbTextCompare) & ")"
