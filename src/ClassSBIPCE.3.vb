@@ -17,6 +17,7 @@ Partial Public Class ClassSBIPCE
     Async Function OrderIPOPOT(ByVal a区分, ByVal aCode, ByVal a株数, ByVal avalue, ByVal aIPOPoint, ByVal a金額, ByVal a口座type) As Task
 
         mess = ""
+        errmess = ""
 
 
         Try

@@ -118,9 +118,9 @@ WaitLoginPage:
                 Close()
                 GoTo LoopExit
             Else
-                ' The deadline for the login form is m_option_sleep milliseconds from the
+                ' The deadline for the login form is m_option_timeout milliseconds from the
                 ' restart above. Past it, the attempt fails with -1.
-                If m_option_sleep < w.ElapsedMilliseconds Then
+                If m_option_timeout < w.ElapsedMilliseconds Then
                     DebugPrint("ClassSbiE::LoginT R:003-2", "Log.txt")
 
                     DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。", vbOKOnly, "")
