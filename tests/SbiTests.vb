@@ -51,11 +51,10 @@ Public Class SbiTests
     <Fact>
     Sub OrderIPOPOT_applies_the_status_list_shows_it_and_OrderAllCancelIPOPOT_removes_it()
         Dim sbi1 As ClassSBIPCE = Sbi(1)
+        ' 2503 is closed for book-building: the list has no 申込 link for it.
         Host.Run(Function() sbi1.OrderIPOPOT("IPO", "2503", 100, 0, 0, 0, ""))
         Assert.Equal(-1, sbi1.result)
         Assert.Equal("失敗(該当銘柄の申込リンク見つからず)", sbi1.errmess)
-        Host.Run(Function() sbi1.Check_ErrorDisplay())
-        Assert.Equal("", sbi1.errmess)
         ' 100 shares at the strike price without points; then 300,000 yen at 1,300 yen with all points.
         Host.Run(Function() sbi1.OrderIPOPOT("IPO", "2501", 100, 0, 0, 0, "総合口座"))
         Assert.Equal(1, sbi1.result)
@@ -71,6 +70,9 @@ Public Class SbiTests
         Host.Run(Function() sbi1.OrderAllCancelIPOPOT("IPO"))
         Assert.Equal("失敗(取引パスワード不正)", sbi1.errmess)
         Assert.Equal(2, Applied(1).Length)
+        ' Back on the list, which shows no error.
+        Host.Run(Function() sbi1.Check_ErrorDisplay())
+        Assert.Equal("", sbi1.errmess)
         sbi1.m_pin = "1111"
         Host.Run(Function() sbi1.OrderAllCancelIPOPOT("IPO"))
         Assert.Equal(1, sbi1.FinishSW)
@@ -95,7 +97,7 @@ Public Class SbiTests
         Dim sbi2 As ClassSBIPCE = Sbi(2, pin:="0000")
         ' The job waits the whole timeout for the confirmation page before it reads the error.
         Dim timeout As Integer = ClassBase.m_option_timeout
-        ClassBase.m_option_timeout = 3000
+        ClassBase.m_option_timeout = 5000
         Try
             Host.Run(Function() sbi2.OrderIPOPOT("IPO", "2501", 100, 0, 0, 0, ""))
         Finally
