@@ -225,7 +225,7 @@ Label0002:
                     ReturnCd = 1
                 End If
             Else
-                If InStr(html, "rmfCmnCauSysLgoAction.do") = 0 Then '現在の位置がログイン画面のままなら、reLogin
+                If InStr(hhtml, "rmfCmnCauSysLgoAction.do") = 0 Then '現在の位置がログイン画面のままなら、reLogin
                     Me.DebugPrint($"ClassMizuhoE::LoginT R:012", "Log.txt")
                     mess = "失敗(メンテナンス中の可能性あり)"
                     ReturnCd = -1
