@@ -139,7 +139,7 @@ Partial Public Class ClassMizuhoE
                 Next
 
                 ' Going back restores the list, so the next row's selector finds the table again.
-                Await DispatchByText("input", "戻る", 1)
+                Await DispatchByHTML("input", "*value=戻る*", 1)
 
                 Await EdgeComplete("", 0, 0)
 
