@@ -66,6 +66,7 @@ Partial Public Class ClassKabucomE2
         ReDim p_list(1000, 20)
         ModuleUnion.ErrCd = 0
         errmess = ""
+        Me.Plist = ""
 
         Try
             If AssignForm("三菱UFJ eスマート", m_userid, m_pass, m_meigi, Me) = True Then
