@@ -91,7 +91,7 @@ Public Class Kabucom
                 Await Member(ctx, "新規公開株（らくらくＢＢ）　申込照会", StatusTable(user))
             Case "/members/trade/status/orderdetailipo.asp"
                 Dim won As Integer = If(Lottery(user, CStr(o("code"))) = "当選", a.Shares, 0)
-                Await Member(ctx, "新規公開株（らくらくＢＢ）　申込詳細", "<table><tr><td>銘柄</td><td>" & Name(o) & "</td></tr><tr><td>申込株数</td><td>" & a.Shares & " 株</td></tr>" &
+                Await Member(ctx, "新規公開株（らくらくＢＢ）　申込詳細", "<table><tr><td>銘柄</td><td>" & Name(o) & "</td></tr>" &
                              "<tr><td>抽選結果（当選数 / 購入申込数）</td><td>" & won & " 株 / " & won & " 株</td></tr></table>")
             Case "/members/trade/status/ordercancelipo.asp"
                 If Not post Then
@@ -148,23 +148,19 @@ Public Class Kabucom
     ''' <summary>The user's applications, newest first, with their status and cancel link, and the count (OrderStatusIPO.asp).</summary>
     Private Function StatusTable(user As String) As String
         SyncLock made
-            Return StatusRows(user)
+            Dim all As List(Of Application) = Applications(user).Concat(If(cancelled.ContainsKey(user), cancelled(user), New List(Of Application))).OrderByDescending(Function(x) made(x)).ToList()
+            If all.Count = 0 Then Return "<p>該当するお取引情報はございません。</p>"
+            Dim rows As New Text.StringBuilder("<table class=""table1""><tr><td>銘柄(コード/市場)</td><td>申告株数</td><td>価格</td><td>ブックビル期間</td><td>申込日時</td><td>状況</td><td>取消</td></tr>")
+            For Each a As Application In all
+                Dim o As JsonNode = Offering(a.Code)
+                Dim live As Boolean = Applications(user).Contains(a)
+                Dim drawn As Boolean = Lottery(user, a.Code) <> ""
+                rows.Append("<tr><td>" & Name(o) & "</td><td>" & a.Shares & "株</td><td>" & PriceText(a.Price) & "</td><td>" & CStr(o("bbStart")) & "～" & CStr(o("bbEnd")) & "</td><td>" &
+                            made(a).ToString("yyyy'/'MM'/'dd HH:mm") & "</td><td>" &
+                            If(Not live, "ブックビル取消済", If(drawn, "<a href=""../Status/OrderDetailIPO.asp?code=" & a.Code & """>抽選結果</a>", "ブックビル申込済")) & "</td><td>" &
+                            If(live And Not drawn, "<a href=""OrderCancelIPO.asp?code=" & a.Code & """>ブックビル取消</a>", "") & "</td></tr>")
+            Next
+            Return rows.Append("</table><table><tr><td>1-" & all.Count & "件／" & all.Count & "件</td></tr></table>").ToString()
         End SyncLock
-    End Function
-
-    Private Function StatusRows(user As String) As String
-        Dim all As List(Of Application) = Applications(user).Concat(If(cancelled.ContainsKey(user), cancelled(user), New List(Of Application))).OrderByDescending(Function(x) made(x)).ToList()
-        If all.Count = 0 Then Return "<p>該当するお取引情報はございません。</p>"
-        Dim rows As New Text.StringBuilder("<table class=""table1""><tr><td>銘柄(コード/市場)</td><td>申告株数</td><td>価格</td><td>ブックビル期間</td><td>申込日時</td><td>状況</td><td>取消</td></tr>")
-        For Each a As Application In all
-            Dim o As JsonNode = Offering(a.Code)
-            Dim live As Boolean = Applications(user).Contains(a)
-            Dim drawn As Boolean = Lottery(user, a.Code) <> ""
-            rows.Append("<tr><td>" & Name(o) & "</td><td>" & a.Shares & "株</td><td>" & PriceText(a.Price) & "</td><td>" & CStr(o("bbStart")) & "～" & CStr(o("bbEnd")) & "</td><td>" &
-                        made(a).ToString("yyyy'/'MM'/'dd HH:mm") & "</td><td>" &
-                        If(Not live, "ブックビル取消済", If(drawn, "<a href=""../Status/OrderDetailIPO.asp?code=" & a.Code & """>抽選結果</a>", "ブックビル申込済")) & "</td><td>" &
-                        If(live And Not drawn, "<a href=""OrderCancelIPO.asp?code=" & a.Code & """>ブックビル取消</a>", "") & "</td></tr>")
-        Next
-        Return rows.Append("</table><table><tr><td>1-" & all.Count & "件／" & all.Count & "件</td></tr></table>").ToString()
     End Function
 End Class
