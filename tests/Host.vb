@@ -11,9 +11,13 @@ Friend NotInheritable Class Host
         Dim ready As New ManualResetEventSlim()
         Dim made As SynchronizationContext = Nothing
         Dim ui As New Thread(Sub()
-                                 made = New WindowsFormsSynchronizationContext()
-                                 SynchronizationContext.SetSynchronizationContext(made)
-                                 ready.Set()
+                                 Try
+                                     made = New WindowsFormsSynchronizationContext()
+                                     SynchronizationContext.SetSynchronizationContext(made)
+                                 Finally
+                                     ' Without a display there is no context, and every test fails at once.
+                                     ready.Set()
+                                 End Try
                                  Application.Run()
                              End Sub) With {.IsBackground = True}
         ui.SetApartmentState(ApartmentState.STA)
