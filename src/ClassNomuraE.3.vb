@@ -17,6 +17,7 @@ Partial Public Class ClassNomuraE
 		DebugPrint("ClassNomuraE::OrderIPOPOt R:000", "Log.txt")
 		mess = ""
 		Try
+			If AssignForm("野村", m_userid, m_pass, m_meigi, Me) Then Await InitializeAsync()
 			ret1 = 0
 			If Form.Visible Then
 				white = view2.CoreWebView2.DocumentTitle

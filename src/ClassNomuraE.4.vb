@@ -10,6 +10,7 @@ Partial Public Class ClassNomuraE
         DebugPrint("ClassNomuraE::OrderAllCancelIPOPOT R:000", "Log.txt")
 
         Try
+            If AssignForm("野村", m_userid, m_pass, m_meigi, Me) Then Await InitializeAsync()
             If ModuleUnion.Form.Visible = False Then
                 DebugPrint("ClassNomuraE::OrderAllCancelT R:001", "Log.txt")
                 Await LoginT()
