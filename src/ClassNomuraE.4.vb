@@ -64,7 +64,7 @@ Partial Public Class ClassNomuraE
                     DebugPrint("ClassNomuraE::OrderAllCancelIPOPOT R:003", "Log.txt")
                     ' Sends a synthetic click that does not bubble and can be cancelled.
                     Await view2.ExecuteScriptAsync("var e=document.querySelector('#rmfTrdStkIpoDocWebDto > div.row.row-reverse > div.col-12.align-l.align-sd-c > button');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
-                    Await EdgeComplete("", 0, 0)
+                    Await EdgeComplete("IPO/PO銘柄一覧へ", 0, 0)
                     Await Sleep(m_option_sleep)
 
                     ' The body is read again here to tell a wrong trading password apart from any
