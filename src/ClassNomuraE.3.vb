@@ -84,7 +84,7 @@ Partial Public Class ClassNomuraE
 
 			' The search starts at the IPO section heading, so a code that only appears earlier on
 			' the page does not count.
-			If InStr(ret3, ret2, "IPO" + aCode) <= 0 Then
+			If InStr(ret3, ret2, "IPO" & aCode) <= 0 Then
 				errmess = "失敗(該当銘柄が見つかりません)"
 				result = -1
 				GoTo JUMP_LAB
@@ -98,7 +98,7 @@ Partial Public Class ClassNomuraE
 			js.AppendLine("isw=0;")
 			js.AppendLine("td = document.getElementsByClassName('action multiple');")
 			js.AppendLine("for(var i = 0; i < td.length; i++){")
-			js.AppendLine("	if( td[i].innerHTML.indexOf('migrCd=" + aCode + "') == -1 ){")
+			js.AppendLine("	if( td[i].innerHTML.indexOf('migrCd=" & aCode & "') == -1 ){")
 			js.AppendLine("		// no work")
 			js.AppendLine("	}else{")
 			js.AppendLine("		isw=3;")
