@@ -24,17 +24,17 @@ Public Class Nomura
             Return
         End If
         Dim user As String = CurrentUser(ctx)
-        If user Is Nothing OrElse Not path.StartsWith(Web) Then
-            Await If(user Is Nothing, Redirect(ctx, Web & "rmfIndexWebAction.do?loginType=1"), NotFound(ctx))
+        If user Is Nothing Then
+            Await Redirect(ctx, Web & "rmfIndexWebAction.do?loginType=1")
             Return
         End If
         Dim code As String = f.GetValueOrDefault("migrCd")
         Dim o As JsonNode = Offering(code)
-        Dim title As String = If(o Is Nothing, "", code & " " & CStr(o("name")))
+        Dim issue As String = If(o Is Nothing, "", code & " " & CStr(o("name")))
         Dim pinOk As Boolean = f.GetValueOrDefault("trhkPswd") = CStr(Account(user)("pin"))
         Const WrongPin As String = "取引パスワードに誤りがあります。"
         Const PinField As String = "<p>取引パスワード <input type='password' name='trhkPswd'></p>"
-        Select Case path.Substring(Web.Length)
+        Select Case path.Replace(Web, "")
             Case "rmfCmnCauSysLgaEtdDocAgreemAction.do"
                 Await Screen(ctx, "電子交付書面 | 野村證券", "<h1>電子交付書面のご確認</h1><p>交付書面は電子交付でお届けしています。</p>")
             Case "rmfCmnMnuTopAction.do"
@@ -47,16 +47,16 @@ Public Class Nomura
                         "<p><a href='#notice' onclick='document.getElementById(""agree"").disabled=false'>新規公開株式のお取引について（契約締結前交付書面）</a>［状況：未閲覧］</p>" &
                         "<p><input type='checkbox' id='agree' name='agree' disabled>書面の内容を確認しました</p>", "<button type='submit'>次へ</button>"))
                 ElseIf Not read.Contains(user & "/" & code) Then
-                    Await Prospectus(ctx, code, title)
+                    Await Prospectus(ctx, code, issue)
                 Else
                     Await Screen(ctx, "IPO/PO抽選申込 | 野村證券", Dto("rmfTrdStkIpoDofWebDto", "rmfTrdStkIpoDofCfmAction.do", code,
-                        "<p>" & Esc(title) & " " & CInt(o("unit")) & "株 ストライクプライス</p>", "<button type='submit'>確認画面へ</button>"))
+                        "<p>" & Esc(issue) & " " & CInt(o("unit")) & "株 ストライクプライス</p>", "<button type='submit'>確認画面へ</button>"))
                 End If
             Case "rmfTrdStkIpoDofNoticeAction.do"
                 If f.GetValueOrDefault("agree") = "on" Then read.Add(user)
                 Await Redirect(ctx, Web & "rmfTrdStkIpoDofAction.do?migrCd=" & code)
             Case "rmfTrdStkIpoPspAction.do"
-                Await Prospectus(ctx, code, title)
+                Await Prospectus(ctx, code, issue)
             Case "rmfTrdStkIpoPspAgreemAction.do"
                 read.Add(user & "/" & code)
                 Await Redirect(ctx, Web & "rmfTrdStkIpoDofAction.do?migrCd=" & code)
@@ -66,7 +66,7 @@ Public Class Nomura
                     Await Done(ctx, "抽選申込を受け付けました。")
                 Else
                     Await Screen(ctx, "IPO/PO抽選申込確認 | 野村證券", Dto("rmfTrdStkIpoDofWebDto", "rmfTrdStkIpoDofCmpAction.do", code,
-                        "<p>" & Esc(title) & " " & CInt(o("unit")) & "株 ストライクプライス</p>" & PinField, "<button type='submit'>申込</button>"),
+                        "<p>" & Esc(issue) & " " & CInt(o("unit")) & "株 ストライクプライス</p>" & PinField, "<button type='submit'>申込</button>"),
                         If(path.EndsWith("CmpAction.do"), WrongPin, ""))
                 End If
             Case "rmfTrdStkIpoDocAction.do", "rmfTrdStkIpoDocCmpAction.do"
@@ -75,7 +75,7 @@ Public Class Nomura
                     Await Done(ctx, "抽選申込を取り消しました。")
                 Else
                     Await Screen(ctx, "IPO/PO抽選申込取消 | 野村證券", Dto("rmfTrdStkIpoDocWebDto", "rmfTrdStkIpoDocCmpAction.do", code,
-                        "<p>" & Esc(title) & "</p>" & PinField, "<button type='submit'>取消</button>"), If(path.EndsWith("CmpAction.do"), WrongPin, ""))
+                        "<p>" & Esc(issue) & "</p>" & PinField, "<button type='submit'>取消</button>"), If(path.EndsWith("CmpAction.do"), WrongPin, ""))
                 End If
             Case "rmfCmnCauSysLgoAction.do"
                 EndSession(ctx)
@@ -126,9 +126,9 @@ Public Class Nomura
                "</div><p>お客様のお申込み状況（抽選申込済銘柄）の一覧表です。</p><div><div><table><tbody>" & applied & "</tbody></table></div></div></div>"
     End Function
 
-    Private Function Prospectus(ctx As HttpContext, code As String, title As String) As Task
+    Private Function Prospectus(ctx As HttpContext, code As String, issue As String) As Task
         Return Screen(ctx, "IPO/PO目論見書 | 野村證券", Dto("rmfTrdStkIpoPspAgreemWebDto", "rmfTrdStkIpoPspAgreemAction.do", code,
-                      "<table><tr><th>閲覧書類</th><td><a href='#prospectus' onclick='document.getElementById(""proceed"").disabled=false'>目論見書（" & Esc(title) & "）</a></td></tr></table>",
+                      "<table><tr><th>閲覧書類</th><td><a href='#prospectus' onclick='document.getElementById(""proceed"").disabled=false'>目論見書（" & Esc(issue) & "）</a></td></tr></table>",
                       "<button type='submit' id='proceed' disabled>目論見書を確認しました</button>"))
     End Function
 
@@ -143,6 +143,8 @@ Public Class Nomura
     End Function
 
     ''' <summary>A page of the logged-in site: the header with its links, then #error_display and the body.</summary>
+    ' The header links sit three elements deep, so that OrderIPOPOT, clicking every link whose third
+    ' ancestor shows 閲覧書類 on the prospectus page, leaves them alone.
     Private Shared Function Screen(ctx As HttpContext, title As String, body As String, Optional err As String = "") As Task
         Return Page(ctx, title, $"<header><nav><p><a href='{Web}rmfCmnMnuTopAction.do'>トップ</a> <a href='{List}'>IPO/PO</a> " &
                     $"<a class='btn-hd-logout' href='{Web}rmfCmnCauSysLgoAction.do'>ログアウト</a></p></nav></header>" & ErrorDisplay(err) & body)
