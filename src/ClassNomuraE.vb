@@ -152,7 +152,6 @@ Partial Public Class ClassNomuraE
                                     Sleep(m_option_sleep)
                                 End Try
                             Loop
-                            If CompareHTML(html, "btn-hd-logout") Then GoTo Label_0000
                         End If
                         If InStr(html, "ユーザーネーム又はパスワードが正しくありません") > 0 Then
                             DebugMsgBox("ユーザーネーム又はパスワードが正しくありません。ご確認の上、再度お試し下さい。", MsgBoxStyle.OkOnly, "")
