@@ -170,9 +170,9 @@ L_050:
             End If
 
             v = Await view2.ExecuteScriptAsync("document.getElementsByName('priority')[0].checked;")
-            ' The box is only changed when the script returns a Boolean; any other result leaves
-            ' it as it is.
-            If v.GetType.Name = "Boolean" Then
+            ' The script returns JSON text, so a checked box comes back as "true" and is then
+            ' unchecked.
+            If v = "true" Then
                 If v = True Then
                     s = Await view2.ExecuteScriptAsync("document.getElementsByName('priority')[0].checked = false;")
                 End If
@@ -243,6 +243,7 @@ L_050:
             ' Without the 実行する button the confirmation page was not reached.
             If InStr(html, "実行する", CompareMethod.Text) = 0 Then
                 errmess = "失敗(申込条件エラー)"
+                result = -1
                 GoTo L_END
             End If
 
@@ -315,6 +316,7 @@ L_050:
 
             If InStr(html, "取引パスワードエラー", CompareMethod.Text) > 0 Then
                 errmess = "失敗(取引パスワードエラー)"    'パスワードエラー
+                result = -1
                 GoTo L_END
             End If
 
