@@ -119,7 +119,7 @@ Partial Public Class ClassMonexE
                     Await EdgeComplete("銘柄詳細情報", 0, 0)
                     Await Sleep(m_option_sleep)
 
-                    If i = 0 Then
+                    If mess = "" Then
                         mess = "■■■"
                     Else
                         mess &= vbCrLf & "■■■"
