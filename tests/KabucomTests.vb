@@ -109,7 +109,7 @@ Public Class KabucomTests
         Assert.Equal("", k.errmess)
         Assert.Equal(3, k.Plist.Split({"■■■"}, StringSplitOptions.RemoveEmptyEntries).Length)
         Assert.Contains(vbCrLf & "名称(コード/市場) ,見本ホールディングス（2503/東証グロース）" & vbCrLf & "公開予定日 ,2027/01/22" & vbCrLf &
-                        "ブックビルディング期間,2026/12/10～2026/12/09" & vbCrLf & "仮条件価格,""1,200～1,400円""" & vbCrLf & "受付状況 ,受付終了" & vbCrLf &
+                        "ブックビルディング期間,2026/12/01～2026/12/09" & vbCrLf & "仮条件価格,""1,200～1,400円""" & vbCrLf & "受付状況 ,受付終了" & vbCrLf &
                         "取扱状況,ブックビル受付終了", k.Plist)
         Assert.Contains("取扱状況,ブックビル受付中" & vbCrLf & "当社購入申込期間,－" & vbCrLf & "募集・売出価格,""－""" & vbCrLf & "申込受付 ,申込", k.Plist)
     End Sub
