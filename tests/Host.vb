@@ -54,6 +54,11 @@ Friend NotInheritable Class Host
         Return value
     End Function
 
+    ''' <summary>The users logged in at the stand-in site of the broker at this host.</summary>
+    Public Shared Function Sessions(host As String) As String()
+        Return SiteState(host)("sessions").Values(Of String)().ToArray()
+    End Function
+
     ''' <summary>The stand-in site's sessions and applications of the broker at this host.</summary>
     Public Shared Function SiteState(host As String) As JObject
         ServicePointManager.ServerCertificateValidationCallback = Function(sender, certificate, chain, errors) True

@@ -6,10 +6,6 @@ Public Class KabucomTests
         Return New ClassKabucomE2 With {.m_userid = "kabucomuser" & user, .m_pass = "kabucompass" & user}
     End Function
 
-    Private Shared Function Sessions() As String()
-        Return Host.SiteState("s10.kabu.co.jp")("sessions").Values(Of String)().ToArray()
-    End Function
-
     ''' <summary>The codes this account has applied for on the site.</summary>
     Private Shared Function Applied(k As ClassKabucomE2) As String()
         Dim list As JToken = Host.SiteState("s10.kabu.co.jp")("applications")(k.m_userid)
@@ -27,16 +23,16 @@ Public Class KabucomTests
         Host.Run(Function() k.LoginT())
         Assert.Equal(-1, k.ReturnCd)
         Assert.Equal("失敗(Login認証エラー)", k.mess)
-        Assert.DoesNotContain("kabucomuser4", Sessions())
+        Assert.DoesNotContain("kabucomuser4", Host.Sessions("s10.kabu.co.jp"))
 
         k.m_pass = "kabucompass4"
         Host.Run(Function() k.LoginT())
         Assert.Equal(1, k.ReturnCd)
         Assert.Equal(1, k.FinishSWL)
-        Assert.Contains("kabucomuser4", Sessions())
+        Assert.Contains("kabucomuser4", Host.Sessions("s10.kabu.co.jp"))
 
         Host.Run(Function() k.logoutT())
-        Assert.DoesNotContain("kabucomuser4", Sessions())
+        Assert.DoesNotContain("kabucomuser4", Host.Sessions("s10.kabu.co.jp"))
     End Sub
 
     <Fact>

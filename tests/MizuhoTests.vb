@@ -13,10 +13,6 @@ Public Class MizuhoTests
         Return If(list Is Nothing, "", String.Join(",", list.Select(Function(a) CStr(a("Code")) & "@" & CStr(a("Price")))))
     End Function
 
-    Private Shared Function LoggedIn(user As Integer) As Boolean
-        Return Host.SiteState(Site)("sessions").Any(Function(s) CStr(s) = "mizuhouser" & user)
-    End Function
-
     <Fact>
     Sub LoginT_logs_in_or_gives_the_failure_text()
         Dim wrong As ClassMizuhoE = Mizuho(3, "wrong")
@@ -29,7 +25,7 @@ Public Class MizuhoTests
         Dim m As ClassMizuhoE = Mizuho(3)
         Host.Run(Function() m.LoginT())
         Assert.Equal(1, m.ReturnCd)
-        Assert.True(LoggedIn(3))
+        Assert.Contains("mizuhouser3", Host.Sessions(Site))
         Host.Run(Function() m.Check_ErrorDisplay())
         Assert.Equal("", m.errmess)
         ' Off the site, a new object's login finds the live session by the page the site shows.
@@ -48,9 +44,9 @@ Public Class MizuhoTests
     Sub logoutT_ends_the_sites_session()
         Dim m As ClassMizuhoE = Mizuho(3)
         Host.Run(Function() m.LoginT())
-        Assert.True(LoggedIn(3))
+        Assert.Contains("mizuhouser3", Host.Sessions(Site))
         Host.Run(Function() m.logoutT())
-        Assert.False(LoggedIn(3))
+        Assert.DoesNotContain("mizuhouser3", Host.Sessions(Site))
     End Sub
 
     <Fact>

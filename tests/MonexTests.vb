@@ -12,10 +12,6 @@ Public Class MonexTests
         Return String.Join(",", If(apps, New JArray).Select(Function(a) a("Code").ToString() & ":" & a("Shares").ToString() & ":" & a("Price").ToString()))
     End Function
 
-    Private Shared Function LoggedIn(m As ClassMonexE) As Boolean
-        Return Host.SiteState("mst.monex.co.jp")("sessions").Values(Of String)().Contains(m.m_userid)
-    End Function
-
     <Fact>
     Sub LoginT_fails_for_a_wrong_password_logs_in_and_logoutT_ends_the_session()
         Dim m As ClassMonexE = Monex(2)
@@ -23,17 +19,17 @@ Public Class MonexTests
         Host.Run(Function() m.LoginT())
         Assert.Equal(-1, m.ReturnCd)
         Assert.Equal("失敗(Login認証エラー)", m.mess)
-        Assert.False(LoggedIn(m))
+        Assert.DoesNotContain(m.m_userid, Host.Sessions("mst.monex.co.jp"))
 
         m = Monex(2)
         Host.Run(Function() m.LoginT())
         Assert.Equal(1, m.ReturnCd)
         Assert.EndsWith("/pc/ipo/orders", m.m_Genbutsu_Url)
-        Assert.True(LoggedIn(m))
+        Assert.Contains(m.m_userid, Host.Sessions("mst.monex.co.jp"))
 
         Host.Run(Function() m.logoutT())
         Assert.Equal(1, m.FinishSWL)
-        Assert.False(LoggedIn(m))
+        Assert.DoesNotContain(m.m_userid, Host.Sessions("mst.monex.co.jp"))
     End Sub
 
     <Fact>

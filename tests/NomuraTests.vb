@@ -8,10 +8,6 @@ Public Class NomuraTests
         Return New ClassNomuraE With {.m_userid = "nomurauser" & n, .m_pass = "nomurapass" & n, .m_pin = New String(CStr(n)(0), 4)}
     End Function
 
-    Private Shared Function Sessions() As String()
-        Return Host.SiteState(Site)("sessions").Values(Of String)().ToArray()
-    End Function
-
     Private Shared Function Applied(user As String) As String()
         Dim list As JToken = Host.SiteState(Site)("applications")(user)
         Return If(list Is Nothing, {}, list.Select(Function(a) CStr(a("Code"))).ToArray())
@@ -29,9 +25,9 @@ Public Class NomuraTests
         Host.Run(Function() nomura.LoginT())
         Assert.Equal(1, nomura.ReturnCd)
         Assert.Equal(1, nomura.FinishSWL)
-        Assert.Contains("nomurauser4", Sessions())
+        Assert.Contains("nomurauser4", Host.Sessions(Site))
         Host.Run(Function() nomura.logoutT())
-        Assert.DoesNotContain("nomurauser4", Sessions())
+        Assert.DoesNotContain("nomurauser4", Host.Sessions(Site))
     End Sub
 
     <Fact>
@@ -39,9 +35,9 @@ Public Class NomuraTests
         Dim nomura As New ClassNomuraE With {.m_userid = "104-0000004", .m_pass = "nomurapass4", .m_isAccount = True}
         Host.Run(Function() nomura.LoginT())
         Assert.Equal(1, nomura.ReturnCd)
-        Assert.Contains("nomurauser4", Sessions())
+        Assert.Contains("nomurauser4", Host.Sessions(Site))
         Host.Run(Function() nomura.logoutT())
-        Assert.DoesNotContain("nomurauser4", Sessions())
+        Assert.DoesNotContain("nomurauser4", Host.Sessions(Site))
     End Sub
 
     <Fact>

@@ -8,10 +8,6 @@ Public Class SbiTests
         Return New ClassSBIPCE With {.m_userid = "sbiuser" & n, .m_pass = If(pass, "sbipass" & n), .m_pin = If(pin, New String(CStr(n)(0), 4))}
     End Function
 
-    Private Shared Function Sessions() As String()
-        Return Host.SiteState(Site)("sessions").Values(Of String)().ToArray()
-    End Function
-
     ''' <summary>The account's applications on the site, each as "code shares price points".</summary>
     Private Shared Function Applied(n As Integer) As String()
         Dim apps As JToken = Host.SiteState(Site)("applications")("sbiuser" & n)
@@ -24,27 +20,27 @@ Public Class SbiTests
         Host.Run(Function() wrong.LoginT())
         Assert.Equal(-1, wrong.ReturnCd)
         Assert.Equal("失敗(Login認証エラー)", wrong.mess)
-        Assert.DoesNotContain("sbiuser4", Sessions())
+        Assert.DoesNotContain("sbiuser4", Host.Sessions(Site))
 
         Dim sbi4 As ClassSBIPCE = Sbi(4)
         Host.Run(Function() sbi4.LoginT())
         Assert.Equal(1, sbi4.ReturnCd)
         Assert.Equal(1, sbi4.FinishSWL)
-        Assert.Contains("sbiuser4", Sessions())
+        Assert.Contains("sbiuser4", Host.Sessions(Site))
         Host.Run(Function() sbi4.logoutT())
         Assert.Equal(1, sbi4.FinishSWL)
-        Assert.DoesNotContain("sbiuser4", Sessions())
+        Assert.DoesNotContain("sbiuser4", Host.Sessions(Site))
     End Sub
 
     <Fact>
     Sub LoginT_of_another_account_first_logs_the_last_one_out()
         Dim sbi4 As ClassSBIPCE = Sbi(4), sbi3 As ClassSBIPCE = Sbi(3)
         Host.Run(Function() sbi4.LoginT())
-        Assert.Contains("sbiuser4", Sessions())
+        Assert.Contains("sbiuser4", Host.Sessions(Site))
         Host.Run(Function() sbi3.LoginT())
         Assert.Equal(1, sbi3.ReturnCd)
-        Assert.Contains("sbiuser3", Sessions())
-        Assert.DoesNotContain("sbiuser4", Sessions())
+        Assert.Contains("sbiuser3", Host.Sessions(Site))
+        Assert.DoesNotContain("sbiuser4", Host.Sessions(Site))
         Host.Run(Function() sbi3.logoutT())
     End Sub
 
