@@ -43,9 +43,9 @@ Partial Public Class ClassNomuraE
         ' 入力チェック　区分
         If a区分 <> "IPO" Then
             errmess = "区分コードエラー"
-            ' This jump goes past FinishSW = 1, so a wrong category leaves FinishSW as it was and
-            ' only sets errmess.
-            GoTo Exit_Sub
+            ' This jump goes to Exit_function, which sets FinishSW = 1, so the host reads
+            ' errmess as on every other path.
+            GoTo Exit_function
         End If
 
         Try
@@ -268,7 +268,7 @@ Partial Public Class ClassNomuraE
 
 Exit_function:
         DebugPrint("ClassNomuraE::GetIPOPOSubscribeStatus R:005")
-        ' FinishSW is set on every path except the wrong-category exit.
+        ' FinishSW is set on every path.
         FinishSW = 1
 
 Exit_Sub:

@@ -104,13 +104,17 @@ Public Class NomuraTests
     End Sub
 
     <Fact>
-    Sub GetIPOPOSubscribeStatusT_gives_the_lottery_outcomes()
+    Sub GetIPOPOSubscribeStatusT_gives_the_lottery_outcomes_and_finishes_on_a_wrong_kind()
         Dim nomura As ClassNomuraE = Account(1)
         Host.Run(Function() nomura.OrderAllCancelIPOPOT("IPO"))
         Order(nomura, "2501")
         Order(nomura, "2502")
         Host.Run(Function() nomura.GetIPOPOSubscribeStatusT("IPO"))
         Assert.Equal("2501,当選" & vbCrLf & "2502,落選" & vbCrLf, nomura.Plist)
+        nomura.FinishSW = 0
+        Host.Run(Function() nomura.GetIPOPOSubscribeStatusT("PO"))
+        Assert.Equal("区分コードエラー", nomura.errmess)
+        Assert.Equal(1, nomura.FinishSW)
     End Sub
 
     <Fact>
