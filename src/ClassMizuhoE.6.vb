@@ -23,6 +23,7 @@ Partial Public Class ClassMizuhoE
         DebugPrint("GetIPOPOSubscribeStatusT R:001")
         ErrCd = 0
         errmess = ""
+        Plist = ""
 
         Try
             If AssignForm("みずほ", m_userid, m_pass, m_meigi, Me) Then
@@ -165,7 +166,6 @@ Partial Public Class ClassMizuhoE
 )
 
             For Each item In list
-                ' Plist is appended to, one "code,status" line per stock, and is not cleared here.
                 Plist += item.code & "," & item.status & vbCrLf
 
             Next

@@ -63,7 +63,6 @@ Public Class MizuhoTests
 
         Host.Run(Function() m.OrderAllCancelIPOPOT("IPO"))
         Assert.Equal("", Applied(2))
-        m.Plist = ""
         Host.Run(Function() m.GetIPOPOSubscribeStatusT("IPO"))
         Assert.Equal("", m.Plist)
         Assert.Equal("", m.errmess)
