@@ -50,9 +50,9 @@ Partial Public Class ClassMizuhoE
                 DebugPrint("ClassMizuhoE::OrderAllCancelT R:002", "Log.txt")
 
                 Await LoginT()
-                ' LoginT reports 8 for a login error and 9 for a timeout. Either leaves with
-                ' errmess set.
-                If ReturnCd = 8 Then
+                ' LoginT reports -1 for a refused login, 8 for a system error and 9 for a timeout.
+                ' Each leaves with errmess set.
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     errmess = "失敗(ログインエラー)"
                     Exit Try
                 End If

@@ -1,5 +1,6 @@
 ' ClassMizuhoE's jobs as the workbook runs them, against the stand-in Mizuho site. Each test has its
-' own account (mizuhouser1..4), except that the login and logout tests share one and both end logged out.
+' own account (mizuhouser1..4), except that the login and logout tests share one and both end logged
+' out, and the cancel after a refused login uses the orders' account.
 Public Class MizuhoTests
     Private Const Site As String = "mnc.mizuho-sc.com"
 
@@ -66,6 +67,19 @@ Public Class MizuhoTests
         Host.Run(Function() m.GetIPOPOSubscribeStatusT("IPO"))
         Assert.Equal("", m.Plist)
         Assert.Equal("", m.errmess)
+    End Sub
+
+    <Fact>
+    Sub OrderAllCancelIPOPOT_ends_after_a_refused_login()
+        Dim m As ClassMizuhoE = Mizuho(2)
+        Host.Run(Function() m.OrderIPOPOT("IPO", "2501", 100, 0, 0))
+        Dim wrong As ClassMizuhoE = Mizuho(2, "wrong")
+        Host.Run(Function() wrong.logoutT())
+        Host.Run(Function() wrong.OrderAllCancelIPOPOT("IPO"))
+        Assert.Equal("失敗(ログインエラー)", wrong.errmess)
+        Assert.Equal(1, wrong.FinishSW)
+        Assert.Equal("2501@0", Applied(2))
+        Host.Run(Function() m.OrderAllCancelIPOPOT("IPO"))
     End Sub
 
     <Fact>
