@@ -8,7 +8,8 @@ Partial Public Class ClassKabucomE2
 
     ''' <summary>
     ''' Logs in at the member login page of s10.kabu.co.jp and waits for the member page (マイページ).
-    ''' ReturnCd ends as 1 on success, -1 with mess on a failure, 8 with mess on a system error.
+    ''' ReturnCd ends as 1 on success, 9 with mess on a refused user id or password, 8 with mess on a
+    ''' timeout or a system error, the values that the jobs read after it.
     ''' </summary>
     Public Async Function LoginT() As Task
         DebugPrint("ClassKabucomE2::LoginT R:000", "Log.txt")
@@ -50,12 +51,12 @@ Partial Public Class ClassKabucomE2
                 ElseIf InStr(html, "ログインIDまたはパスワードが違います") > 0 Then
                     DebugPrint("ClassKabucomE2::LoginT R:003", "Log.txt")
                     mess = "失敗(Login認証エラー)"
-                    ReturnCd = -1
+                    ReturnCd = 9
                     Exit Do
                 ElseIf m_option_timeout < sw.ElapsedMilliseconds Then
                     DebugPrint("ClassKabucomE2::LoginT R:004", "Log.txt")
                     mess = "失敗(Loginタイムアウト)"
-                    ReturnCd = -1
+                    ReturnCd = 8
                     Exit Do
                 End If
             Loop

@@ -21,9 +21,13 @@ Public Class KabucomTests
         Dim k As ClassKabucomE2 = Kabucom(4)
         k.m_pass = "wrong"
         Host.Run(Function() k.LoginT())
-        Assert.Equal(-1, k.ReturnCd)
+        Assert.Equal(9, k.ReturnCd)
         Assert.Equal("失敗(Login認証エラー)", k.mess)
         Assert.DoesNotContain("kabucomuser4", Host.Sessions("s10.kabu.co.jp"))
+        ' The job that reads LoginT's failure ends with it.
+        Host.Run(Function() k.GetIPOPOSubscribeStatusT("IPO"))
+        Assert.Equal("失敗(Login認証エラー)", k.errmess)
+        Assert.Equal("", k.Plist)
 
         k.m_pass = "kabucompass4"
         Host.Run(Function() k.LoginT())
