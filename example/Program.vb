@@ -3,7 +3,9 @@
 '
 '   ralvoBex.Example.exe <class> <job> [job arguments] [+ <job> [job arguments] ...]
 '
-' Jobs joined by "+" run one after another on the same object, as the workbook's buttons do.
+' Jobs joined by "+" run one after another on the same object, as the workbook's buttons do. A job
+' argument that reads as a number is passed as a Double, any other as a String, as the workbook's
+' cells give them.
 ' Credentials and options come from the environment: m_userid, m_pass, m_meigi, m_pin, m_isAccount,
 ' m_option_Testmode, m_option_sleep, m_option_timeout (milliseconds).
 Module Program
@@ -33,7 +35,7 @@ Module Program
             Dim n As Integer = rest.IndexOf("+")
             If n < 0 Then n = rest.Count
             Dim job As String = rest(0)
-            Dim jobArgs As Object() = rest.GetRange(1, n - 1).ToArray()
+            Dim jobArgs As Object() = rest.GetRange(1, n - 1).Select(Function(a) If(IsNumeric(a), CObj(CDbl(a)), a)).ToArray()
             rest.RemoveRange(0, Math.Min(n + 1, rest.Count))
 
             broker.FinishSW = 0
