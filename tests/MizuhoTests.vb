@@ -1,6 +1,6 @@
 ' ClassMizuhoE's jobs as the workbook runs them, against the stand-in Mizuho site. Each test has its
-' own account (mizuhouser1..4), except that the login and logout tests share one and both end logged
-' out, and the cancel after a refused login uses the orders' account.
+' own account (mizuhouser1..4, 5 the passkey's holder), except that the login and logout tests share one and
+' both end logged out, and the cancel after a refused login uses the orders' account.
 Public Class MizuhoTests
     Private Const Site As String = "mnc.mizuho-sc.com"
 
@@ -39,6 +39,15 @@ Public Class MizuhoTests
         Assert.Equal(1, again.ReturnCd)
         Assert.Equal("", again.mess)
         Host.Run(Function() again.logoutT())
+    End Sub
+
+    <Fact>
+    Sub LoginT_by_passkey_logs_in_its_holder()
+        Dim m As New ClassMizuhoE With {.m_userid = "PASSKEY", .m_pass = "PASSKEY"}
+        Host.Run(Function() m.LoginT())
+        Assert.Equal(1, m.ReturnCd)
+        Assert.Contains("mizuhouser5", Host.Sessions(Site))
+        Host.Run(Function() m.logoutT())
     End Sub
 
     <Fact>

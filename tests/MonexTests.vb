@@ -1,5 +1,5 @@
 ' ClassMonexE's jobs as the workbook runs them, against the stand-in Monex site. Each test has its own
-' account (monexuserN, monexpassN, PIN NNNN).
+' account (monexuserN, monexpassN, PIN NNNN); monexuser5 holds the passkey.
 Public Class MonexTests
 
     Private Shared Function Monex(n As Integer, Optional pin As String = Nothing) As ClassMonexE
@@ -30,6 +30,15 @@ Public Class MonexTests
         Host.Run(Function() m.logoutT())
         Assert.Equal(1, m.FinishSWL)
         Assert.DoesNotContain(m.m_userid, Host.Sessions("mst.monex.co.jp"))
+    End Sub
+
+    <Fact>
+    Sub LoginT_by_passkey_logs_in_its_holder()
+        Dim m As New ClassMonexE With {.m_userid = "PASSKEY", .m_pass = "PASSKEY"}
+        Host.Run(Function() m.LoginT())
+        Assert.Equal(1, m.ReturnCd)
+        Assert.Contains("monexuser5", Host.Sessions("mst.monex.co.jp"))
+        Host.Run(Function() m.logoutT())
     End Sub
 
     <Fact>

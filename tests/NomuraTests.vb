@@ -1,6 +1,6 @@
 ' The jobs of ClassNomuraE against the stand-in site, as the workbook runs them. Each test has its own
 ' account: nomurauser1 the lottery outcomes, 2 the orders, 3 the cancels, 4 login and logout (its
-' sessions are the tests' own, so that logoutT can be seen ending them).
+' sessions are the tests' own, so that logoutT can be seen ending them), 5 the passkey's holder.
 Public Class NomuraTests
     Private Const Site As String = "hometrade.nomura.co.jp"
 
@@ -38,6 +38,15 @@ Public Class NomuraTests
         Assert.Contains("nomurauser4", Host.Sessions(Site))
         Host.Run(Function() nomura.logoutT())
         Assert.DoesNotContain("nomurauser4", Host.Sessions(Site))
+    End Sub
+
+    <Fact>
+    Sub LoginT_by_passkey_logs_in_its_holder()
+        Dim nomura As New ClassNomuraE With {.m_userid = "PASSKEY", .m_pass = "PASSKEY"}
+        Host.Run(Function() nomura.LoginT())
+        Assert.Equal(1, nomura.ReturnCd)
+        Assert.Contains("nomurauser5", Host.Sessions(Site))
+        Host.Run(Function() nomura.logoutT())
     End Sub
 
     <Fact>

@@ -33,6 +33,15 @@ Public Class SbiTests
     End Sub
 
     <Fact>
+    Sub LoginT_by_passkey_logs_in_its_holder()
+        Dim sbi As New ClassSBIPCE With {.m_userid = "PASSKEY", .m_pass = "PASSKEY"}
+        Host.Run(Function() sbi.LoginT())
+        Assert.Equal(1, sbi.ReturnCd)
+        Assert.Contains("sbiuser5", Host.Sessions(Site))
+        Host.Run(Function() sbi.logoutT())
+    End Sub
+
+    <Fact>
     Sub LoginT_of_another_account_first_logs_the_last_one_out()
         Dim sbi4 As ClassSBIPCE = Sbi(4), sbi3 As ClassSBIPCE = Sbi(3)
         Host.Run(Function() sbi4.LoginT())

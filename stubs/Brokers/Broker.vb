@@ -1,5 +1,6 @@
 ' Part of the brokers stand-in (see Program.vb): what every broker's site has. Its accounts and offerings
-' (brokers.json), the applications each account makes, the login sessions, and the plain pages.
+' (brokers.json), the applications each account makes, the login sessions (by password or by the
+' passkey of the account that brokers.json marks), and the plain pages.
 Public Class Application
     Public Property Code As String
     Public Property Shares As Integer
@@ -89,6 +90,19 @@ Public MustInherit Class Broker
         End SyncLock
         ctx.Response.Cookies.Delete("session")
     End Sub
+
+    ''' <summary>
+    ''' The passkey button of a login page: a form of its own that posts to action, where the broker starts
+    ''' the session of PasskeyHolder. Pressing it stands for the person confirming with the passkey.
+    ''' </summary>
+    Protected Shared Function PasskeyButton(id As String, action As String) As String
+        Return $"<form method=""post"" action=""{action}""><button type=""submit"" id=""{id}"">パスキーでログイン</button></form>"
+    End Function
+
+    ''' <summary>The user of the account that brokers.json marks as the passkey's holder ("passkey": true).</summary>
+    Protected Function PasskeyHolder() As String
+        Return CStr(Data("accounts").AsArray().First(Function(a) a("passkey") IsNot Nothing)("user"))
+    End Function
 
     ''' <summary>{"sessions": [users logged in], "applications": {user: [application, …]}}</summary>
     Public Function WriteState(ctx As HttpContext) As Task

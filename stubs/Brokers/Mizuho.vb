@@ -27,8 +27,13 @@ Public Class Mizuho
             End If
             Await Show(ctx, "ログイン｜みずほ証券ネット倶楽部",
                        "<form method=""post""><input id=""passwd2"" name=""userId""><input id=""passwd1"" name=""password"" type=""password"">" &
-                       "<button type=""submit"" value=""buttonLogin"">ログイン</button></form>",
+                       "<button type=""submit"" value=""buttonLogin"">ログイン</button></form>" & PasskeyButton("fidoAuthDisplay", "/web/passkey"),
                        If(post, "ユーザーネーム又はパスワードが正しくありません", ""))
+            Return
+        End If
+        If path = "/web/passkey" And post Then
+            StartSession(ctx, PasskeyHolder())
+            Await Redirect(ctx, "/web/home")
             Return
         End If
         If user Is Nothing Then
@@ -42,7 +47,7 @@ Public Class Mizuho
                 EndSession(ctx)
                 Await Redirect(ctx, LoginUrl)
             Case "/web/home"
-                Await Show(ctx, "ホーム" & Site, "<p>前回ログイン日時</p><a href=""/web/offerings"">IPO/PO(募集・売出し銘柄)</a>")
+                Await Show(ctx, "ホーム" & Site, "<p>前回ログイン日時</p><h2>口座残高状況</h2><a href=""/web/offerings"">IPO/PO(募集・売出し銘柄)</a>")
             Case "/web/ipo"
                 ' Each applied offering is a pair of rows: the stock, then the cancel link (until drawn) and the status.
                 Dim open As String = "", applied As String = ""

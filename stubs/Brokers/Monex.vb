@@ -22,8 +22,13 @@ Public Class Monex
                     Await Redirect(ctx, "/pc/mypage")
                 Else
                     Await Page(ctx, "ログイン／マネックス証券", If(posted, "<p>ログインID または パスワードがご登録と異なります</p>", "") &
-                               "<form method=""post""><input name=""loginid""><input name=""passwd"" type=""password""><button>ログイン</button></form>")
+                               "<form method=""post""><input name=""loginid""><input name=""passwd"" type=""password""><button>ログイン</button></form>" &
+                               PasskeyButton("passkeys", "/pc/ITS/login/Passkey.jsp"))
                 End If
+                Return
+            Case "/pc/ITS/login/Passkey.jsp"
+                StartSession(ctx, PasskeyHolder())
+                Await Redirect(ctx, "/pc/mypage")
                 Return
             Case "/pc/servlet/ITS/stock/IpoDescList"
                 Await Page(ctx, "新規公開株式 銘柄一覧", "<h1>新規公開株式 銘柄一覧</h1>" & String.Concat(Offerings().Select(Function(x) _

@@ -1,5 +1,6 @@
 ' Part of the brokers stand-in (see Program.vb): the pages of Nomura that the jobs walk through.
-' Login by user name or by branch and account number, a landing page, the top page, the IPO/PO list
+' Login by user name, by branch and account number or by passkey, the extra authentication that the
+' account marked "extraAuth" goes through, a landing page, the top page, the IPO/PO list
 ' (offerings with their apply / cancel links, then the applications with their lottery outcomes), the
 ' application pages (the notice and prospectus pages until read, input, confirm with the trading
 ' password, done), the cancel pages and logout. Every page carries #error_display, empty without an error.
@@ -11,6 +12,8 @@ Public Class Nomura
     ' "user" once the notice document is read, "user/code" once that prospectus is read.
     Private ReadOnly read As New HashSet(Of String)
     Private ReadOnly loginTime As New Dictionary(Of String, DateTime)
+    ' The ログイン追加認証 pages shown: token → the user whose login it completes.
+    Private ReadOnly authPending As New Dictionary(Of String, String)
 
     Public Sub New(data As JsonNode)
         MyBase.New(data, "hometrade.nomura.co.jp")
@@ -21,6 +24,18 @@ Public Class Nomura
         Dim path As String = ctx.Request.Path.Value
         If path = Web & "rmfIndexWebAction.do" Then
             Await Login(ctx, f)
+            Return
+        End If
+        If path = Web & "rmfCmnCauSysFidoLgiAction.do" Then
+            Await LoggedIn(ctx, PasskeyHolder())
+            Return
+        End If
+        If path = Web & "rmfCmnCauSysLgiAddAuthAction.do" Then
+            Dim waiting As String = Nothing
+            SyncLock authPending
+                authPending.Remove(f.GetValueOrDefault("token", ""), waiting)
+            End SyncLock
+            Await If(waiting Is Nothing, Redirect(ctx, Web & "rmfIndexWebAction.do?loginType=1"), LoggedIn(ctx, waiting))
             Return
         End If
         Dim user As String = CurrentUser(ctx)
@@ -93,16 +108,31 @@ Public Class Nomura
             Dim a As JsonNode = Data("accounts").AsArray().FirstOrDefault(
                 Function(x) If(byAccount, CStr(x("branch")) = f("btnCd") AndAlso CStr(x("accountNo")) = f("kuzNo"), CStr(x("user")) = f("user_id")) AndAlso
                             CStr(x("password")) = f("gnziLoginPswd"))
-            If a IsNot Nothing Then
-                StartSession(ctx, CStr(a("user")))
-                loginTime(CStr(a("user"))) = DateTime.Now
-                Return Redirect(ctx, Web & "rmfCmnCauSysLgaEtdDocAgreemAction.do")
+            If a IsNot Nothing AndAlso a("extraAuth") IsNot Nothing Then
+                ' The person enters the code that the site mailed: the page moves on by itself after a moment.
+                Dim token As String = Guid.NewGuid().ToString("N")
+                SyncLock authPending
+                    authPending(token) = CStr(a("user"))
+                End SyncLock
+                Return Page(ctx, "ログイン追加認証 | 野村證券", "<h1>ログイン追加認証</h1><p>ご登録のメールアドレスにお送りした認証コードを入力してください。</p>" &
+                            $"<form method='post' action='{Web}rmfCmnCauSysLgiAddAuthAction.do'><input type='hidden' name='token' value='{token}'></form>" &
+                            "<script>setTimeout(() => document.forms[0].submit(), 2000)</script>")
+            ElseIf a IsNot Nothing Then
+                Return LoggedIn(ctx, CStr(a("user")))
             End If
             err = "ユーザーネーム又はパスワードが正しくありません。ご確認の上、再度お試しください。"
         End If
         Return Page(ctx, "ログイン | 野村證券", ErrorDisplay(err) & "<form method='post'>" &
                     If(byAccount, "<p>部店 <input name='btnCd'> 口座番号 <input name='kuzNo'></p>", "<p>ユーザーネーム <input name='user_id'></p>") &
-                    "<p>パスワード <input type='password' id='passwd1' name='gnziLoginPswd'></p><button type='submit' class='btn-proceed apl-js-buttondisable-tmx'>ログイン</button></form>")
+                    "<p>パスワード <input type='password' id='passwd1' name='gnziLoginPswd'></p><button type='submit' class='btn-proceed apl-js-buttondisable-tmx'>ログイン</button></form>" &
+                    PasskeyButton("fidoAuthDisplay", Web & "rmfCmnCauSysFidoLgiAction.do"))
+    End Function
+
+    ''' <summary>Starts the user's session and goes on to the page that a login lands on.</summary>
+    Private Function LoggedIn(ctx As HttpContext, user As String) As Task
+        StartSession(ctx, user)
+        loginTime(user) = DateTime.Now
+        Return Redirect(ctx, Web & "rmfCmnCauSysLgaEtdDocAgreemAction.do")
     End Function
 
     ''' <summary>The offerings, each in a div IPO_code, and the applications, two rows each, in the 5th child of #tiles.RmfTrdStkIpoLst.</summary>

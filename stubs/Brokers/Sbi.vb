@@ -1,6 +1,6 @@
 ' Part of the brokers stand-in (see Program.vb): the pages of Sbi that the jobs walk through.
-' All of them are on login.sbisec.co.jp (the session cookie is kept per host): the login form, the
-' logged-in pages under one navigation bar, the IPO・PO list (/oeliw011) with its application pages and
+' All of them are on login.sbisec.co.jp (the session cookie is kept per host): the login form with its
+' passkey button, the logged-in pages under one navigation bar, the IPO・PO list (/oeliw011) with its application pages and
 ' cancel pages (/oeacw021), and the older trade and account pages that lead to the buying power.
 Public Class Sbi
     Inherits Broker
@@ -20,8 +20,15 @@ Public Class Sbi
                 Await Redirect(ctx, "/home")
             Else
                 Await Page(ctx, "ログイン｜SBI証券", "<h1>お客様サイトへログイン</h1>" & If(posted, Message("ユーザーネーム又はパスワードが正しくありません"), "") &
-                           "<form method=""post""><input name=""username""><input name=""password"" type=""password""><button id=""pw-btn"">ログイン</button></form>")
+                           "<form method=""post""><input name=""username""><input name=""password"" type=""password""><button id=""pw-btn"">ログイン</button></form>" &
+                           PasskeyButton("pk-btn", "/login/passkey"))
             End If
+            Return
+        End If
+        If ctx.Request.Path.Value = "/login/passkey" AndAlso posted Then
+            EndSession(ctx)
+            StartSession(ctx, PasskeyHolder())
+            Await Redirect(ctx, "/home")
             Return
         End If
 
@@ -96,7 +103,7 @@ Public Class Sbi
     Private Shared Function Shell(ctx As HttpContext, title As String, body As String) As Task
         Return Page(ctx, title & "｜SBI証券", "<nav><a id=""home-global-nav"" href=""/home"">ホーム</a> <a id=""domestic-global-nav"" href=""/domestic"">国内株式</a> " &
                     "<a href=""/trade""><img alt=""取引""></a> <a href=""/account""><img alt=""口座管理""></a> " &
-                    "<a class=""slc-nav-link"" href=""/logout?ActionID=logout"">ログアウト</a></nav>" & body)
+                    "<a class=""slc-nav-link"" href=""/logout?ActionID=logout""><i class=""slc-i-logout""></i>ログアウト</a></nav>" & body)
     End Function
 
     ''' <summary>The error text, in the red bold class of the older site.</summary>
