@@ -152,6 +152,7 @@ Partial Public Class ClassNomuraE
                                     Sleep(m_option_sleep)
                                 End Try
                             Loop
+                            If CompareHTML(html, "btn-hd-logout") Then ReturnCd = 1 : GoTo Label_0000
                         End If
                         If InStr(html, "ユーザーネーム又はパスワードが正しくありません") > 0 Then
                             DebugMsgBox("ユーザーネーム又はパスワードが正しくありません。ご確認の上、再度お試し下さい。", MsgBoxStyle.OkOnly, "")

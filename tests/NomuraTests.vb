@@ -1,6 +1,7 @@
 ' The jobs of ClassNomuraE against the stand-in site, as the workbook runs them. Each test has its own
 ' account: nomurauser1 the lottery outcomes, 2 the orders, 3 the cancels, 4 login and logout (its
-' sessions are the tests' own, so that logoutT can be seen ending them), 5 the passkey's holder.
+' sessions are the tests' own, so that logoutT can be seen ending them), 5 the passkey's holder,
+' 6 the extra authentication.
 Public Class NomuraTests
     Private Const Site As String = "hometrade.nomura.co.jp"
 
@@ -46,6 +47,15 @@ Public Class NomuraTests
         Host.Run(Function() nomura.LoginT())
         Assert.Equal(1, nomura.ReturnCd)
         Assert.Contains("nomurauser5", Host.Sessions(Site))
+        Host.Run(Function() nomura.logoutT())
+    End Sub
+
+    <Fact>
+    Sub LoginT_goes_on_after_the_extra_authentication()
+        Dim nomura As ClassNomuraE = Account(6)
+        Host.Run(Function() nomura.LoginT())
+        Assert.Equal(1, nomura.ReturnCd)
+        Assert.Contains("nomurauser6", Host.Sessions(Site))
         Host.Run(Function() nomura.logoutT())
     End Sub
 
