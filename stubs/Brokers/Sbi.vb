@@ -1,7 +1,8 @@
 ' Part of the brokers stand-in (see Program.vb): the pages of Sbi that the jobs walk through.
 ' All of them are on login.sbisec.co.jp (the session cookie is kept per host): the login form with its
-' passkey button, the logged-in pages under one navigation bar, the IPO・PO list (/oeliw011) with its application pages and
-' cancel pages (/oeacw021), and the older trade and account pages that lead to the buying power.
+' passkey button, the logged-in pages under one navigation bar, the IPO・PO list (/oeliw011) with its
+' application pages and cancel pages (/oeacw021), and the older trade and account pages that lead to the
+' buying power.
 Public Class Sbi
     Inherits Broker
 
