@@ -54,9 +54,9 @@ Partial Public Class ClassMonexE
             If cnt = 0 Then
                 '*****ログイン処理*****
                 Await LoginT()
-                ' ReturnCd 8 is a rejected login and maps to -2, while 9 is a timeout and maps to
-                ' -1.
-                If ReturnCd = 8 Then
+                ' ReturnCd 8 or -1 is a failed login and maps to -2, while 9 is a timeout and maps
+                ' to -1.
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     errmess = "失敗(ログインエラー)"    'ログインエラー
                     result = -2
                     GoTo L_END

@@ -46,7 +46,7 @@ Partial Public Class ClassMonexE
             If ii = 0 Then
                 'ログインしていない場合
                 Await LoginT()
-                If ReturnCd = 8 Then 'ユーザーエラー
+                If ReturnCd = 8 Or ReturnCd = -1 Then 'ユーザーエラー
                     errmess = "失敗(ログインエラー)"
                     GoTo RETRY_M1
                 End If

@@ -76,7 +76,7 @@ Partial Public Class ClassMonexE
 
                 If ret = 0 Then
                     Await LoginT()
-                    If ReturnCd = 8 Then
+                    If ReturnCd = 8 Or ReturnCd = -1 Then
                         errmess = "失敗(ログインエラー)"
                         Exit Do
                     ElseIf ReturnCd = 9 Then

@@ -50,7 +50,7 @@ Partial Public Class ClassMonexE
 
             If i = 0 Then
                 Await LoginT()
-                If ReturnCd = 8 Then
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     errmess = "失敗(ログインエラー)"
                     ' Exit Try skips the listing, but FinishSW is still set below.
                     Exit Try

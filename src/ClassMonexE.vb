@@ -211,7 +211,7 @@ Again2:
                     DebugPrint("ClassMonexE::LoginT R:003-5", "Log.txt")
                     Dim fromJSON = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('#errorbox .errormessage').textContent.trim();")
                     Dim message As String
-                    message = fromJSON
+                    message = JsonConvert.DeserializeObject(Of String)(fromJSON)
 
                     Me.errmess = "失敗(" & message & ")"
                     ReturnCd = -1
@@ -247,7 +247,7 @@ D:              If checkflg = True Then
                         DebugPrint("ClassMonexE::LoginT R:003-5", "Log.txt")
                         Dim fromJSON = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('#errorbox .errormessage').textContent.trim();")
                         Dim message As String
-                        message = fromJSON
+                        message = JsonConvert.DeserializeObject(Of String)(fromJSON)
                         Me.errmess = "失敗(" & message & ")"
                         ReturnCd = -1
                         GoTo 9

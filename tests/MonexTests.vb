@@ -20,6 +20,8 @@ Public Class MonexTests
         Assert.Equal(-1, m.ReturnCd)
         Assert.Equal("失敗(Login認証エラー)", m.mess)
         Assert.DoesNotContain(m.m_userid, Host.Sessions("mst.monex.co.jp"))
+        Host.Run(Function() m.GetIPOPOSubscribeStatusT("IPO"))
+        Assert.Equal({"-1", "失敗(ログインエラー)"}, {CStr(m.ReturnCd), m.errmess})
 
         m = Monex(2)
         Host.Run(Function() m.LoginT())
