@@ -55,8 +55,8 @@ Label1:
 
             If aLogin = 0 Then
                 Await LoginT()
-                ' ReturnCd 8 means the login failed and 9 means it timed out; both stop the order.
-                If ReturnCd = 8 Then
+                ' ReturnCd 8 or -1 means the login failed and 9 means it timed out; each stops the order.
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     errmess = "失敗(ログインエラー)"
                     result = 0
                     GoTo goout

@@ -116,8 +116,9 @@ Partial Public Class ClassMizuhoE
     "
                 Dim scriptResult As String = Await view2.ExecuteScriptAsync(script)
                 ' ExecuteScriptAsync returns a JSON-encoded string, so the quotes are stripped
-                ' before comparing. The loop ends only on "notfound".
-                If scriptResult.Replace("""", "") = "notfound" Then
+                ' before comparing. The loop ends on any answer but "clicked", so also on a page
+                ' without the list.
+                If scriptResult.Replace("""", "") <> "clicked" Then
                     DebugPrint("ClassMizuhoE::OrderAllCancelT R:005", "Log.txt") '全解除完了
                     Exit Do
                 End If

@@ -66,8 +66,8 @@ Partial Public Class ClassMizuhoE
 
                 Await LoginT()
 
-                ' Both sign-in failures skip the offering pages and keep their message in errmess.
-                If ReturnCd = 8 Then
+                ' Every sign-in failure skips the offering pages and keeps its message in errmess.
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     errmess = "失敗(ログインエラー)"
                     GoTo crt2
                 End If

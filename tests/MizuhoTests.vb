@@ -22,6 +22,10 @@ Public Class MizuhoTests
         Assert.Equal("失敗(Login認証エラー)", wrong.mess)
         Host.Run(Function() wrong.Check_ErrorDisplay())
         Assert.Equal("失敗(ユーザーネーム又はパスワードが正しくありません)", wrong.errmess)
+        Host.Run(Function() wrong.GetIPOPOInfoT("IPO"))
+        Assert.Equal("失敗(ログインエラー)", wrong.errmess)
+        Host.Run(Function() wrong.GetIPOPOSubscribeStatusT("IPO"))
+        Assert.Equal("失敗(ログインエラー)", wrong.errmess)
 
         Dim m As ClassMizuhoE = Mizuho(3)
         Host.Run(Function() m.LoginT())
