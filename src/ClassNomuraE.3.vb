@@ -49,7 +49,7 @@ Partial Public Class ClassNomuraE
 				Await LoginT()
 				' Result codes: 1 success, -1 ordinary failure, -2 login or PIN rejected, 0
 				' exception.
-				If ReturnCd = 8 Then
+				If ReturnCd = 8 Or ReturnCd = -1 Then
 					errmess = "失敗(ログインエラー)"
 					result = -2
 					GoTo JUMP_LAB
@@ -83,8 +83,8 @@ Partial Public Class ClassNomuraE
 			DebugPrint(buf, "Log.txt")
 
 			' The search starts at the IPO section heading, so a code that only appears earlier on
-			' the page does not count.
-			If InStr(ret3, ret2, "IPO" & aCode) <= 0 Then
+			' the page, or on a page without the heading, does not count.
+			If ret3 = 0 OrElse InStr(ret3, ret2, "IPO" & aCode) <= 0 Then
 				errmess = "失敗(該当銘柄が見つかりません)"
 				result = -1
 				GoTo JUMP_LAB
@@ -241,6 +241,7 @@ Partial Public Class ClassNomuraE
 				result = 1
 			Else
 				DebugPrint("ClassNomuraE::OrderIPOPOt R:009", "Log.txt")
+				result = -1
 				ret2 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.getElementsByClassName('box-error');e.length;")
 				ret3 = CInt(ret2)
 				If ret3 > 0 Then

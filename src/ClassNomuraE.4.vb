@@ -14,8 +14,8 @@ Partial Public Class ClassNomuraE
             If ModuleUnion.Form.Visible = False Then
                 DebugPrint("ClassNomuraE::OrderAllCancelT R:001", "Log.txt")
                 Await LoginT()
-                ' ReturnCd 8 sets result to -2 and 9 sets it to 0. Both skip the listing.
-                If ReturnCd = 8 Then
+                ' ReturnCd 8 or -1 sets result to -2 and 9 sets it to 0. Both skip the listing.
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     result = -2
                     Exit Try
                 ElseIf ReturnCd = 9 Then
@@ -33,7 +33,7 @@ Partial Public Class ClassNomuraE
                     Await Sleep(m_option_sleep)
                 Else
                     Await LoginT()
-                    If ReturnCd = 8 Then
+                    If ReturnCd = 8 Or ReturnCd = -1 Then
                         result = -2
                         Exit Try
                     ElseIf ReturnCd = 9 Then

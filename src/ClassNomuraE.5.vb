@@ -39,9 +39,9 @@ label_FuncEnd:
                     Await Sleep(m_option_sleep)
                 Else
                     Await LoginT()
-                    ' ReturnCd 8 ends with result -2 and 9 with result 0, both without collecting
+                    ' ReturnCd 8 or -1 ends with result -2 and 9 with result 0, both without collecting
                     ' data.
-                    If ReturnCd = 8 Then
+                    If ReturnCd = 8 Or ReturnCd = -1 Then
                         result = -2
                         GoTo label_rtn
                     End If
@@ -55,7 +55,7 @@ label_FuncEnd:
             Else
                 DebugPrint("ClassNomuraE::OrderAllCancelT R:001", "Log.txt")
                 Await LoginT()
-                If ReturnCd = 8 Then
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     result = -2
                     GoTo label_rtn
                 End If

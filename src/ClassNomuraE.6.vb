@@ -61,7 +61,7 @@ Partial Public Class ClassNomuraE
             If Form.Visible = False Then
                 DebugPrint("ClassNomuraE::GetPositionList R:001")
                 Await LoginT()
-                If ReturnCd = 8 Then
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     '異なるパスワードでアカウントがロック状態
                     result = -2
                     ' A locked account sets result to -2 and skips the table read, but FinishSW is
@@ -89,7 +89,7 @@ Partial Public Class ClassNomuraE
                     'その他エラー時
                     ' ログオン
                     Await LoginT()
-                    If ReturnCd = 8 Then
+                    If ReturnCd = 8 Or ReturnCd = -1 Then
                         '異なるパスワードでアカウントがロック状態
                         result = -2
                         GoTo Exit_function

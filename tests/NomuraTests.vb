@@ -69,6 +69,7 @@ Public Class NomuraTests
         Host.Run(Function() nomura.Check_ErrorDisplay())
         Assert.Equal(-1, nomura.result)
         Assert.Equal("ユーザーネーム又はパスワードが正しくありません。ご確認の上、再度お試しください。", nomura.errmess)
+        Assert.Equal("-2 失敗(ログインエラー)", Order(nomura, "2501"))
         nomura.m_pass = "nomurapass4"
         Host.Run(Function() nomura.LoginT())
         Host.Run(Function() nomura.Check_ErrorDisplay())
