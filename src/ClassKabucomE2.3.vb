@@ -10,6 +10,7 @@ Partial Public Class ClassKabucomE2
     Async Function OrderAllCancelIPOPOT(ByVal a区分 As String) As Task
         ErrCd = 0
         errmess = ""
+        result = 0
 
         ' Option Compare Text makes this comparison case-insensitive, so "ipo" is also accepted.
         If a区分 <> "IPO" Then
@@ -110,6 +111,7 @@ GetAcceptance:
                 Await EdgeComplete("footer", 0, 0)
 
                 Await Sleep(ClassBase.m_option_sleep)
+                html = ConvHTML(Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
                 If InStr(html, "【パスワード省略中】") = 0 Then
                     ' SerializeObject turns the password into a quoted, escaped JavaScript string
                     ' literal, so quotes or backslashes in it cannot break the script.

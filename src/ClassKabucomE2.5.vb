@@ -237,8 +237,8 @@ st_list:
                     s1 = cutoff(txt, "", " 株 /", 1, 0, 0)
                     s2 = cutoff(txt, "株 / ", " 株", 1, 0, 0)
 
-                    s1.Trim()
-                    s2.Trim()
+                    s1 = s1.Trim()
+                    s2 = s2.Trim()
 
                     If s1 = "0" Then
                         p_sort(FindSW) = "落選"
@@ -308,10 +308,12 @@ st_next1:
                     Await ModuleUnion.view2.ExecuteScriptAsync("document.getElementsByTagName('a')[" & i & "].click();")
                     Await EdgeComplete("footer", 0, 0)
                     Await Sleep(m_option_sleep)
+                    GoTo Retry
                 End If
             Next i
 
-            GoTo Retry
+            ' A page with neither the last-page pager text nor a next-page link is the last one.
+            GoTo st_end
 
 st_end:
         Catch ex As Exception
