@@ -53,7 +53,7 @@ Partial Public Class ClassMizuhoE
             If EF = 0 Then
                 Await LoginT()
                 ' Exit Try rather than return, so FinishSW is still set below.
-                If ModuleUnion.ReturnCd = 8 Then
+                If ModuleUnion.ReturnCd = 8 Or ModuleUnion.ReturnCd = -1 Then
                     errmess = "失敗(ログインエラー)"
                     Exit Try
                 ElseIf ModuleUnion.ReturnCd = 9 Then
