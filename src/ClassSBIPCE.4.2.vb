@@ -170,8 +170,9 @@ Top:
             Await EdgeComplete("", 0, 0)
             Await Sleep(m_option_sleep)
             DebugPrint("ClassSBIPCE::OrderAllCancelIPOPOT R:004", "Log.txt")
-            ' Rescans the list after each cancellation. The loop ends only when no 取消 link
-            ' remains, ReturnCd is 8 or 9, or an exception is thrown.
+            ' Rescans the list after each cancellation. The loop ends when no 取消 link remains,
+            ' a cancellation fails, ReturnCd is 8 or 9, or an exception is thrown.
+            If errmess <> "" Then Exit Try
             GoTo Top
         Catch ex As Exception
             DebugPrint("ClassSBI::OrderAllCancelT R:005", "Log.txt")
