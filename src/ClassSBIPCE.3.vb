@@ -538,7 +538,7 @@ big1:
             End Select
 
             ' 一定時間以内に遷移が完了するかチェック
-            If timeGetTime() - s2 > ClassBase.m_option_timeout Then
+            If timeGetTime() - s2 > If(ClassBase.m_option_timeout > 0, ClassBase.m_option_timeout, 30000) Then
             ElseIf True Then
                 Await Task.Delay(250)
                 GoTo big1

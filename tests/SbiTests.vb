@@ -95,6 +95,15 @@ Public Class SbiTests
         Assert.Equal(1, sbi3.result)
         Assert.Equal("テスト成功（確認画面まで・最終申込なし）", sbi3.mess)
         Assert.Empty(Applied(3))
+        ' A timeout option of 0 waits the default time for the confirmation page.
+        Dim timeout As Integer = ClassBase.m_option_timeout
+        ClassBase.m_option_timeout = 0
+        Try
+            Host.Run(Function() sbi3.OrderIPOPOT("IPO", "2501", 100, 1200, 50, 0, ""))
+        Finally
+            ClassBase.m_option_timeout = timeout
+        End Try
+        Assert.Equal(1, sbi3.result)
     End Sub
 
     <Fact>
