@@ -23,6 +23,7 @@ Partial Public Class ClassSBIPCE
     End Function
 
     Public Async Function GetBuyingPowerT() As Task
+        txt = ""
         Try
             Dim dmy1 As String
             Dim url As String
@@ -109,8 +110,8 @@ jmp0:
             ' With zero cells the bound is -1 and the loop does not run.
             m_row = CInt(dmy1) - 1
             For ix As Integer = 0 To m_row
-                txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" + CStr(ix) + "].innerText;")
-                If Left(Replace(Trim(txt), Chr(34), "", , , vbTextCompare), 5) = "必要精算額" Then
+                dmy1 = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" + CStr(ix) + "].innerText;")
+                If Left(Replace(Trim(dmy1), Chr(34), "", , , vbTextCompare), 5) = "必要精算額" Then
                     ' The amount is taken from the cell nine positions after the label cell, so
                     ' this depends on the table layout.
                     txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" + CStr(ix + 9) + "].innerText;")
@@ -126,8 +127,8 @@ jmp0:
             mess = ""
             errmess = "システムエラー(" + ex.Message + ")"
         End Try
-' Both error exits and normal completion end here; mess is set to txt on every path, even after
-' the catch cleared it.
+' Both error exits and normal completion end here; mess is set to txt on every path. txt is cleared
+' at the start and holds only the amount, so without one mess ends empty.
 jmp0045:
         FinishSW = 1
         mess = txt

@@ -32,6 +32,7 @@ Partial Public Class ClassSBIPCE
         Dim url As String
         Dim lc As Integer
 
+        Me.txt = ""
         Try
             If AssignForm("SBI", m_userid, m_pass, m_meigi, Me) = True Then
 
@@ -117,16 +118,16 @@ Partial Public Class ClassSBIPCE
                 Dim oj4 = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td').length;")
                 Dim td_count As String = oj4
                 ' One script call is made per cell, stopping at the first match. If no cell
-                ' matches, Me.txt keeps the text of the last cell read.
+                ' matches, Me.txt stays empty.
                 For i = 0 To CInt(td_count) - 1
                     With Me
-                        .txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" & i & "].innerText;")
+                        dom2 = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" & i & "].innerText;")
                     End With
                     ' The label test uses only the first five characters after trimming and
                     ' removing quotes, so label cells with trailing text still match. The amount
                     ' is read from the ninth cell after the label: a label in td 12 gives the
                     ' value from td 21.
-                    If Left(Replace(Trim(Me.txt), Chr(34), ""), 5) = "必要精算額" Then
+                    If Left(Replace(Trim(dom2), Chr(34), ""), 5) = "必要精算額" Then
                         With Me
                             .txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" & i + 9 & "].innerText;")
                         End With
@@ -143,7 +144,8 @@ Partial Public Class ClassSBIPCE
             mess = ""
             Me.errmess = "システムエラー(" & ex.Message & ")"
         End Try
-' Every path, including early exits and caught exceptions, ends here and sets FinishSW to 1.
+' Every path, including early exits and caught exceptions, ends here and sets FinishSW to 1. Me.txt
+' is cleared at the start and holds only the amount, so without one mess ends empty.
 jj104:
         Me.FinishSW = 1
         mess = Me.txt

@@ -130,5 +130,9 @@ Public Class SbiTests
         Host.Run(Function() sbi3.GetBuyingPowerT())
         Assert.Equal(1, sbi3.FinishSW)
         Assert.Equal("3,000,000", sbi3.mess)
+        ' A page without the 必要精算額 row gives no amount.
+        Dim sbi6 As ClassSBIPCE = Sbi(6)
+        Host.Run(Function() sbi6.GetBuyingPowerT())
+        Assert.Equal("", sbi6.mess)
     End Sub
 End Class

@@ -87,7 +87,9 @@ Public Class Sbi
             Case "/account"
                 Await Shell(ctx, "口座管理", "<map name=""menu""><area alt=""買付余力"" href=""/buyingpower""></map>")
             Case "/buyingpower"
-                ' The job reads the ninth cell after 必要精算額: the last day's buying power.
+                ' The job reads the ninth cell after 必要精算額: the last day's buying power. An account
+                ' without "buyingPower" in brokers.json gets a page without that table.
+                If acc("buyingPower") Is Nothing Then Await Shell(ctx, "買付余力", "<table><tr><td>ただいま買付余力を表示できません</td></tr></table>") : Return
                 Dim amount As String = CLng(acc("buyingPower")).ToString("N0")
                 Await Shell(ctx, "買付余力", "<table><tr><th></th><th>当日</th><th>翌営業日</th><th>2営業日後</th><th>3営業日後</th></tr>" &
                             "<tr><td>必要精算額</td><td>0</td><td>0</td><td>0</td><td>0</td></tr>" &
