@@ -119,6 +119,7 @@ Partial Public Class ClassSBIPCE
                 ' "5　ＩＰＯ・ＰＯ購入意思表示画面表示不可"
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング timeout", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング timeout)"
+                result = -1
                 GoTo Err_Renamed
             End If
 
@@ -126,6 +127,7 @@ Partial Public Class ClassSBIPCE
                 ' "6　ＩＰＯ・ＰＯ購入意思表示画面未対応"
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング 見つからず", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング 見つからず)"
+                result = -1
                 GoTo Err_Renamed
             End If
 

@@ -160,12 +160,14 @@ RL0:
             If ReturnCd = 8 Then
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング timeout", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング timeout)"
+                result = -1
                 Exit Try
             End If
 
             If ReturnCd = 9 Then
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング 見つからず", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング 見つからず)"
+                result = -1
                 Exit Try
             End If
 
