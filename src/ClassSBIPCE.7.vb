@@ -14,7 +14,7 @@ Partial Public Class ClassSBIPCE
     Private Delegate Function D_EnumChildWindowsProc(hWnd As IntPtr, lParam As IntPtr) As IntPtr
 
     Public Async Function Check_ErrorDisplay() As Task Implements IClassSbiE.Check_ErrorDisplay
-        Txt = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.getElementsByClassName('fl01.fRed01.boldy')[0];e.innerText;")
+        Txt = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.getElementsByClassName('fl01 fRed01 bold')[0];e.innerText;")
         ' Script results are JSON text. After quotes are stripped, anything other than "null" is
         ' treated as an error message and sets result to 0.
         If Replace(Me.txt, Chr(34), "") <> "null" Then
