@@ -16,6 +16,7 @@ Public Class SbiTests
 
     <Fact>
     Sub LoginT_fails_on_a_wrong_password_and_logoutT_ends_the_session()
+        ' The stand-in draws the login form later than the sleep option: LoginT waits for it up to the timeout.
         Dim wrong As ClassSBIPCE = Sbi(4, pass:="wrong")
         Host.Run(Function() wrong.LoginT())
         Assert.Equal(-1, wrong.ReturnCd)

@@ -20,8 +20,11 @@ Public Class Sbi
                 StartSession(ctx, CStr(a("user")))
                 Await Redirect(ctx, "/home")
             Else
+                ' As on a slow day, the page's script draws the form 1.5 s after the page has loaded; until
+                ' then the word "username", which LoginT waits for, is nowhere in the page.
+                Dim form As String = System.Text.Json.JsonSerializer.Serialize("<form method=""post""><input name=""username""><input name=""password"" type=""password""><button id=""pw-btn"">ログイン</button></form>")
                 Await Page(ctx, "ログイン｜SBI証券", "<h1>お客様サイトへログイン</h1>" & If(posted, Message("ユーザーネーム又はパスワードが正しくありません"), "") &
-                           "<form method=""post""><input name=""username""><input name=""password"" type=""password""><button id=""pw-btn"">ログイン</button></form>" &
+                           "<div id=""pw-form""></div><script>setTimeout(() => document.getElementById('pw-form').innerHTML = " & form.Replace("username", "user\u006Eame") & ", 1500)</script>" &
                            PasskeyButton("pk-btn", "/login/passkey"))
             End If
             Return
