@@ -90,8 +90,7 @@ Label000:
             sw.Restart()
             Dim ctr = 0
 
-            ' Waits for the login form. The time limit here is m_option_sleep, not
-            ' m_option_timeout.
+            ' Waits for the login form, for at most m_option_timeout milliseconds.
             Do
                 html = (Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
 
@@ -125,7 +124,7 @@ Label000:
                     view2.Stop()
                     Me.Close()
                     GoTo Label000
-                ElseIf m_option_sleep < sw.ElapsedMilliseconds Then
+                ElseIf m_option_timeout < sw.ElapsedMilliseconds Then
                     DebugPrint("ClassSbiE::LoginT R:003-2", "Log.txt")
                     DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。")
                     mess = "失敗(Loginタイムアウト)"
