@@ -286,7 +286,7 @@ repeat_return:
 
                 DebugPrint("ClassSBIPCE::OrderAllCancelIPOPOT R:004","Log.txt")
             Next
-            If repeat = True Then
+            If repeat = True AndAlso errmess = "" Then
                 errmess = "失敗(取消ボタンが有効化されず、対象をスキップしました)"
             End If
         Catch ex As Exception
