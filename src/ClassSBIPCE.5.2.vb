@@ -177,7 +177,7 @@ Partial Public Class ClassSBIPCE
             Tables = Newtonsoft.Json.JsonConvert.DeserializeObject(Of List(Of StockEntry))(sourcejs2)
 
             ' Any error here, such as a row with fewer than 24 cells or a null Tables, stops the
-            ' loop silently. Entries already added stay in Plist.
+            ' loop and is reported in errmess. Entries already added stay in Plist.
             Try
                 sRtn = 0
                 For Each Table In Tables
@@ -233,7 +233,7 @@ Partial Public Class ClassSBIPCE
                 Next
 
             Catch ex As Exception
-
+                errmess = "システムエラー(" & ex.Message & ")"
             End Try
         Catch ex As Exception
             Call DebugPrint("ClassSBIPCE::GetIPOPOSubscribeStatusT R:005", "Log.txt")
