@@ -386,7 +386,7 @@ label1:
                 ' messages are passed through inside 失敗(...).
                 Dim retmessage As String = Await view2.ExecuteScriptAsync("document.getElementsByClassName('fl01 fRed01 bold')[0].innerText;")
                 txt = retmessage
-                If txt <> "" Then
+                If txt <> "null" Then
                     '暗証番号不一致
                     If InStr(txt, "取引パスワードが間違っています", CompareMethod.Text) <> 0 Then
                         errmess = "失敗(取引パスワード不正)"
