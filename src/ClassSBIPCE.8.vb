@@ -212,6 +212,7 @@ WaitNextPageEx0:
                     ' prompt to raise the timeout setting.
                     If ReturnCd = 8 Then
                         errmess = "失敗(ログイン timeout)"
+                        mess = errmess
 
                         GoTo Exit_Function
                     ElseIf ReturnCd = 9 Then
@@ -360,6 +361,7 @@ WaitNextPage:
                 Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('#skipMsg > button').click();")
                 Await EdgeComplete(確認文, 0, 0)
                 Await Sleep(m_option_sleep)
+                html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
             End If
 
             If InStr(html, "お客さまのご選択されたサービスは受付できませんでした", CompareMethod.Text) <> 0 Then

@@ -209,6 +209,7 @@ Label000:
 
                     If ReturnCd = 8 Then
                         errmess = "失敗(ログイン timeout)"
+                        mess = errmess
                         GoTo Label999
                     ElseIf ReturnCd = 9 Then
                         DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。")
@@ -336,12 +337,13 @@ Label000:
                 GoTo Label999
             End If
 
-            ' The notice page is skipped by clicking its button. html is not read again
-            ' afterwards, so the check below still tests the page from before the click.
+            ' The notice page is skipped by clicking its button, and html is read again, so the
+            ' check below tests the page shown after the click.
             If InStr(html, "重要なお知らせ") Then
                 Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('#skipMsg > button').click();")
                 Await EdgeComplete(確認文)
                 Await Sleep(m_option_sleep)
+                html = (Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
             End If
 
             If InStr(html, "お客さまのご選択されたサービスは受付できませんでした") Then
