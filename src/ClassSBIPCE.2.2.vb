@@ -33,7 +33,7 @@ Partial Public Class ClassSBIPCE
                     Await view2.ExecuteScriptAsync(
                            "document.querySelector('a.slc-nav-link[href*=""ActionID=logout""]').click();")
                     Await EdgeComplete(確認文, 0, 0)
-                    Thread.Sleep(m_option_sleep)
+                    Await Sleep(m_option_sleep)
                     Dim w As String = Await view2.CoreWebView2.ExecuteScriptAsync(
                     "document.querySelector('body').innerText;")
                     If InStr(w, "SBI証券をご利用いただきありがとうございました。", CompareMethod.Text) <> 0 Then

@@ -38,7 +38,7 @@ Partial Public Class ClassSBIPCE
                     "document.querySelector('a.slc-nav-link[href*=""ActionID=logout""]').click();"
                 )
                 Await EdgeComplete(確認文, 0, 0)
-                Thread.Sleep(m_option_sleep)
+                Await Sleep(m_option_sleep)
                 body = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
             Loop While InStr(body, "SBI証券をご利用いただきありがとうございました。", CompareMethod.Text) = 0 AndAlso m_option_timeout >= sw.ElapsedMilliseconds
 
