@@ -26,6 +26,7 @@ Partial Public Class ClassSBIPCE
         Dim IsSame As Boolean
         Dim logined As Integer
 
+        Plist = ""
 	Try
         DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000")
         If AssignForm("SBI", m_userid, m_pass, m_meigi, Me) Then
