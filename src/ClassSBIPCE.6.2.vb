@@ -63,7 +63,7 @@ jmp0:
             End If
             If wait = 0 Then
                 Await LoginT()
-                If ReturnCd = 8 Then
+                If ReturnCd = 8 Or ReturnCd = -1 Then
                     errmess = "失敗(ログインエラー)"
                     GoTo jmp0045
                 ElseIf ReturnCd = 9 Then

@@ -73,7 +73,7 @@ Partial Public Class ClassSBIPCE
                 End If
                 If lc = 0 Then
                     Call Await LoginT()
-                    If Me.ReturnCd = 8 Then
+                    If Me.ReturnCd = 8 Or Me.ReturnCd = -1 Then
                         Me.errmess = "失敗(ログインエラー)"
                         GoTo jj104
                     ElseIf Me.ReturnCd = 9 Then

@@ -131,7 +131,10 @@ Public Class SbiTests
         Host.Run(Function() sbi3.GetBuyingPowerT())
         Assert.Equal(1, sbi3.FinishSW)
         Assert.Equal("3,000,000", sbi3.mess)
-        ' A page without the 必要精算額 row gives no amount.
+        ' A refused login is a login error; a page without the 必要精算額 row gives no amount.
+        Dim wrong As ClassSBIPCE = Sbi(6, pass:="wrong")
+        Host.Run(Function() wrong.GetBuyingPowerT())
+        Assert.Equal("失敗(ログインエラー)", wrong.errmess)
         Dim sbi6 As ClassSBIPCE = Sbi(6)
         Host.Run(Function() sbi6.GetBuyingPowerT())
         Assert.Equal("", sbi6.mess)
