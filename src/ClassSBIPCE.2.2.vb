@@ -9,9 +9,9 @@ Partial Public Class ClassSBIPCE
     ' ログアウト
     Public Async Function logoutT() As Task Implements IClassSbiE.logoutT
         DebugPrint("ClassSbiE::LogoutT R:000", "Log.txt")
-        ' Without a stored user ID and password there is nothing to log out, and FinishSWL stays
-        ' unset.
-        If m_userid = "" OrElse m_pass = "" Then Return
+        ' Without a stored user ID and password there is nothing to log out, and only FinishSWL is
+        ' set.
+        If m_userid = "" OrElse m_pass = "" Then FinishSWL = 1 : Return
         If AssignForm("SBI", m_userid, m_pass, m_meigi, Me) Then
             Await InitializeAsync()
         End If
