@@ -209,7 +209,7 @@ label1:
             Contents = retText
             ' If the code is not on the page, k is 0. The next InStr then raises for a start below
             ' 1, and the Catch reports a system error with result -2.
-            Dim k As Integer = InStr(Contents, "（" + aCode + "）")
+            Dim k As Integer = InStr(Contents, "（" & aCode & "）")
             k = InStr(k, Contents, "発行価格", CompareMethod.Text)
             txt = Mid(Contents, k)
 
