@@ -119,6 +119,7 @@ Partial Public Class ClassSBIPCE
                 ' "5　ＩＰＯ・ＰＯ購入意思表示画面表示不可"
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング timeout", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング timeout)"
+                result = -1
                 GoTo Err_Renamed
             End If
 
@@ -126,6 +127,7 @@ Partial Public Class ClassSBIPCE
                 ' "6　ＩＰＯ・ＰＯ購入意思表示画面未対応"
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング 見つからず", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング 見つからず)"
+                result = -1
                 GoTo Err_Renamed
             End If
 
@@ -207,7 +209,7 @@ label1:
             Contents = retText
             ' If the code is not on the page, k is 0. The next InStr then raises for a start below
             ' 1, and the Catch reports a system error with result -2.
-            Dim k As Integer = InStr(Contents, "（" + aCode + "）")
+            Dim k As Integer = InStr(Contents, "（" & aCode & "）")
             k = InStr(k, Contents, "発行価格", CompareMethod.Text)
             txt = Mid(Contents, k)
 
@@ -384,7 +386,7 @@ label1:
                 ' messages are passed through inside 失敗(...).
                 Dim retmessage As String = Await view2.ExecuteScriptAsync("document.getElementsByClassName('fl01 fRed01 bold')[0].innerText;")
                 txt = retmessage
-                If txt <> "" Then
+                If txt <> "null" Then
                     '暗証番号不一致
                     If InStr(txt, "取引パスワードが間違っています", CompareMethod.Text) <> 0 Then
                         errmess = "失敗(取引パスワード不正)"

@@ -160,12 +160,14 @@ RL0:
             If ReturnCd = 8 Then
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング timeout", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング timeout)"
+                result = -1
                 Exit Try
             End If
 
             If ReturnCd = 9 Then
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング 見つからず", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング 見つからず)"
+                result = -1
                 Exit Try
             End If
 
@@ -538,7 +540,7 @@ big1:
             End Select
 
             ' 一定時間以内に遷移が完了するかチェック
-            If timeGetTime() - s2 > ClassBase.m_option_timeout Then
+            If timeGetTime() - s2 > If(ClassBase.m_option_timeout > 0, ClassBase.m_option_timeout, 30000) Then
             ElseIf True Then
                 Await Task.Delay(250)
                 GoTo big1

@@ -90,8 +90,7 @@ Label000:
             sw.Restart()
             Dim ctr = 0
 
-            ' Waits for the login form. The time limit here is m_option_sleep, not
-            ' m_option_timeout.
+            ' Waits for the login form, for at most m_option_timeout milliseconds.
             Do
                 html = (Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
 
@@ -125,7 +124,7 @@ Label000:
                     view2.Stop()
                     Me.Close()
                     GoTo Label000
-                ElseIf m_option_sleep < sw.ElapsedMilliseconds Then
+                ElseIf m_option_timeout < sw.ElapsedMilliseconds Then
                     DebugPrint("ClassSbiE::LoginT R:003-2", "Log.txt")
                     DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。")
                     mess = "失敗(Loginタイムアウト)"
@@ -210,6 +209,7 @@ Label000:
 
                     If ReturnCd = 8 Then
                         errmess = "失敗(ログイン timeout)"
+                        mess = errmess
                         GoTo Label999
                     ElseIf ReturnCd = 9 Then
                         DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。")
@@ -337,12 +337,13 @@ Label000:
                 GoTo Label999
             End If
 
-            ' The notice page is skipped by clicking its button. html is not read again
-            ' afterwards, so the check below still tests the page from before the click.
+            ' The notice page is skipped by clicking its button, and html is read again, so the
+            ' check below tests the page shown after the click.
             If InStr(html, "重要なお知らせ") Then
                 Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('#skipMsg > button').click();")
                 Await EdgeComplete(確認文)
                 Await Sleep(m_option_sleep)
+                html = (Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
             End If
 
             If InStr(html, "お客さまのご選択されたサービスは受付できませんでした") Then

@@ -16,6 +16,7 @@ Public Class SbiTests
 
     <Fact>
     Sub LoginT_fails_on_a_wrong_password_and_logoutT_ends_the_session()
+        ' The stand-in draws the login form later than the sleep option: LoginT waits for it up to the timeout.
         Dim wrong As ClassSBIPCE = Sbi(4, pass:="wrong")
         Host.Run(Function() wrong.LoginT())
         Assert.Equal(-1, wrong.ReturnCd)
@@ -95,6 +96,15 @@ Public Class SbiTests
         Assert.Equal(1, sbi3.result)
         Assert.Equal("テスト成功（確認画面まで・最終申込なし）", sbi3.mess)
         Assert.Empty(Applied(3))
+        ' A timeout option of 0 waits the default time for the confirmation page.
+        Dim timeout As Integer = ClassBase.m_option_timeout
+        ClassBase.m_option_timeout = 0
+        Try
+            Host.Run(Function() sbi3.OrderIPOPOT("IPO", "2501", 100, 1200, 50, 0, ""))
+        Finally
+            ClassBase.m_option_timeout = timeout
+        End Try
+        Assert.Equal(1, sbi3.result)
     End Sub
 
     <Fact>
@@ -121,5 +131,12 @@ Public Class SbiTests
         Host.Run(Function() sbi3.GetBuyingPowerT())
         Assert.Equal(1, sbi3.FinishSW)
         Assert.Equal("3,000,000", sbi3.mess)
+        ' A refused login is a login error; a page without the 必要精算額 row gives no amount.
+        Dim wrong As ClassSBIPCE = Sbi(6, pass:="wrong")
+        Host.Run(Function() wrong.GetBuyingPowerT())
+        Assert.Equal("失敗(ログインエラー)", wrong.errmess)
+        Dim sbi6 As ClassSBIPCE = Sbi(6)
+        Host.Run(Function() sbi6.GetBuyingPowerT())
+        Assert.Equal("", sbi6.mess)
     End Sub
 End Class

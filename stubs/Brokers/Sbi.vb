@@ -20,8 +20,11 @@ Public Class Sbi
                 StartSession(ctx, CStr(a("user")))
                 Await Redirect(ctx, "/home")
             Else
+                ' As on a slow day, the page's script draws the form 1.5 s after the page has loaded; until
+                ' then the word "username", which LoginT waits for, is nowhere in the page.
+                Dim form As String = System.Text.Json.JsonSerializer.Serialize("<form method=""post""><input name=""username""><input name=""password"" type=""password""><button id=""pw-btn"">ログイン</button></form>")
                 Await Page(ctx, "ログイン｜SBI証券", "<h1>お客様サイトへログイン</h1>" & If(posted, Message("ユーザーネーム又はパスワードが正しくありません"), "") &
-                           "<form method=""post""><input name=""username""><input name=""password"" type=""password""><button id=""pw-btn"">ログイン</button></form>" &
+                           "<div id=""pw-form""></div><script>setTimeout(() => document.getElementById('pw-form').innerHTML = " & form.Replace("username", "user\u006Eame") & ", 1500)</script>" &
                            PasskeyButton("pk-btn", "/login/passkey"))
             End If
             Return
@@ -87,7 +90,9 @@ Public Class Sbi
             Case "/account"
                 Await Shell(ctx, "口座管理", "<map name=""menu""><area alt=""買付余力"" href=""/buyingpower""></map>")
             Case "/buyingpower"
-                ' The job reads the ninth cell after 必要精算額: the last day's buying power.
+                ' The job reads the ninth cell after 必要精算額: the last day's buying power. An account
+                ' without "buyingPower" in brokers.json gets a page without that table.
+                If acc("buyingPower") Is Nothing Then Await Shell(ctx, "買付余力", "<table><tr><td>ただいま買付余力を表示できません</td></tr></table>") : Return
                 Dim amount As String = CLng(acc("buyingPower")).ToString("N0")
                 Await Shell(ctx, "買付余力", "<table><tr><th></th><th>当日</th><th>翌営業日</th><th>2営業日後</th><th>3営業日後</th></tr>" &
                             "<tr><td>必要精算額</td><td>0</td><td>0</td><td>0</td><td>0</td></tr>" &
