@@ -447,7 +447,7 @@ Partial Module ModuleUnion
         buf.AppendLine("sw=0;no=-1;")
         ' tag and txt are inserted between single quotes as they are, so a quote in either changes
         ' the script.
-        buf.AppendLine("for (let i = 0; i < document.getElementsByTagName('" + tag + "').length; i++)")
+        buf.AppendLine("for (i = 0; i < document.getElementsByTagName('" + tag + "').length; i++)")
         buf.AppendLine("{")
         buf.AppendLine("    e=document.getElementsByTagName('" + tag + "')[i];")
         buf.AppendLine("    if(e.innerText=='" + txt + "') {")
@@ -457,7 +457,7 @@ Partial Module ModuleUnion
         buf.AppendLine("        }")
         buf.AppendLine("    }")
         buf.AppendLine("}")
-        buf.AppendLine("if(sw==0) {i=-1;")
+        buf.AppendLine("if(sw==0) {i=-1;}")
         buf.AppendLine("i;")
         Dim sLog As String = buf.ToString()
 

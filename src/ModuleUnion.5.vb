@@ -210,7 +210,7 @@ NextTest:
         sb.AppendLine("for (i = 0; i < document.getElementsByTagName('" & tag & "').length; i++)")
         sb.AppendLine("{")
         sb.AppendLine("    e=document.getElementsByTagName('" & tag & "')[i];")
-        sb.AppendLine("    if(e.innerText=='" & txt & "') {")
+        sb.AppendLine("    if(e.innerText==" & JsonConvert.ToString(txt) & ") {")
         sb.AppendLine("        no=no+1;")
         sb.AppendLine("        if(no=='" & n & "') {")
         sb.AppendLine("            sw=1;")
@@ -268,9 +268,8 @@ retry:
         sb.AppendLine("for (i = 0; i < document.getElementsByTagName('" & tag & "').length; i++)")
         sb.AppendLine("{")
         sb.AppendLine("    e=document.getElementsByTagName('" & tag & "')[i];")
-        ' txt is placed inside single quotes and compared exactly with innerText, so it must not
-        ' contain a quote or backslash.
-        sb.AppendLine("    if(e.innerText=='" & txt & "') {")
+        ' txt is written as a script string literal and compared exactly with innerText.
+        sb.AppendLine("    if(e.innerText==" & JsonConvert.ToString(txt) & ") {")
         sb.AppendLine("        no=no+1;")
         ' n is the 1-based index among the matching links. The loose == lets the number match its
         ' quoted form.

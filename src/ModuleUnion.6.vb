@@ -30,8 +30,8 @@ Partial Module ModuleUnion
         sb.AppendLine("{")
         sb.AppendLine("    e=document.getElementsByTagName('" & tag & "')[i];")
         ' This comparison runs in JavaScript, so unlike the VB Like it is exact and
-        ' case-sensitive. txt sits inside single quotes and must not contain one.
-        sb.AppendLine("    if(e.innerText=='" & txt & "') {")
+        ' case-sensitive. txt is written as a script string literal.
+        sb.AppendLine("    if(e.innerText==" & Json.JsonConvert.ToString(txt) & ") {")
         sb.AppendLine("        no=no+1;")
         ' Loose equality in JavaScript lets the number no equal the quoted n, so 2 == '2' is true.
         sb.AppendLine("        if(no=='" & n & "') {")
@@ -96,7 +96,7 @@ Partial Module ModuleUnion
         sb.AppendLine("for (i = 0; i < document.getElementsByTagName('" & tag & "').length; i++)")
         sb.AppendLine("{")
         sb.AppendLine("    e=document.getElementsByTagName('" & tag & "')[i];")
-        sb.AppendLine("    if(e.innerText=='" & txt & "') {")
+        sb.AppendLine("    if(e.innerText==" & Json.JsonConvert.ToString(txt) & ") {")
         sb.AppendLine("        no=no+1;")
         sb.AppendLine("        if(no=='" & n & "') {")
         sb.AppendLine("            sw=1;")

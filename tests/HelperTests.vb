@@ -45,6 +45,7 @@ Public Class HelperTests
         Assert.Equal(1, stat)
         Assert.Equal("", Clicked(WithNone, Function() DispatchByText("button", "Go")))
         Assert.Equal(0, stat)
+        Assert.Equal("button", Clicked("<button onclick=""log('button')"">It's</button>", Function() DispatchByText("button", "It's")))
     End Sub
 
     <Fact>
@@ -53,6 +54,7 @@ Public Class HelperTests
         Assert.Equal(1, stat)
         Assert.Equal("", Clicked(WithNone, Function() DispatchByTextA("Orders")))
         Assert.Equal(0, stat)
+        Assert.Equal("a", Clicked("<a href=""#q"" onclick=""log('a')"">It's</a>", Function() DispatchByTextA("It's")))
     End Sub
 
     <Fact>
@@ -69,6 +71,8 @@ Public Class HelperTests
         Assert.EndsWith("#anchor", PUrl)
         Clicked(WithNone, Function() GetHrefByText("a", "Orders"))
         Assert.Equal("", PUrl)
+        Clicked("<a href=""#q"">It's</a>", Function() GetHrefByText("a", "It's"))
+        Assert.EndsWith("#q", PUrl)
     End Sub
 
     <Fact>
@@ -77,6 +81,14 @@ Public Class HelperTests
         Assert.Equal(1, TagNo)
         Clicked(WithNone, Function() FindTagByText("td", "抽選結果"))
         Assert.Equal(0, TagNo)
+        Clicked("<p>A</p><p>It's</p>", Function() FindTagByText("p", "It's"))
+        Assert.Equal(1, TagNo)
+        ' The script of GetTagNoByText gives the same index, and -1 when nothing matches.
+        Dim found As String = ""
+        Clicked(WithAll, Async Function()
+                             found = Await view2.ExecuteScriptAsync(GetTagNoByText("td", "抽選結果")) & Await view2.ExecuteScriptAsync(GetTagNoByText("td", "なし"))
+                         End Function)
+        Assert.Equal("1-1", found)
     End Sub
 
     <Fact>
