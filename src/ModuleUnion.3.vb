@@ -503,9 +503,8 @@ Partial Module ModuleUnion
                 keyvalue2(k) = keyvalue(m)
                 Syurui2(k) = Syurui(m)
             End If
-            ' These run after every branch, so the key and type copied for row k always come from
-            ' keyvalue(m) and Syurui(m).
-            keyvalue2(k) = keyvalue(m)
+            ' This runs after every branch, so the type copied for row k always comes from
+            ' Syurui(m).
             Syurui2(k) = Syurui(m)
 
         Next
@@ -644,13 +643,13 @@ Partial Module ModuleUnion
         Exit Function
 L0:
         error_mess = Err.Description & " " & m.ToString & "/" & fm.ToString & "/" & fm1.ToString & "/" & j.ToString & "/" & fm2.ToString & "/" & z.ToString &
-                     "/meisai(m, 9)=" & meisai(m, 9)
+                     "/meisai(m, 9)=" & If(m <= UBound(meisai), meisai(m, 9), "")
         DebugPrint(error_mess, "Log.txt")
         PreMatching = False
         Exit Function
 L1:
         error_mess = Err.Description & " " & m.ToString & "/" & fm.ToString & "/" & fm1.ToString & "/" & j.ToString & "/" & fm2.ToString & "/" & z.ToString &
-                     "/Hoyutbl(h, 9)=" & Hoyutbl(h, 9)
+                     "/Hoyutbl(h, 9)=" & If(h <= UBound(Hoyutbl), Hoyutbl(h, 9), "")
         DebugPrint(error_mess, "Log.txt")
         PreMatching = False
         Exit Function

@@ -41,4 +41,26 @@ Public Class RulesTests
         Assert.Equal("AbC", trimx_noLcase(" A b C "))
         Assert.Equal("抽選申込済 2件", Trimt("\n\t 抽選申込済 2件" & vbTab & "　"))
     End Sub
+
+    <Fact>
+    Sub PreMatching_pairs_by_the_short_key_and_gives_False_for_tables_it_cannot_read()
+        Dim mess As String = ""
+        ' A column-12 "2" row that matches the later column-12 "1" row only by the short key: both are used
+        ' up, so no position row comes first.
+        Dim meisai(10, 17) As String
+        meisai(1, 1) = "1234" : meisai(1, 2) = "東証" : meisai(1, 3) = "t" : meisai(1, 5) = "x" : meisai(1, 9) = "100" : meisai(1, 12) = "2"
+        meisai(2, 1) = "1234" : meisai(2, 3) = "t" : meisai(2, 9) = "100" : meisai(2, 12) = "1"
+        Assert.True(PreMatching(meisai, mess))
+        Assert.Equal("x", meisai(1, 5))
+        ' No empty column-3 row before the table ends.
+        Dim full(2, 17) As String
+        full(1, 3) = "t" : full(2, 3) = "t"
+        Assert.False(PreMatching(full, mess))
+        ' 1001 open positions, one more than the position table holds.
+        Dim many(1002, 17) As String
+        For m As Integer = 1 To 1001
+            many(m, 1) = m.ToString() : many(m, 3) = "t" : many(m, 9) = "1"
+        Next
+        Assert.False(PreMatching(many, mess))
+    End Sub
 End Class
