@@ -11,6 +11,7 @@ Partial Module ModuleUnion
 
         If aLevel = 0 Then GoTo CLEANUP
         Dim idou As Long
+        Dim band As Long
         idou = 1
         If aLevel < 0 Then
             idou = -1
@@ -20,28 +21,30 @@ Partial Module ModuleUnion
         Do
             If aLevel <= 0 Then Exit Do
             aLevel = aLevel - 1
-            ' The band is chosen from the current value on every step, so a move that crosses a
-            ' boundary switches step size partway. Example: 2998 up 3 ticks gives 2999, 3000,
-            ' 3005. Going down from 3000 steps by 5 to 2995.
-            If aValue < 3000 Then
+            ' The band is chosen on every step, so a move that crosses a boundary switches step
+            ' size partway. A step down takes the band of the price just below, since a boundary
+            ' price belongs to the lower band. Example: 2998 up 3 ticks gives 2999, 3000, 3005;
+            ' 3005 down 2 ticks gives 3000, 2999.
+            band = If(idou < 0, aValue - 1, aValue)
+            If band < 3000 Then
                 aValue = aValue + 1 * idou
-            ElseIf aValue < 5000 Then
+            ElseIf band < 5000 Then
                 aValue = aValue + 5 * idou
-            ElseIf aValue < 30000 Then
+            ElseIf band < 30000 Then
                 aValue = aValue + 10 * idou
-            ElseIf aValue < 50000 Then
+            ElseIf band < 50000 Then
                 aValue = aValue + 50 * idou
-            ElseIf aValue < 300000 Then
+            ElseIf band < 300000 Then
                 aValue = aValue + 100 * idou
-            ElseIf aValue < 500000 Then
+            ElseIf band < 500000 Then
                 aValue = aValue + 500 * idou
-            ElseIf aValue < 3000000 Then
+            ElseIf band < 3000000 Then
                 aValue = aValue + 1000 * idou
-            ElseIf aValue < 5000000 Then
+            ElseIf band < 5000000 Then
                 aValue = aValue + 5000 * idou
-            ElseIf aValue < 30000000 Then
+            ElseIf band < 30000000 Then
                 aValue = aValue + 10000 * idou
-            ElseIf aValue < 50000000 Then
+            ElseIf band < 50000000 Then
                 aValue = aValue + 50000 * idou
             Else
                 aValue = aValue + 100000 * idou

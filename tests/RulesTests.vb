@@ -43,6 +43,11 @@ Public Class RulesTests
     End Sub
 
     <Fact>
+    Sub Tick_price_steps_down_into_the_band_below()
+        Assert.Equal(2999L, TALBEVO_TICKPRICE(3000, -1))
+    End Sub
+
+    <Fact>
     Sub PreMatching_pairs_by_the_short_key_and_gives_False_for_tables_it_cannot_read()
         Dim mess As String = ""
         ' A column-12 "2" row that matches the later column-12 "1" row only by the short key: both are used
