@@ -70,7 +70,6 @@ Partial Module ModuleUnion
                         CheckLogininfo = False
                     End If
                 End If
-            Case Is = "livestar"
             ' The pc and pcn variants read and fill the same livestar variables as the plain name.
             Case Is = "livestar", "livestarpc", "livestarpcn"
                 If (IsNothing(g_livestar_username) Or String.IsNullOrEmpty(g_livestar_username) Or g_livestar_username = "") AndAlso (IsNothing(g_livestar_tmp_username) Or String.IsNullOrEmpty(g_livestar_tmp_username) Or g_livestar_tmp_username = "") Then
@@ -152,9 +151,7 @@ Partial Module ModuleUnion
                         CheckLogininfo = False
                     End If
                 End If
-            Case Is = "matsui"
-            Case Is = "matsuipc"
-            Case Is = "Matsuipconeday"
+            Case Is = "matsui", "matsuipc", "Matsuipconeday"
                 If (IsNothing(g_matsui_username) Or String.IsNullOrEmpty(g_matsui_username) Or g_matsui_username = "") AndAlso (IsNothing(g_matsui_tmp_username) Or String.IsNullOrEmpty(g_matsui_tmp_username) Or g_matsui_tmp_username = "") Then
                     g_matsui_tmp_username = InputBox("ユーザーネームを入力して下さい" & InfoMessage, "ログイン ユーザー名入力")
                     If g_matsui_tmp_username = "" Then
