@@ -40,18 +40,25 @@ Partial Module ModuleUnion
     End Sub
 
 
-    Public Sub close_Dwnld1(objIE As InternetExplorer, errsw As Integer, Optional intrvl As Integer = 10000)
+    Public Sub close_Dwnld1(objIE As InternetExplorer, ByRef errsw As Integer, Optional intrvl As Integer = 10000)
         Dim hWnd As Integer
         Dim hWnd1 As Integer
         Dim sw As Integer
+        Dim tm1 As Integer
         '全ダウンロード完了&開く動作が未実行(フレームバーがある)
 
         SetForegroundWindow(objIE.HWND) ' ウインドウ最前面（ウインドウをアクティブにする)
         hWnd = objIE.HWND
         sw = 0
-        ' There is no timeout. The loop only ends once the notification bar or an "Internet
-        ' Explorer" dialog is found and sent WM_CLOSE (&H10).
+        errsw = 0
+        tm1 = Environment.TickCount
+        ' The loop polls every 100 ms until the notification bar or an "Internet Explorer" dialog
+        ' is found and sent WM_CLOSE (&H10), or intrvl milliseconds pass (errsw 1).
         Do While sw = 0
+            If intrvl < Environment.TickCount - tm1 Then
+                errsw = 1
+                Return
+            End If
             hWnd1 = FindWindowEx(hWnd, 0, "Frame Notification Bar", vbNullString)
             If hWnd1 <> 0 Then
                 SendMessage(hWnd1, &H10, 0, 0)
@@ -65,11 +72,12 @@ Partial Module ModuleUnion
                 SendMessage(hWnd1, &H10, 0, 0)
                 sw = 1
             End If
+            Thread.Sleep(100)
         Loop
 
         Threading.Thread.Sleep(ClassBase.m_option_sleep)
     End Sub
-    Public Sub Close_PopUp(objIE As InternetExplorer, errsw As Integer, Optional intrvl As Integer = 3000)
+    Public Sub Close_PopUp(objIE As InternetExplorer, ByRef errsw As Integer, Optional intrvl As Integer = 3000)
         Dim hWnd As IntPtr
         Dim tm1 As Integer
         Thread.Sleep(100)
@@ -88,7 +96,7 @@ Partial Module ModuleUnion
             Thread.Sleep(100)
         Loop
     End Sub
-    Public Sub Close_NoticeBar(objIE As InternetExplorer, errsw As Integer, Optional intrvl As Integer = 3000)
+    Public Sub Close_NoticeBar(objIE As InternetExplorer, ByRef errsw As Integer, Optional intrvl As Integer = 3000)
         ''通知バーの「閉じる」ボタン
         Dim hWnd As Long, hWnd1 As Long
         Dim tm1 As Integer
@@ -316,15 +324,19 @@ Partial Module ModuleUnion
         End Using
     End Function
 
-    Public Sub close_PDF()
+    Public Sub close_PDF(Optional intrvl As Integer = 10000)
         Dim m As Integer
+        Dim tm1 As Integer
         m = 0
-        ' Windows are enumerated repeatedly until at least one ".pdf" window has been closed and a
-        ' later pass finds none left. If no PDF window ever appears, the loop does not end.
+        tm1 = Environment.TickCount
+        ' Windows are enumerated every 100 ms until at least one ".pdf" window has been closed and
+        ' a later pass finds none left, or intrvl milliseconds pass.
         Do
             pdfsw = 0
             EnumWindows(AddressOf EnumWindowCallBack, IntPtr.Zero)
             If pdfsw = 1 Then m = 1
+            If intrvl < Environment.TickCount - tm1 Then Exit Do
+            Thread.Sleep(100)
         Loop Until m = 1 And pdfsw = 0
     End Sub
     Public Function EnumWindowCallBack(ByVal hWnd As IntPtr, ByVal lparam As IntPtr) As Boolean
