@@ -443,10 +443,11 @@ Partial Module ModuleUnion
             cashclr.CreateNoWindow = True
             cashclr.UseShellExecute = False
 
-            Dim p As Process = Process.Start(cashclr)
-            ' Blocks until RunDll32 exits, so the caller continues only after the clear has
-            ' finished.
-            p.WaitForExit()
+            Using p As Process = Process.Start(cashclr)
+                ' Blocks until RunDll32 exits, so the caller continues only after the clear has
+                ' finished.
+                p.WaitForExit()
+            End Using
 
         End If
     End Sub
