@@ -29,14 +29,8 @@ Public Class HelperTests
     Sub EdgeComplete_waits_for_the_keyword_or_times_out()
         Clicked(WithAll, Function() EdgeComplete("ready", 0, 0))
         Assert.Equal(1, ReturnCd)
-        Dim timeout As Integer = ClassBase.m_option_timeout
-        ClassBase.m_option_timeout = 2000
-        Try
-            Clicked(WithNone, Function() EdgeComplete("ready", 0, 0))
-            Assert.Equal(8, ReturnCd)
-        Finally
-            ClassBase.m_option_timeout = timeout
-        End Try
+        Host.WithTimeout(2000, Sub() Clicked(WithNone, Function() EdgeComplete("ready", 0, 0)))
+        Assert.Equal(8, ReturnCd)
     End Sub
 
     <Fact>

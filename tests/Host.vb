@@ -54,6 +54,17 @@ Friend NotInheritable Class Host
         Return value
     End Function
 
+    ''' <summary>Does the work with ClassBase.m_option_timeout set to this many milliseconds, then sets it back.</summary>
+    Public Shared Sub WithTimeout(timeout As Integer, work As Action)
+        Dim saved As Integer = ClassBase.m_option_timeout
+        ClassBase.m_option_timeout = timeout
+        Try
+            work()
+        Finally
+            ClassBase.m_option_timeout = saved
+        End Try
+    End Sub
+
     ''' <summary>The users logged in at the stand-in site of the broker at this host.</summary>
     Public Shared Function Sessions(host As String) As String()
         Return SiteState(host)("sessions").Values(Of String)().ToArray()

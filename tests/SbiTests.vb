@@ -97,13 +97,7 @@ Public Class SbiTests
         Assert.Equal("テスト成功（確認画面まで・最終申込なし）", sbi3.mess)
         Assert.Empty(Applied(3))
         ' A timeout option of 0 waits the default time for the confirmation page.
-        Dim timeout As Integer = ClassBase.m_option_timeout
-        ClassBase.m_option_timeout = 0
-        Try
-            Host.Run(Function() sbi3.OrderIPOPOT("IPO", "2501", 100, 1200, 50, 0, ""))
-        Finally
-            ClassBase.m_option_timeout = timeout
-        End Try
+        Host.WithTimeout(0, Sub() Host.Run(Function() sbi3.OrderIPOPOT("IPO", "2501", 100, 1200, 50, 0, "")))
         Assert.Equal(1, sbi3.result)
     End Sub
 
@@ -111,13 +105,7 @@ Public Class SbiTests
     Sub OrderIPOPOT_fails_on_a_wrong_PIN_which_Check_ErrorDisplay_shows()
         Dim sbi2 As ClassSBIPCE = Sbi(2, pin:="0000")
         ' The job waits the whole timeout for the confirmation page before it reads the error.
-        Dim timeout As Integer = ClassBase.m_option_timeout
-        ClassBase.m_option_timeout = 5000
-        Try
-            Host.Run(Function() sbi2.OrderIPOPOT("IPO", "2501", 100, 0, 0, 0, ""))
-        Finally
-            ClassBase.m_option_timeout = timeout
-        End Try
+        Host.WithTimeout(5000, Sub() Host.Run(Function() sbi2.OrderIPOPOT("IPO", "2501", 100, 0, 0, 0, "")))
         Assert.Equal(-1, sbi2.result)
         Assert.Equal("失敗(取引パスワード不正)", sbi2.errmess)
         Assert.Empty(Applied(2))
