@@ -1,5 +1,5 @@
 ' Stand-in for the Excel primary interop assembly (Microsoft.Office.Interop.Excel), which needs Excel on
-' Windows. Only the members that ExcelOut in ModuleUnion.4.vb names are here, so that it compiles; no job
+' Windows. Only the members that ExcelOut in ModuleUnion.Browser.vb names are here, so that it compiles; no job
 ' reaches ExcelOut. CreateObject("Excel.Application") finds Application by its ProgId.
 Imports System.Runtime.InteropServices
 

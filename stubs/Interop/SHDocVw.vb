@@ -1,5 +1,5 @@
 ' Stand-in for the Internet Explorer automation library (Interop.SHDocVw, "Microsoft Internet Controls"),
-' which exists only on Windows. Only the member that ModuleUnion.4.vb names is here, so that it compiles;
+' which exists only on Windows. Only the member that ModuleUnion.Browser.vb names is here, so that it compiles;
 ' no job reaches the Internet Explorer helpers.
 Namespace SHDocVw
 

@@ -603,7 +603,7 @@ redo:
     ' Clicks the element in e. It begins with ";" so that it also ends an element expression (QueryDispatch).
     Public Dispatch As String = ";var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);"
 
-    ' Saved login names and passwords of CheckLogininfo, beside the g_*_tmp_* ones of ModuleUnion.3.vb.
+    ' Saved login names and passwords of CheckLogininfo, beside the g_*_tmp_* ones of ModuleUnion.TextAndMatching.vb.
     Public g_sbi_username As String, g_sbi_password As String,
         g_gmo_username As String, g_gmo_password As String,
         g_livestar_username As String, g_livestar_password As String,
