@@ -231,7 +231,7 @@ Partial Module ModuleUnion
 
 
     Public Function OptionValue(selectopt As String, n As Integer) As String
-        Dim ich As Integer, wkopt As String, gift_code As String, wich As Integer, v As Integer
+        Dim ich As Integer, wkopt As String, optionText As String, wich As Integer
 
         ' Quotes are stripped first so each option's text can be cut from the ">" that closes its
         ' tag to the next "<".
@@ -242,32 +242,31 @@ Partial Module ModuleUnion
         ' Returns the text of the nth option (1-based). If there are fewer than n options, the
         ' last text found is returned, and "" if there are none.
         For ich = 1 To n
-            v = wich
-            gift_code = cutoff(wkopt, "<option", ">", v, wich, 0)
+            optionText = cutoff(wkopt, "<option", ">", wich, wich, 0)
             If wich > 0 Then
-                gift_code = cutoff(wkopt, ">", "<", wich - 1, wich, 0)
+                optionText = cutoff(wkopt, ">", "<", wich - 1, wich, 0)
             End If
-            If gift_code = "" Then Exit For
-            OptionValue = gift_code
+            If optionText = "" Then Exit For
+            OptionValue = optionText
         Next
 
     End Function
     Public Sub PutErrorMessage(class_name As String, func_name As String, last_mess As String, err_mess As String, ByRef OUT状態 As String)
-        Dim fname As String
+        Dim classId As String
 
         ' The part of class_name after the first 14 characters (the length of "izaorder.Class") is
         ' reversed. For "izaorder.ClassAB" this gives "izaorder.ClassBA". class_name must be at
         ' least 14 characters long.
-        fname = "izaorder.Class" + StrReverse(Right(class_name, class_name.Length - "izaorder.Class".Length))
+        classId = "izaorder.Class" + StrReverse(Right(class_name, class_name.Length - "izaorder.Class".Length))
         ' The fields are tab-separated so the result can be split back into class, method, place
         ' and error.
-        OUT状態 = "失敗(システムエラー)" + fname + Chr(9) + func_name + Chr(9) + last_mess + Chr(9) + err_mess 'クラス名id,メソッド名,エラー設置
+        OUT状態 = "失敗(システムエラー)" + classId + Chr(9) + func_name + Chr(9) + last_mess + Chr(9) + err_mess 'クラス名id,メソッド名,エラー設置
         DebugMsgBox("エラーが発生しました。" + vbCrLf +
                      "2-3回再度実行すると解決する場合がありますのでお試し下さい。" + vbCrLf +
                      "何度も同じ場所でエラーになる場合はHPで詳細を確認してください。" + vbCrLf +
                      "HP URL" + vbTab + "https://help.example/manual" + vbCrLf + vbCrLf +
                      "------------" + vbCrLf +
-                     "クラス" + vbTab + fname + vbCrLf +
+                     "クラス" + vbTab + classId + vbCrLf +
                      "メソッド" + vbTab + func_name + vbCrLf +
                      "場所" + vbTab + last_mess + vbCrLf +
                      "エラー内容" + vbTab + err_mess + vbCrLf +
@@ -341,13 +340,13 @@ Partial Module ModuleUnion
     End Sub
     Public Function EnumWindowCallBack(ByVal hWnd As IntPtr, ByVal lparam As IntPtr) As Boolean
         ' ウィンドウタイトル文字列の長さを取得する
-        Dim pid As Integer
-        pid = GetWindowTextLength(hWnd)
+        Dim titleLength As Integer
+        titleLength = GetWindowTextLength(hWnd)
 
         ' タイトル文字列が存在するウィンドウかどうか調べる
-        If 0 < pid Then
+        If 0 < titleLength Then
             ' タイトル文字列を格納するための領域を確保
-            Dim title As New System.Text.StringBuilder(pid + 1)
+            Dim title As New System.Text.StringBuilder(titleLength + 1)
             ' ウィンドウタイトル文字列を取得する
             GetWindowText(hWnd, title, title.Capacity)
             ' The title match is case-insensitive. Every window whose title contains ".pdf" is
@@ -427,23 +426,22 @@ Partial Module ModuleUnion
         html = Replace(CStr(html), "\""", "", , , vbTextCompare)
         html = Replace(html, "\n", "", , , vbTextCompare)
         html = Replace(html, "\u003C", "<", , , vbTextCompare)
-        Dim ret As String = html
-        Return ret
+        Return html
     End Function
 
-    Public Sub CashClear(aキャッシュクリア As Boolean)
+    Public Sub CacheClear(aキャッシュクリア As Boolean)
 
-        Dim cashclr As New ProcessStartInfo
+        Dim startInfo As New ProcessStartInfo
         'キャッシュのクリア
         If aキャッシュクリア = True Then
             DebugPrint("OrderEntry   キャッシュクリア00", "Log.txt")
 
-            cashclr.FileName = "RunDll32"
-            cashclr.Arguments = "InetCpl.cpl,ClearMyTracksByProcess 9" '9 キャッシュ 2 履歴
-            cashclr.CreateNoWindow = True
-            cashclr.UseShellExecute = False
+            startInfo.FileName = "RunDll32"
+            startInfo.Arguments = "InetCpl.cpl,ClearMyTracksByProcess 9" '9 キャッシュ 2 履歴
+            startInfo.CreateNoWindow = True
+            startInfo.UseShellExecute = False
 
-            Using p As Process = Process.Start(cashclr)
+            Using p As Process = Process.Start(startInfo)
                 ' Blocks until RunDll32 exits, so the caller continues only after the clear has
                 ' finished.
                 p.WaitForExit()
@@ -472,9 +470,7 @@ Partial Module ModuleUnion
         buf.AppendLine("}")
         buf.AppendLine("if(sw==0) {i=-1;}")
         buf.AppendLine("i;")
-        Dim sLog As String = buf.ToString()
-
-        Return sLog
+        Return buf.ToString()
     End Function
 
     Public Sub GetTableCells1(tbl As String, ByRef TDtext(,) As String, ByVal TDalt(,) As String, ByRef imax As Integer, Optional attr As String = "alt=") 'ADD 2010/01/21

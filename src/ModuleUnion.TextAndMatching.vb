@@ -230,14 +230,13 @@ Partial Module ModuleUnion
     End Function
 
     Function trimx(ByVal x As String, Optional ByVal lc As Integer = 0) As String
-        Dim lcx As Integer = lc
         trimx = Replace(x, vbCr, "")
         trimx = Replace(trimx, vbLf, "")
         trimx = Replace(trimx, vbTab, "")
         trimx = Replace(trimx, " ", "")
         trimx = Replace(trimx, Chr(34), "")
         ' Any nonzero lc keeps the case.
-        If lcx = 0 Then
+        If lc = 0 Then
             trimx = LCase(trimx)
         End If
 
@@ -359,9 +358,7 @@ Partial Module ModuleUnion
         ' Removes anything from "<" to the next ">", line breaks included. Entities are left as
         ' they are.
         Dim r As New System.Text.RegularExpressions.Regex("<[^>]*>", System.Text.RegularExpressions.RegexOptions.Multiline)
-        Dim x As String
-        x = r.Replace(str, "")
-        Return x
+        Return r.Replace(str, "")
     End Function
 
     Public Function PreMatching(ByRef meisai(,) As String, ByRef error_mess As String) As Boolean

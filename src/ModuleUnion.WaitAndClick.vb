@@ -49,14 +49,12 @@ Partial Module ModuleUnion
         End If
 
         ' READYSTATEがcompleteになるのを待つ
-        Dim BeginTime As Long
-
         ' ActiveXオブジェクトが破棄された場合の対応
-        Dim wkEdge As Object = view2.CoreWebView2.Source
+        Dim source As Object = view2.CoreWebView2.Source
 
-        Dim test As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+        Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
-        If wkEdge <> view2.CoreWebView2.Source Then Await Task.Run(Sub()
+        If source <> view2.CoreWebView2.Source Then Await Task.Run(Sub()
                                                                        Dim obj As Object
 
 
@@ -115,14 +113,12 @@ NextTest:
         End If
 
         ' READYSTATEがcompleteになるのを待つ
-        Dim BeginTime As Long
-
         ' ActiveXオブジェクトが破棄された場合の対応
-        Dim wkEdge As Object = view2.CoreWebView2.Source
+        Dim source As Object = view2.CoreWebView2.Source
 
-        Dim test As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+        Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
-        If wkEdge <> view2.CoreWebView2.Source Then Await Task.Run(Sub()
+        If source <> view2.CoreWebView2.Source Then Await Task.Run(Sub()
                                                                        Dim obj As Object
 
 
@@ -257,7 +253,7 @@ NextTest:
 
         stat = 0
 
-        Dim err As Integer = 0
+        Dim retryCount As Integer = 0
 
 retry:
 
@@ -294,10 +290,10 @@ retry:
             stat = 1
         Else
             System.Threading.Thread.Sleep(500)
-            err = err + 1
+            retryCount = retryCount + 1
             ' Retries up to 10 times at 0.5 s intervals (11 tries, about 5 s). If no link matches,
             ' stat stays 0.
-            If err <= 10 Then
+            If retryCount <= 10 Then
                 GoTo retry
             End If
         End If
