@@ -28,106 +28,104 @@ Partial Public Class ClassSBIPCE
     Public Async Function GetBuyingPowerT() As Task Implements IClassSbiE.GetBuyingPowerT
         '	前処理
         Dim i As Integer
-        Dim dom2 As String
+        Dim scriptResult As String
         Dim url As String
-        Dim lc As Integer
+        Dim logined As Integer
 
         Me.txt = ""
         Try
             If AssignForm("SBI", m_userid, m_pass, m_meigi, Me) = True Then
 
                 Call Await InitializeAsync
-                lc = 0
+                logined = 0
                 If Form.Visible Then
-                    dom2 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+                    scriptResult = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                     url = view2.CoreWebView2.Source
                     ' The open session is reused only when no login prompt is shown, the page is
                     ' on sbisec.co.jp, and the last login was not for a different account.
-                    If InStr(dom2, "お客様サイトへログイン", CompareMethod.Text) = 0 And
+                    If InStr(scriptResult, "お客様サイトへログイン", CompareMethod.Text) = 0 And
                 InStr(url, "sbisec.co.jp", CompareMethod.Text) > 0 And
                 Not IsLastSbiProcessLoginAccountDifferent() Then
-                        lc = 1
+                        logined = 1
                     End If
                 End If
-                If lc = 1 Then
+                If logined = 1 Then
                     ' The click goes to the image's parent element, not to the image itself.
-                    Dim oj = Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""取引""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+                    Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""取引""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                     Call Await EdgeComplete("FOOTER02", 0, 0)
                     ' A ReturnCd of 8 means timeout and 9 means not found. Either one jumps to the
                     ' common exit.
                     If Me.ReturnCd = 8 Then
                         Me.errmess = "失敗(取引 timeout)"
-                        GoTo jj104
+                        GoTo Exit_Function
                     ElseIf Me.ReturnCd = 9 Then
                         Me.errmess = "失敗(FOOTER02 見つからず)"
-                        GoTo jj104
+                        GoTo Exit_Function
                     End If
                     Call Await Sleep(m_option_sleep)
-                    Dim oj0 = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
-                    Dim Doc As String = oj0
+                    Dim Doc As String = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
                     ' If the trade page lacks "注文入力", the reused session is dropped and a fresh
                     ' login follows.
                     If InStr(Doc, "注文入力", CompareMethod.Text) = 0 Then
-                        lc = 0
+                        logined = 0
                     End If
                 End If
-                If lc = 0 Then
+                If logined = 0 Then
                     Call Await LoginT()
                     If Me.ReturnCd = 8 Or Me.ReturnCd = -1 Then
                         Me.errmess = "失敗(ログインエラー)"
-                        GoTo jj104
+                        GoTo Exit_Function
                     ElseIf Me.ReturnCd = 9 Then
                         Me.errmess = "失敗(IE TimeOut)"
-                        GoTo jj104
+                        GoTo Exit_Function
                     End If
                     Call Await Sleep(m_option_sleep)
-                    Dim oj = Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""取引""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+                    Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""取引""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                     Call Await EdgeComplete("", 0, 0)
                     If Me.ReturnCd = 8 Then
                         Me.errmess = "失敗(取引 timeout)"
-                        GoTo jj104
+                        GoTo Exit_Function
                     ElseIf Me.ReturnCd = 9 Then
                         Me.errmess = "失敗(取引 見つからず)"
-                        GoTo jj104
+                        GoTo Exit_Function
                     End If
                     Call Await Sleep(m_option_sleep)
                 End If
                 mess = ""
                 Me.errmess = ""
-                Dim oj2 = Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""口座管理""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+                Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=""口座管理""]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 Call Await EdgeComplete("", 0, 0)
                 If Me.ReturnCd = 8 Then
                     Me.errmess = "失敗(口座管理 timeout)"
-                    GoTo jj104
+                    GoTo Exit_Function
                 ElseIf Me.ReturnCd = 9 Then
                     Me.errmess = "失敗(口座管理 見つからず)"
-                    GoTo jj104
+                    GoTo Exit_Function
                 End If
                 Call Await Sleep(m_option_sleep)
-                Dim oj3 = Await view2.ExecuteScriptAsync("e=document.querySelector('area[alt=""買付余力""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+                Await view2.ExecuteScriptAsync("e=document.querySelector('area[alt=""買付余力""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 Call Await EdgeComplete("", 0, 0)
                 If Me.ReturnCd = 8 Then
                     Me.errmess = "失敗(買付余力 timeout)"
-                    GoTo jj104
+                    GoTo Exit_Function
                 ElseIf Me.ReturnCd = 9 Then
                     Me.errmess = "失敗(買付余力 見つからず)"
-                    GoTo jj104
+                    GoTo Exit_Function
                 End If
                 Call Await Sleep(m_option_sleep)
 
-                Dim oj4 = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td').length;")
-                Dim td_count As String = oj4
+                Dim td_count As String = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td').length;")
                 ' One script call is made per cell, stopping at the first match. If no cell
                 ' matches, Me.txt stays empty.
                 For i = 0 To CInt(td_count) - 1
                     With Me
-                        dom2 = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" & i & "].innerText;")
+                        scriptResult = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" & i & "].innerText;")
                     End With
                     ' The label test uses only the first five characters after trimming and
                     ' removing quotes, so label cells with trailing text still match. The amount
                     ' is read from the ninth cell after the label: a label in td 12 gives the
                     ' value from td 21.
-                    If Left(Replace(Trim(dom2), Chr(34), ""), 5) = "必要精算額" Then
+                    If Left(Replace(Trim(scriptResult), Chr(34), ""), 5) = "必要精算額" Then
                         With Me
                             .txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" & i + 9 & "].innerText;")
                         End With
@@ -146,7 +144,7 @@ Partial Public Class ClassSBIPCE
         End Try
 ' Every path, including early exits and caught exceptions, ends here and sets FinishSW to 1. Me.txt
 ' is cleared at the start and holds only the amount, so without one mess ends empty.
-jj104:
+Exit_Function:
         Me.FinishSW = 1
         mess = Me.txt
     End Function

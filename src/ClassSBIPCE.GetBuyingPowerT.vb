@@ -25,60 +25,60 @@ Partial Public Class ClassSBIPCE
     Public Async Function GetBuyingPowerT() As Task
         txt = ""
         Try
-            Dim dmy1 As String
+            Dim scriptResult As String
             Dim url As String
-            Dim wait As Integer
+            Dim logined As Integer
             ' When AssignForm returns False, InitializeAsync is skipped and the existing browser
             ' view is reused.
-            If AssignForm("SBI", m_userid, m_pass, m_meigi, Me) = False Then GoTo jmp0
+            If AssignForm("SBI", m_userid, m_pass, m_meigi, Me) = False Then GoTo CheckSession
             Await InitializeAsync()
-jmp0:
-            wait = 0
+CheckSession:
+            logined = 0
             If Form.Visible = True Then
-                dmy1 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+                scriptResult = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 url = view2.CoreWebView2.Source
                 ' An existing session is reused only if the form is visible, no login prompt is on
                 ' the page, the page is on the broker's domain, and the account matches the last
                 ' login.
-                If InStr(dmy1, "お客様サイトへログイン", vbTextCompare) = 0 _
-                   And InStr(url, "sbisec.co.jp", vbTextCompare) > 0 And Not IsLastSbiProcessLoginAccountDifferent() Then wait = 1
+                If InStr(scriptResult, "お客様サイトへログイン", vbTextCompare) = 0 _
+                   And InStr(url, "sbisec.co.jp", vbTextCompare) > 0 And Not IsLastSbiProcessLoginAccountDifferent() Then logined = 1
             End If
-            If wait = 1 Then
+            If logined = 1 Then
                 Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=" + Chr(34) + "取引" + Chr(34) + "]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 Await EdgeComplete("FOOTER02", 0, 0)
                 If ReturnCd = 8 Then
                     errmess = "失敗(取引 timeout)"
-                    GoTo jmp0045
+                    GoTo Exit_Function
                 ElseIf ReturnCd = 9 Then
                     errmess = "失敗(FOOTER02 見つからず)"
-                    GoTo jmp0045
+                    GoTo Exit_Function
                 End If
                 Await Sleep(m_option_sleep)
-                dmy1 = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
+                scriptResult = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
                 ' If the trading page does not show order entry after the click, the session is
                 ' treated as stale and a full login follows.
-                If InStr(dmy1, "注文入力", vbTextCompare) = 0 Then
-                    wait = 0
+                If InStr(scriptResult, "注文入力", vbTextCompare) = 0 Then
+                    logined = 0
                 End If
             End If
-            If wait = 0 Then
+            If logined = 0 Then
                 Await LoginT()
                 If ReturnCd = 8 Or ReturnCd = -1 Then
                     errmess = "失敗(ログインエラー)"
-                    GoTo jmp0045
+                    GoTo Exit_Function
                 ElseIf ReturnCd = 9 Then
                     errmess = "失敗(IE TimeOut)"
-                    GoTo jmp0045
+                    GoTo Exit_Function
                 End If
                 Await Sleep(m_option_sleep)
                 Await view2.ExecuteScriptAsync("e=document.querySelector('img[alt=" + Chr(34) + "取引" + Chr(34) + "]');e=e.parentElement;var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 Await EdgeComplete("", 0, 0)
                 If ReturnCd = 8 Then
                     errmess = "失敗(取引 timeout)"
-                    GoTo jmp0045
+                    GoTo Exit_Function
                 ElseIf ReturnCd = 9 Then
                     errmess = "失敗(取引 見つからず)"
-                    GoTo jmp0045
+                    GoTo Exit_Function
                 End If
                 Await Sleep(m_option_sleep)
             End If
@@ -88,10 +88,10 @@ jmp0:
             Await EdgeComplete("", 0, 0)
             If ReturnCd = 8 Then
                 errmess = "失敗(口座管理 timeout)"
-                GoTo jmp0045
+                GoTo Exit_Function
             ElseIf ReturnCd = 9 Then
                 errmess = "失敗(口座管理 見つからず)"
-                GoTo jmp0045
+                GoTo Exit_Function
             End If
             Await Sleep(m_option_sleep)
             ' This clicks the image-map area itself, not its parent as with the images above.
@@ -99,19 +99,19 @@ jmp0:
             Await EdgeComplete("", 0, 0)
             If ReturnCd = 8 Then
                 errmess = "失敗(買付余力 timeout)"
-                GoTo jmp0045
+                GoTo Exit_Function
             ElseIf ReturnCd = 9 Then
                 errmess = "失敗(買付余力 見つからず)"
-                GoTo jmp0045
+                GoTo Exit_Function
             End If
             Await Sleep(m_option_sleep)
-            Dim m_row As Integer
-            dmy1 = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td').length;")
+            Dim lastIndex As Integer
+            scriptResult = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td').length;")
             ' With zero cells the bound is -1 and the loop does not run.
-            m_row = CInt(dmy1) - 1
-            For ix As Integer = 0 To m_row
-                dmy1 = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" + CStr(ix) + "].innerText;")
-                If Left(Replace(Trim(dmy1), Chr(34), "", , , vbTextCompare), 5) = "必要精算額" Then
+            lastIndex = CInt(scriptResult) - 1
+            For ix As Integer = 0 To lastIndex
+                scriptResult = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" + CStr(ix) + "].innerText;")
+                If Left(Replace(Trim(scriptResult), Chr(34), "", , , vbTextCompare), 5) = "必要精算額" Then
                     ' The amount is taken from the cell nine positions after the label cell, so
                     ' this depends on the table layout.
                     txt = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" + CStr(ix + 9) + "].innerText;")
@@ -129,7 +129,7 @@ jmp0:
         End Try
 ' Both error exits and normal completion end here; mess is set to txt on every path. txt is cleared
 ' at the start and holds only the amount, so without one mess ends empty.
-jmp0045:
+Exit_Function:
         FinishSW = 1
         mess = txt
     End Function

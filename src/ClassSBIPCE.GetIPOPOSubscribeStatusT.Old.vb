@@ -22,16 +22,11 @@ Partial Public Class ClassSBIPCE
         Dim sRss As String
         Dim sTypes As String
         Dim sStatus As String
-        Dim sUrl As String
+        Dim sCode As String
         Dim str_js As String
         Dim sourcejs As String
         Dim Tables As List(Of StockEntry)
         Dim shohyoBegin As String
-        Dim tbResults As String(,)
-        Dim tbResults_undo As String(,)
-
-        ReDim tbResults(1000, 20)
-        ReDim tbResults_undo(1000, 20)
 
         Try
             Call DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000", "Log.txt")
@@ -53,8 +48,7 @@ Partial Public Class ClassSBIPCE
             End If
             If sRtn = 1 Then
                 Call DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000-02", "Log.txt")
-                sourcejs = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
-                str0 = sourcejs
+                str0 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
                 ' If any one of the three home-page markers is missing, the home tab is opened
                 ' first and the text read again.
                 If (InStr(str0, "ログイン履歴", CompareMethod.Text) = 0 Or
@@ -64,8 +58,7 @@ Partial Public Class ClassSBIPCE
                     Await EdgeComplete(確認文, 0, 0)
                     Await Sleep(m_option_sleep)
 
-                    sourcejs = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
-                    str0 = sourcejs
+                    str0 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
 
                 End If
                 If InStr(str0, "国内株式", CompareMethod.Text) > 0 Then
@@ -73,8 +66,7 @@ Partial Public Class ClassSBIPCE
                     Await EdgeComplete(確認文, 0, 0)
                     Await Sleep(m_option_sleep)
                 End If
-                sourcejs = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
-                str0 = sourcejs
+                str0 = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
                 ' Without the domestic stock label the session is treated as unusable, so the
                 ' login branch below runs.
                 If InStr(str0, "国内株式", CompareMethod.Text) = 0 Then
@@ -123,8 +115,8 @@ Partial Public Class ClassSBIPCE
             Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('div[data-design=""seeds""] a.seeds-text-button-lg')?.click();")
             Await EdgeComplete(確認文, 0, 0)
             Await Sleep(m_option_sleep)
-            Dim mySw3 As New Stopwatch
-            mySw3.Restart()
+            Dim sw As New Stopwatch
+            sw.Restart()
             ' Polls until the book-building heading appears or m_option_timeout ms pass. A timeout
             ' does not abort, so parsing runs on whatever page is loaded.
             Do
@@ -133,7 +125,7 @@ Partial Public Class ClassSBIPCE
                     Call DebugPrint("ClassSBIPCE::GetIPOPOSubscribeStatusT R:002-3", "Log.txt")
                     Exit Do
                 Else
-                    If m_option_timeout < mySw3.ElapsedMilliseconds Then
+                    If m_option_timeout < sw.ElapsedMilliseconds Then
                         Call DebugPrint("ClassSBIPCE::GetIPOPOSubscribeStatusT R:002-4", "Log.txt")
                         Exit Do
                     End If
@@ -183,7 +175,7 @@ Partial Public Class ClassSBIPCE
                 For Each Table In Tables
                     For i = 0 To Table.texts.Count - 1
                     Next
-                    sUrl = Table.code
+                    sCode = Table.code
                     ' The fixed cell indexes 13, 17, 21 and 23 assume the current table layout.
                     sTypes = Table.texts(13)
                     sRss = Table.texts(17)
@@ -224,10 +216,10 @@ Partial Public Class ClassSBIPCE
                         ' sRtn is reused here as a first-entry flag, so there is no leading CRLF.
                         ' For example: "1234,当選" CRLF "5678,落選".
                         If sRtn = 0 Then
-                            Plist = sUrl & "," & sMess
+                            Plist = sCode & "," & sMess
                             sRtn = 1
                         Else
-                            Plist = Plist & vbCrLf & sUrl & "," & sMess
+                            Plist = Plist & vbCrLf & sCode & "," & sMess
                         End If
                     End If
                 Next

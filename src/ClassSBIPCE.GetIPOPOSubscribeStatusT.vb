@@ -6,24 +6,14 @@ Partial Public Class ClassSBIPCE
 	Inherits ClassBase
 	Implements IClassSbiE
 	Public Async Function GetIPOPOSubscribeStatusT(a区分 As String) As Task
-        Dim buf As String
-        Dim DataArray(1000, 20) As String
-        Dim DataArray2(1000, 20) As String
-        Dim pos As Integer
 		Dim n As Integer
-        Dim strtmp As String
         Dim strtkcd As String
-		Dim strtk名 As String
-		Dim cell1 As String
-		Dim cell2 As String
-		Dim cell21 As String
-		Dim cell3 As String
-		Dim cell4 As String
-		Dim cell5 As String
+		Dim subscribeCell As String
+		Dim intentCell As String
+		Dim lotteryCell As String
+		Dim purchaseCell As String
 		Dim kekka As String
-        Dim err As String
 		Dim html As String
-        Dim IsSame As Boolean
         Dim logined As Integer
 
         Plist = ""
@@ -45,24 +35,21 @@ Partial Public Class ClassSBIPCE
         End If
         If logined = 1 Then
             DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000-02")
-            buf = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
-            html = buf
+            html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
             ' If any home-page marker is missing, the home tab is clicked before opening the
             ' domestic-stock tab.
             If InStr(html, "ログイン履歴", CompareMethod.Text) = 0 Or InStr(html, "保有資産評価", CompareMethod.Text) = 0 Or InStr(html, "重要なお知らせ", CompareMethod.Text) = 0 Then
                 Await view2.ExecuteScriptAsync("document.querySelector('#home-global-nav')?.click();")
                 Await EdgeComplete(確認文, 0, 0)
                 Await Sleep(m_option_sleep)
-                buf = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
-                html = buf
+                html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
             End If
             If Not InStr(html, "国内株式", CompareMethod.Text) = 0 Then
                 Await view2.ExecuteScriptAsync("document.querySelector('#domestic-global-nav')?.click();")
                 Await EdgeComplete(確認文, 0, 0)
                 Await Sleep(m_option_sleep)
             End If
-            buf = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
-            html = buf
+            html = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
             ' No 国内株式 text after navigation falls through to a fresh login.
             If InStr(html, "国内株式", CompareMethod.Text) = 0 Then
                 logined = 0
@@ -118,14 +105,13 @@ Partial Public Class ClassSBIPCE
 			End If
 		End If '一覧待機
 		DebugPrint("ClassSBIPCE::GetIPOPOSubscribeStatusT R:003")
-        Dim responseZen As String = ""
 
 		' Each table gets a stock code from its title, else from the p_cd or cd parameter shared
 		' by all its links, else from the one code found in its headings. Parents are searched
 		' only while they hold just this table, so a code from a neighbouring card is never
 		' attributed to it. When no table yields a code, the fallback reads tables under a[name]
 		' anchors and also returns every cell text.
-		Dim netcmd As String = "
+		Dim script As String = "
             (function() {
             const tableSelector = 'table.switchTable, [role=table][aria-label=switchTable]';
             const codeFormat = /^(?:\d{4}|\d{3}[A-Z])$/;
@@ -199,74 +185,74 @@ Partial Public Class ClassSBIPCE
             })();
             "
 
-		Dim json As String = Await view2.ExecuteScriptAsync(netcmd)
-		Dim _AjaxResponse As List(Of StockEntry) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of
+		Dim json As String = Await view2.ExecuteScriptAsync(script)
+		Dim entries As List(Of StockEntry) = Newtonsoft.Json.JsonConvert.DeserializeObject(Of
 			    System.Collections.Generic.List(Of StockEntry))(json)
 
         ' No offerings found exits with an empty Plist and no error message.
-        If _AjaxResponse Is Nothing OrElse _AjaxResponse.Count = 0 Then
+        If entries Is Nothing OrElse entries.Count = 0 Then
             DebugPrint("ClassSBIPCE::GetIPOPOSubscribeStatusT IPO申込状況の取得銘柄数=0")
             GoTo alldone
         End If
 		' An exception here ends the loop, keeps the entries already in Plist and sets no errmess.
 		Try
             Dim nn As Integer
-            Dim pptable As StockEntry
+            Dim entry As StockEntry
             n = 0
-            For Each pptable In _AjaxResponse
-                For nn = 0 To pptable.texts.Count - 1
+            For Each entry In entries
+                For nn = 0 To entry.texts.Count - 1
                 Next
-                strtkcd = pptable.code
+                strtkcd = entry.code
                 ' Values matched by header label take priority; the positional cell list is used
                 ' only when every label is empty.
-                If pptable.subscribeText <> "" Or pptable.lotteryText <> "" Or pptable.purchaseText <> "" Or pptable.purchaseIntentText <> "" Then
-                    cell2 = pptable.subscribeText
-                    cell4 = pptable.lotteryText
-                    cell5 = pptable.purchaseText
-                    cell21 = pptable.purchaseIntentText
+                If entry.subscribeText <> "" Or entry.lotteryText <> "" Or entry.purchaseText <> "" Or entry.purchaseIntentText <> "" Then
+                    subscribeCell = entry.subscribeText
+                    lotteryCell = entry.lotteryText
+                    purchaseCell = entry.purchaseText
+                    intentCell = entry.purchaseIntentText
                 Else
                     ' Fallback rows use fixed cell positions 13, 17, 21 and 23, so rows with fewer
                     ' than 24 cells are skipped.
-                    If pptable.texts.Count < 24 Then Continue For
-                    cell2 = pptable.texts(13)
-                    cell4 = pptable.texts(17)
-                    cell5 = pptable.texts(23)
-                    cell21 = pptable.texts(21)
+                    If entry.texts.Count < 24 Then Continue For
+                    subscribeCell = entry.texts(13)
+                    lotteryCell = entry.texts(17)
+                    purchaseCell = entry.texts(23)
+                    intentCell = entry.texts(21)
                 End If
                 kekka = ""
                 ' The order of these checks sets precedence: 繰上ならず in the purchase result
                 ' overrides the lottery, and a lottery text starting with 当選 that also contains
                 ' 補欠当選 is reported as combined before plain 当選.
-                If cell5 = "繰上ならず" Then
+                If purchaseCell = "繰上ならず" Then
                     kekka = "繰上ならず"
-                ElseIf Left(cell4, 2) = "当選" And (InStr(cell4, "補欠当選", CompareMethod.Text) > 0) Then
+                ElseIf Left(lotteryCell, 2) = "当選" And (InStr(lotteryCell, "補欠当選", CompareMethod.Text) > 0) Then
                     kekka = "当選/補欠当選"
-                ElseIf Left(cell4, 2) = "当選" Then
+                ElseIf Left(lotteryCell, 2) = "当選" Then
                     ' A lottery result that appears inside the purchase-intent text counts as 購入済
                     ' rather than a bare win.
-                    If Not InStr(cell21, cell4) = 0 Then
+                    If Not InStr(intentCell, lotteryCell) = 0 Then
                         kekka = "購入済"
                     Else
                         kekka = "当選"
                     End If
-                ElseIf Left(cell4, 4) = "補欠当選" Then
-                    If Not InStr(cell21, cell4) = 0 Then
+                ElseIf Left(lotteryCell, 4) = "補欠当選" Then
+                    If Not InStr(intentCell, lotteryCell) = 0 Then
                         kekka = "購入済"
                     Else
                         kekka = "補欠当選"
                     End If
-                ElseIf Left(cell4, 2) = "落選" Then
+                ElseIf Left(lotteryCell, 2) = "落選" Then
                     kekka = "落選"
-                ElseIf Left(cell4, 5) = "抽選対象外" Then
+                ElseIf Left(lotteryCell, 5) = "抽選対象外" Then
                     kekka = "抽選対象外"
                 Else
                     ' A cell of only dashes or whitespace, or an empty one, counts as blank. A
                     ' non-blank purchase result means 購入済, else a non-blank application means 申込中,
                     ' else no status.
-                    If Not System.Text.RegularExpressions.Regex.IsMatch(cell5, "^[-‐−－―–—\s]*$") Then
+                    If Not System.Text.RegularExpressions.Regex.IsMatch(purchaseCell, "^[-‐−－―–—\s]*$") Then
                         kekka = "購入済"
                     Else
-                        If Not System.Text.RegularExpressions.Regex.IsMatch(cell2, "^[-‐−－―–—\s]*$") Then
+                        If Not System.Text.RegularExpressions.Regex.IsMatch(subscribeCell, "^[-‐−－―–—\s]*$") Then
                             kekka = "申込中"
                         End If
                     End If

@@ -31,7 +31,7 @@ Partial Public Class ClassSBIPCE
 
 ' Every restart jumps back here, and there is no retry counter, so the loop continues for as long
 ' as the site keeps showing a rejection text.
-Label000:
+RetryLogin:
         ReturnCd = 1
         ' If the form is already showing a page on the site whose body contains "logout", the
         ' session is treated as logged in and navigation is skipped.
@@ -41,7 +41,7 @@ Label000:
             Dim ret2 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
             If (InStr(view2.CoreWebView2.Source, "sbisec.co.jp") <> 0) And CompareHTML(ret2, "logout") = True Then
                 ReturnCd = 1
-                GoTo Label999
+                GoTo Exit_Function
             End If
         End If
 
@@ -68,19 +68,19 @@ Label000:
                 Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
 
                 Me.Close()
-                GoTo Label000
+                GoTo RetryLogin
             End If
 
             ' ReturnCd is checked right after EdgeComplete. An 8 ends with a system error, and a 9
             ' is reported as a timeout and becomes -1.
             If ReturnCd = 8 Then
                 mess = "システムエラー(Login画面表示)"
-                GoTo Label999
+                GoTo Exit_Function
             ElseIf ReturnCd = 9 Then
                 DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。")
                 mess = "失敗(Loginタイムアウト)"
                 ReturnCd = -1
-                GoTo Label999
+                GoTo Exit_Function
             End If
 
             Await Sleep(m_option_sleep)
@@ -88,7 +88,7 @@ Label000:
             DebugPrint("ClassSbiE::LoginT R:003", "Log.txt")
             Dim sw As New Stopwatch
             sw.Restart()
-            Dim ctr = 0
+            Dim x = 0
 
             ' Waits for the login form, for at most m_option_timeout milliseconds.
             Do
@@ -103,33 +103,33 @@ Label000:
 
                     Me.Close()
 
-                    GoTo Label000
+                    GoTo RetryLogin
                 End If
 
 
                 ' Option Compare Text makes InStr and = case-insensitive throughout this file, and
                 ' InStr returns 0 when the text is absent.
-                ctr = InStr(html, "username")
+                x = InStr(html, "username")
 
-                If ctr <> 0 Then
+                If x <> 0 Then
                     DebugPrint("ClassSbiE::LoginT R:003-1", "Log.txt")
                     Exit Do
                 ElseIf InStr(html, "同一ブラウザで異なる口座をログインしているため、") Then
                     DebugPrint("ClassSbiE::LoginT R:003-3", "Log.txt")
                     view2.Stop()
                     Me.Close()
-                    GoTo Label000
+                    GoTo RetryLogin
                 ElseIf InStr(html, "もう一度ログインしてください") Then
                     DebugPrint("ClassSbiE::LoginT R:003-4", "Log.txt")
                     view2.Stop()
                     Me.Close()
-                    GoTo Label000
+                    GoTo RetryLogin
                 ElseIf m_option_timeout < sw.ElapsedMilliseconds Then
                     DebugPrint("ClassSbiE::LoginT R:003-2", "Log.txt")
                     DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。")
                     mess = "失敗(Loginタイムアウト)"
                     ReturnCd = -1
-                    GoTo Label999
+                    GoTo Exit_Function
                 End If
 
             Loop
@@ -145,7 +145,7 @@ Label000:
 
                 Me.Close()
 
-                GoTo Label000
+                GoTo RetryLogin
             End If
 
 
@@ -160,8 +160,8 @@ Label000:
                     ' on the passkey failure text, which restarts the login.
                     Do
                         html = (Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;"))
-                        ctr = InStr(html, "slc-i-logout")
-                        If ctr <> 0 Then
+                        x = InStr(html, "slc-i-logout")
+                        If x <> 0 Then
                             DebugPrint("ClassSbiE::LoginT R:PASSKEY-SUCCESS", "Log.txt")
                             Exit Do
                         ElseIf InStr(html, "選択したパスキーが利用可能かご確認のうえ") Then
@@ -169,7 +169,7 @@ Label000:
                             view2.Stop()
                             Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                             Me.Close()
-                            GoTo Label000
+                            GoTo RetryLogin
                         End If
                         Await Sleep(m_option_sleep)
                     Loop
@@ -191,7 +191,7 @@ Label000:
 
                         Me.Close()
 
-                        GoTo Label000
+                        GoTo RetryLogin
                     End If
 
                     ' A generic login error restarts the login, unlike the wrong-credentials text
@@ -204,23 +204,23 @@ Label000:
 
                         Me.Close()
 
-                        GoTo Label000
+                        GoTo RetryLogin
                     End If
 
                     If ReturnCd = 8 Then
                         errmess = "失敗(ログイン timeout)"
                         mess = errmess
-                        GoTo Label999
+                        GoTo Exit_Function
                     ElseIf ReturnCd = 9 Then
                         DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。")
                         mess = "失敗(Loginタイムアウト)"
                         ReturnCd = -1
-                        GoTo Label999
+                        GoTo Exit_Function
                     End If
 
                     Await Sleep(m_option_sleep)
 
-                    ctr = 0
+                    x = 0
                     sw.Restart()
 
                     ' Polls for "logout" and is limited by m_option_timeout, with the clock
@@ -237,11 +237,11 @@ Label000:
 
                             Me.Close()
 
-                            GoTo Label000
+                            GoTo RetryLogin
                         End If
 
-                        ctr = InStr(html, "logout")
-                        If ctr <> 0 Then
+                        x = InStr(html, "logout")
+                        If x <> 0 Then
                             DebugPrint("ClassSbiE::LoginT R:004-1", "Log.txt")
                             Exit Do
                         ElseIf m_option_timeout < sw.ElapsedMilliseconds Then
@@ -249,7 +249,7 @@ Label000:
                             DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。")
                             mess = "失敗(Loginタイムアウト)"
                             ReturnCd = -1
-                            GoTo Label999
+                            GoTo Exit_Function
                         ElseIf InStr(html, "未登録のデバイスです") Or InStr(html, "認証コードを入力してください") Then
                             DebugPrint("ClassSbiE::LoginT R:005-3", "Log.txt")
                             DebugMsgBox("恐れ入りますが、デバイス登録処理を手作業でお願い致します。")
@@ -265,7 +265,7 @@ Label000:
 
                                         Me.Close()
 
-                                        GoTo Label000
+                                        GoTo RetryLogin
                                     End If
                                     If InStr(html, "未登録のデバイスです") > 0 Or InStr(html, "認証コードを入力してください") > 0 Then
                                         Await Sleep(m_option_sleep)
@@ -285,7 +285,7 @@ Label000:
 
                                 Catch ex As Exception
                                     DebugPrint("ClassSbiE::LoginT R:005-4", "Log.txt")
-                                    GoTo Label000
+                                    GoTo RetryLogin
                                 End Try
                             Loop
                         End If
@@ -301,7 +301,7 @@ Label000:
 
                             Me.Close()
 
-                            GoTo Label000
+                            GoTo RetryLogin
                         End If
 
                         If InStr(html, "ユーザーネーム又はパスワードが正しくありません") > 0 Then
@@ -310,31 +310,31 @@ Label000:
                             DebugPrint("ClassSbiE::LoginT R:005-6", "Log.txt")
                             mess = "失敗(Login認証エラー)"
                             ReturnCd = -1
-                            GoTo Label999
+                            GoTo Exit_Function
                         ElseIf InStr(html, "サービス停止のお知らせ") Then
                             DebugMsgBox("サービス停止のため正常にログインできませんでした。", MsgBoxStyle.Critical Or CType(&H40000, MsgBoxStyle))
                             DebugPrint("ClassSbiE::LoginT R:005-7", "Log.txt")
                             mess = "失敗(サービス停止)"
                             ReturnCd = -1
-                            GoTo Label999
+                            GoTo Exit_Function
 
                         End If
 
                     Loop
 
-                    If ctr = 0 Then
+                    If x = 0 Then
                         DebugMsgBox("何らかの原因でログインに失敗しました。ご確認の上、再度お試し下さい。")
                         DebugPrint("ClassSbiE::LoginT R:005-8", "Log.txt")
                         mess = "システムエラー(ログイン)"
                         ReturnCd = -1
-                        GoTo Label999
+                        GoTo Exit_Function
                     End If
                     ReturnCd = 1
                 End If
             ElseIf InStr(html, "logout") = 0 Then
                 mess = "失敗(メンテナンス中の可能性あり)"
                 ReturnCd = -1
-                GoTo Label999
+                GoTo Exit_Function
             End If
 
             ' The notice page is skipped by clicking its button, and html is read again, so the
@@ -354,7 +354,7 @@ Label000:
 
                 Me.Close()
 
-                GoTo Label000
+                GoTo RetryLogin
             End If
 
         Catch ex As Exception
@@ -364,7 +364,7 @@ Label000:
 
         End Try
 
-Label999:
+Exit_Function:
         ' Only a successful login is recorded as the current account.
         If ReturnCd = 1 Then
             RememberCurrentSbiProcessAccount()

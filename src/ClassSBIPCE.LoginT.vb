@@ -9,7 +9,7 @@ Partial Public Class ClassSBIPCE
     Implements IClassSbiE
 
     ''' <summary>
-    ''' Signs in through the embedded browser. Each GoTo LoopExit restarts the attempt: the page
+    ''' Signs in through the embedded browser. Each GoTo RetryLogin restarts the attempt: the page
     ''' is checked for a signed-in state and, if none is found, the login page is loaded again.
     ''' ReturnCd ends as 1 on success and as -1 or 8 on failure.
     ''' </summary>
@@ -24,9 +24,9 @@ Partial Public Class ClassSBIPCE
             '----- ログイン処理 -----------------------------------------
             Await InitializeAsync()
         End If
-LoopExit:
+RetryLogin:
         ' Assumes success, so that a page already showing a signed-in state leaves with 1 and
-        ' no new navigation. This holds on the first pass and on every retry through LoopExit.
+        ' no new navigation. This holds on the first pass and on every retry through RetryLogin.
         ReturnCd = 1
         '----- 実行ログを記載
         If Form.Visible = True Then '.WebとHTMLを使う場合に、サイレントモードだと下記の処理が実行してしまうのを防ぐ
@@ -59,11 +59,11 @@ LoopExit:
             If InStr(html, "お客さまのご選択されたサービスは受付できませんでした", CompareMethod.Text) <> 0 Then
                 DebugPrint("ClassSbiE::LoginT R:XXX-0", "Log.txt")
                 view2.Stop()
-                ' Clears the DevTools network cache so the retry through LoopExit fetches the
+                ' Clears the DevTools network cache so the retry through RetryLogin fetches the
                 ' pages afresh.
                 Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                 Close()
-                GoTo LoopExit
+                GoTo RetryLogin
             End If
             If ReturnCd = 8 Then
                 mess = "システムエラー(Login画面表示)"
@@ -77,8 +77,8 @@ LoopExit:
 
             Await Sleep(m_option_sleep)
             DebugPrint("ClassSbiE::LoginT R:003", "Log.txt")
-            Dim w As New Stopwatch()
-            w.Restart()
+            Dim sw As New Stopwatch()
+            sw.Restart()
 
             x = 0
 ' Polls without a pause. Each pass awaits one script call.
@@ -89,7 +89,7 @@ WaitLoginPage:
                 view2.Stop()
                 Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                 Close()
-                GoTo LoopExit
+                GoTo RetryLogin
             End If
             ' A "username" match means the login form, or an already signed-in page, has
             ' appeared. The code below tells the two apart.
@@ -108,7 +108,7 @@ WaitLoginPage:
                 ' next one.
                 view2.Stop()
                 Close()
-                GoTo LoopExit
+                GoTo RetryLogin
             ElseIf InStr(html, "もう一度ログインしてください", CompareMethod.Text) <> 0 Then
                 '-----------------------------------------
                 'パスワード変更でブラウザセッションが無効になった
@@ -116,11 +116,11 @@ WaitLoginPage:
                 DebugPrint("ClassSbiE::LoginT R:003-4", "Log.txt")
                 view2.Stop()
                 Close()
-                GoTo LoopExit
+                GoTo RetryLogin
             Else
                 ' The deadline for the login form is m_option_timeout milliseconds from the
                 ' restart above. Past it, the attempt fails with -1.
-                If m_option_timeout < w.ElapsedMilliseconds Then
+                If m_option_timeout < sw.ElapsedMilliseconds Then
                     DebugPrint("ClassSbiE::LoginT R:003-2", "Log.txt")
 
                     DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。", vbOKOnly, "")
@@ -140,16 +140,15 @@ WaitLoginPage:
                 view2.Stop()
                 Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                 Close()
-                GoTo LoopExit
+                GoTo RetryLogin
             End If
 
             If CompareHTML(html, "username") Then
                 'レキダイパスキーかチェック。
-                Dim code As String = $"document.getElementById('pk-btn')?.click();"
                 ' Under Option Compare Text this match ignores case, so "passkey" for both
                 ' values also selects the passkey path.
                 If m_userid = "PASSKEY" And m_pass = "PASSKEY" Then
-                    Await view2.ExecuteScriptAsync(code)
+                    Await view2.ExecuteScriptAsync("document.getElementById('pk-btn')?.click();")
                     Await EdgeComplete(確認文, 0, 0)
 WaitNextPageEx0:
                     ' This loop has no time limit. It ends only on the logout marker, or on
@@ -172,7 +171,7 @@ WaitNextPageEx0:
                             view2.Stop()
                             Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                             Close()
-                            GoTo LoopExit
+                            GoTo RetryLogin
                         Else
                             Await Sleep(m_option_sleep)
                             GoTo WaitNextPageEx0
@@ -193,10 +192,10 @@ WaitNextPageEx0:
                         view2.Stop()
                         Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                         Close()
-                        GoTo LoopExit
+                        GoTo RetryLogin
                     End If
 
-                    ' A login error page is not reported. It is retried through LoopExit after
+                    ' A login error page is not reported. It is retried through RetryLogin after
                     ' the cache is cleared.
                     If InStr(html, "ログインエラー", CompareMethod.Text) = 0 Then
                         '次の画面へ
@@ -205,7 +204,7 @@ WaitNextPageEx0:
                         view2.Stop()
                         Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                         Close()
-                        GoTo LoopExit
+                        GoTo RetryLogin
                     End If
 
                     ' 8 and 9 are examined after the EdgeComplete wait. 9 becomes -1 with a
@@ -227,7 +226,7 @@ WaitNextPageEx0:
                     x = 0
                     ' The post-login deadline uses m_option_timeout, measured from here rather
                     ' than from the first restart.
-                    w.Restart()
+                    sw.Restart()
 WaitNextPage1:
                     html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                     If InStr(html, "お客さまのご選択されたサービスは受付できませんでした", CompareMethod.Text) <> 0 Then
@@ -235,14 +234,14 @@ WaitNextPage1:
                         view2.Stop()
                         Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                         Close()
-                        GoTo LoopExit
+                        GoTo RetryLogin
                     End If
 
                     ' Any "logout" text in the body counts as signed in and ends this loop.
                     x = InStr(html, "logout", CompareMethod.Text)
                     If x <> 0 Then
                         DebugPrint("ClassSbiE::LoginT R:004-1", "Log.txt")
-                    ElseIf m_option_timeout < w.ElapsedMilliseconds Then
+                    ElseIf m_option_timeout < sw.ElapsedMilliseconds Then
                         DebugPrint("ClassSbiE::LoginT R:004-2", "Log.txt")
 
                         DebugMsgBox("ログイン処理でタイムアウトしました。基本情報シート オプションの「タイムアウト(ミリ秒)」の数値を大きくしてから再度お試しください。", vbOKOnly, "")
@@ -268,7 +267,7 @@ WaitDeviceEnd:
                                     view2.Stop()
                                     Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                                     Close()
-                                    GoTo LoopExit
+                                    GoTo RetryLogin
                                 End If
 
                                 '-----------------------------------------
@@ -301,7 +300,7 @@ WaitDeviceEnd:
                                 DebugPrint("ClassSbiE::LoginT R:005-4", "Log.txt")
                                 ' Any failure during the manual registration wait restarts the
                                 ' whole attempt rather than failing it.
-                                GoTo LoopExit
+                                GoTo RetryLogin
                             End Try
                         End If
 
@@ -311,7 +310,7 @@ WaitDeviceEnd:
                             view2.Stop()
                             Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                             Close()
-                            GoTo LoopExit
+                            GoTo RetryLogin
                         End If
                         ' A wrong user name or password fails at once with -1. It is not
                         ' retried, so the account is not locked by repeated attempts.
@@ -369,7 +368,7 @@ WaitNextPage:
                 view2.Stop()
                 Await view2.CoreWebView2.CallDevToolsProtocolMethodAsync("Network.clearBrowserCache", "{}")
                 Close()
-                GoTo LoopExit
+                GoTo RetryLogin
             End If
         Catch ex As Exception
             DebugPrint("ClassSbiE::LoginT R:008", "Log.txt")

@@ -14,12 +14,7 @@ Partial Public Class ClassSBIPCE
     Async Function OrderAllCancelIPOPOT(a区分 As String) As Task Implements IClassSbiE.OrderAllCancelIPOPOT
         Dim url As String
         Dim str1 As String
-        Dim i As Integer
-        Dim html1(1000, 20) As String
-        Dim html2(1000, 20) As String
-        Dim i1 As Integer
         Dim rc As Integer
-        Dim flgIpoOpen As Boolean
         Try
             DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000", "Log.txt")
 
@@ -132,14 +127,14 @@ Top:
             js.AppendLine("  }")
             js.AppendLine("}")
             js.AppendLine("ino;")
-            Dim im As Integer
-            im = Await view2.ExecuteScriptAsync(js.ToString)
-            If im = 0 Then
+            Dim linkIndex As Integer
+            linkIndex = Await view2.ExecuteScriptAsync(js.ToString)
+            If linkIndex = 0 Then
                 Exit Try
             End If
 
             ' Dispatches a synthetic click event that does not bubble and can be cancelled.
-            Await view2.ExecuteScriptAsync("e=document.links[" & im & "];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
+            Await view2.ExecuteScriptAsync("e=document.links[" & linkIndex & "];var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
             Await EdgeComplete("", 0, 0)
             If ReturnCd = 8 Then
                 errmess = "失敗(cancel timeout)"

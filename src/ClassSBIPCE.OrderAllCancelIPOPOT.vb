@@ -8,9 +8,6 @@ Partial Public Class ClassSBIPCE
 
     Public Async Function OrderAllCancelIPOPOT(a区分 As String) As Task
 
-        Dim m_data(1000, 20) As String
-        Dim m_map(1000, 20) As String
-
         Dim repeat As Boolean = False
         Dim connected As Integer
 
@@ -19,12 +16,12 @@ Partial Public Class ClassSBIPCE
             ' When AssignForm returns False, InitializeAsync is skipped and the session check runs
             ' at once.
             If AssignForm("SBI", m_userid, m_pass, m_meigi, Me) = False Then
-                GoTo hoge0
+                GoTo CheckSession
             End If
 
             Await InitializeAsync()
 
-hoge0:
+CheckSession:
             connected = 0
 
             If Form.Visible = True Then
@@ -43,7 +40,7 @@ hoge0:
                 DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000-02","Log.txt")
                 Dim html As String
 
-                html = Await CType(view2.CoreWebView2, Microsoft.Web.WebView2.Core.CoreWebView2).ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
+                html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
                 ' If the home page markers are missing, navigate home first.
                 If Not (InStr(html, "ログイン履歴") <> 0 And InStr(html, "保有資産評価") <> 0 And InStr(html, "重要なお知らせ") <> 0) Then
                     Await view2.ExecuteScriptAsync("document.querySelector('#home-global-nav')?.click();")
@@ -152,8 +149,8 @@ hoge0:
                 Do
                     ' Click only after the page has fully loaded, and only a link whose href
                     ' matches exactly. The loop allows 50 attempts 100 ms apart, about 5 seconds.
-                    Dim countJSON As String = Await view2.CoreWebView2.ExecuteScriptAsync("(() => { if (document.readyState !== 'complete') return false; const a = Array.from(document.links).find(a => a.href === " & cancelLinkJSON & "); if (!a) return false; a.click(); return true; })()")
-                    cancelLinkFound = JsonConvert.DeserializeObject(Of Boolean)(countJSON)
+                    Dim foundJSON As String = Await view2.CoreWebView2.ExecuteScriptAsync("(() => { if (document.readyState !== 'complete') return false; const a = Array.from(document.links).find(a => a.href === " & cancelLinkJSON & "); if (!a) return false; a.click(); return true; })()")
+                    cancelLinkFound = JsonConvert.DeserializeObject(Of Boolean)(foundJSON)
                     If cancelLinkFound Then Exit Do
                     Await Task.Delay(100)
                     cancelLinkWaitCount += 1

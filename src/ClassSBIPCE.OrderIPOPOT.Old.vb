@@ -32,13 +32,13 @@ Partial Public Class ClassSBIPCE
             check = 0
             If Form.Visible = True Then
                 DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000-01", "Log.txt")
-                Dim retTitle As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+                Dim retHtml As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 Dim retUrl As String = view2.CoreWebView2.Source
 
                 ' The session is reused only if the page is not the login page, the URL is on
                 ' sbisec.co.jp, and the last login was for this same account. Otherwise check
                 ' stays 0 and a full login runs below.
-                If InStr(retTitle, "お客様サイトへログイン", CompareMethod.Text) = 0 And
+                If InStr(retHtml, "お客様サイトへログイン", CompareMethod.Text) = 0 And
                     InStr(retUrl, "sbisec.co.jp", CompareMethod.Text) > 0 And
                     Not IsLastSbiProcessLoginAccountDifferent() Then
                     check = 1
@@ -47,8 +47,7 @@ Partial Public Class ClassSBIPCE
 
             If check = 1 Then
                 DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000-02", "Log.txt")
-                Dim retContents As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
-                Contents = retContents
+                Contents = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
                 ' The home page is recognised only if all three markers are present. Any other
                 ' page is sent back to home before the 国内株式 link is looked for.
                 If Not (InStr(Contents, "ログイン履歴", CompareMethod.Text) <> 0 And
@@ -58,8 +57,7 @@ Partial Public Class ClassSBIPCE
                     Await view2.ExecuteScriptAsync("document.querySelector('#home-global-nav')?.click();")
                     Await EdgeComplete(確認文, 0, 0)
                     Await Sleep(m_option_sleep)
-                    Dim retContents_Boolean As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
-                    Contents = retContents_Boolean
+                    Contents = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
                 End If
 
                 If InStr(Contents, "国内株式", CompareMethod.Text) <> 0 Then
@@ -70,8 +68,7 @@ Partial Public Class ClassSBIPCE
                 End If
 
                 'ログイン画面で文字列確認
-                Dim retContents_Boolean1 As String = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
-                Contents = retContents_Boolean1
+                Contents = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
                 ' If 国内株式 is still missing after navigation, the session is treated as stale and
                 ' check 0 forces the full login below.
                 If InStr(Contents, "国内株式", CompareMethod.Text) = 0 Then
@@ -90,12 +87,12 @@ Partial Public Class ClassSBIPCE
                 If ReturnCd = 8 Then
                     mess = errmess
                     result = -2
-                    GoTo Fin_Renamed
+                    GoTo Fin
                 End If
                 If ReturnCd = 9 Then
                     mess = "失敗(IE TimeOut)"
                     result = -2
-                    GoTo Fin_Renamed
+                    GoTo Fin
                 End If
 
                 '初期処理レスポンスパターン 0
@@ -120,7 +117,7 @@ Partial Public Class ClassSBIPCE
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング timeout", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング timeout)"
                 result = -1
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
 
             If ReturnCd = 9 Then
@@ -128,7 +125,7 @@ Partial Public Class ClassSBIPCE
                 DebugPrint("ClassSBIPCE::OrderIPOPOT 新規上場株式ブックビルディング 見つからず", "Log.txt")
                 errmess = "失敗(新規上場株式ブックビルディング 見つからず)"
                 result = -1
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
 
 
@@ -148,13 +145,13 @@ Partial Public Class ClassSBIPCE
                     DebugPrint("ClassSBIPCE::OrderIPOPOT R:007", "Log.txt")
                     errmess = "失敗(新規上場株式ブックビルディング / 購入意思表示)"
                     result = -1
-                    GoTo Err_Renamed
+                    GoTo ErrExit
                 End If
             ElseIf ReturnCd = 9 Then
                 DebugPrint("ClassSBIPCE::OrderIPOPOT R:009", "Log.txt")
                 errmess = "TimeOut(新規上場株式ブックビルディング / 購入意思表示画面表示)"
                 result = -1
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
 
             '
@@ -169,14 +166,14 @@ Partial Public Class ClassSBIPCE
                 '承諾画面表示不可
                 errmess = "失敗(承諾画面表示)"
                 result = -1
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
             ' Across the steps, a timeout (9) gives result 0 and a page failure (8) gives -1.
             If ReturnCd = 9 Then
                 '承諾画面表示不可
                 errmess = "TimeOut(承諾画面表示)"
                 result = 0
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
 
             DebugPrint("ClassSBIPCE::OrderIPOPOT R:011", "Log.txt")
@@ -191,13 +188,13 @@ Partial Public Class ClassSBIPCE
                 '承諾処理NG
                 errmess = "失敗(承諾処理)"
                 result = -1
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
             If ReturnCd = 9 Then
                 '承諾処理NG
                 errmess = "TimeOut(承諾処理)"
                 result = 0
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
 label1:
             '
@@ -205,8 +202,7 @@ label1:
             '
             DebugPrint("ClassSBIPCE::OrderIPOPOT R:012", "Log.txt")
             '初期処理レスポンスパターンなし
-            Dim retText As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.innerText;")
-            Contents = retText
+            Contents = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.innerText;")
             ' If the code is not on the page, k is 0. The next InStr then raises for a start below
             ' 1, and the Catch reports a system error with result -2.
             Dim k As Integer = InStr(Contents, "（" & aCode & "）")
@@ -240,13 +236,12 @@ label1:
             js.AppendLine("  }")
             js.AppendLine("}")
             js.AppendLine("sw;")
-            Dim ret As String = Await view2.ExecuteScriptAsync(js.ToString())
             ' The JSON result, such as "3" or "-1", converts to Integer here.
-            check = ret
+            check = Await view2.ExecuteScriptAsync(js.ToString())
             If check = -1 Then
                 errmess = "失敗(該当銘柄なし/既に申込済)"
                 result = -1
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
 
             Await view2.ExecuteScriptAsync("document.getElementsByName('links(" & check & ").click';")
@@ -267,13 +262,13 @@ label1:
                     errmess = "失敗(注文画面表示)"
                 End If
                 result = -1
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
             If ReturnCd = 9 Then
                 DebugPrint("ClassSBIPCE::OrderIPOPOT R:015", "Log.txt")
                 errmess = "TimeOut(注文画面表示)"
                 result = 0
-                GoTo Err_Renamed
+                GoTo ErrExit
             End If
 
             '
@@ -297,8 +292,7 @@ label1:
             ' truncated to 4, times 100 = 400 shares. Truncation keeps the cost within the amount.
             ' An amount below one unit's cost gives 0 shares.
             If a株数 = 0 And a金額 > 0 Then
-                Dim retContents_売買単位 As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.innerText;")
-                Contents = retContents_売買単位
+                Contents = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.innerText;")
                 ' The unit is read from the text after "売買単位/" that ends in either 株 or 口,
                 ' whichever gives a number.
                 Dim joutai1 As Object = cutoff(Contents, "売買単位/", "株", 1, 0, 0)
@@ -346,7 +340,7 @@ label1:
                         If j > optionCount Then       '数値と一致する金額指定なし
                             errmess = "失敗(指定できない株価です)"
                             result = -1
-                            GoTo Err_Renamed
+                            GoTo ErrExit
                         End If
                     End If
                 End If
@@ -384,8 +378,7 @@ label1:
                 DebugPrint("ClassSBIPCE::OrderIPOPOT R:018", "Log.txt")
                 ' Only the first red bold message is read and mapped to a short reason. Unknown
                 ' messages are passed through inside 失敗(...).
-                Dim retmessage As String = Await view2.ExecuteScriptAsync("document.getElementsByClassName('fl01 fRed01 bold')[0].innerText;")
-                txt = retmessage
+                txt = Await view2.ExecuteScriptAsync("document.getElementsByClassName('fl01 fRed01 bold')[0].innerText;")
                 If txt <> "null" Then
                     '暗証番号不一致
                     If InStr(txt, "取引パスワードが間違っています", CompareMethod.Text) <> 0 Then
@@ -415,12 +408,12 @@ label1:
                     errmess = "失敗(注文確認画面表示)"
                 End If
                 result = -1
-                GoTo Err_Renamed
+                GoTo ErrExit
             Else
                 If ReturnCd = 9 Then
                     errmess = "Timeout(注文確認画面表示)"
                     result = 0
-                    GoTo Err_Renamed
+                    GoTo ErrExit
                 Else
                     ''1つ目のErrorメッセージをチェック
                     '' m_option_Testmode　Trueならば、この先の注文確定処理は行わない
@@ -439,26 +432,26 @@ label1:
                             DebugPrint("ClassSBIPCE::OrderIPOPOT R:020", "Log.txt")
                             mess = "成功"
                             result = 1
-                            GoTo Fin_Renamed
+                            GoTo Fin
                         ElseIf ReturnCd = 8 Then
                             errmess = "失敗(注文受付)"
                             result = -1
-                            GoTo Fin_Renamed
+                            GoTo Fin
                         ElseIf ReturnCd = 9 Then
                             errmess = "Timeout(注文発注)"
                             result = 0
-                            GoTo Fin_Renamed
+                            GoTo Fin
                         Else
                             ' Any other ReturnCd leaves result unchanged from its value before the
                             ' call.
-                            GoTo Fin_Renamed
+                            GoTo Fin
                         End If
                     Else
                         'デバック用出力
                         DebugPrint("ClassSBIPCE::OrderIPOPOT R:021", "Log.txt")
                         mess = "テスト成功"
                         result = 1
-                        GoTo Fin_Renamed
+                        GoTo Fin
                     End If
                 End If
             End If
@@ -469,12 +462,12 @@ label1:
             ReturnCd = 8
             errmess = "システムエラー(" & ex.Message & ")"
             result = -2
-            GoTo Fin_Renamed
+            GoTo Fin
         End Try
 
 
-Err_Renamed:
-Fin_Renamed:
+ErrExit:
+Fin:
 
         ' Both labels fall through to here, so FinishSW is set on every exit, whether success,
         ' failure, timeout or exception.

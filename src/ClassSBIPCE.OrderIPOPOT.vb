@@ -35,9 +35,7 @@ RL0:
             Dim rc0 = 0
             If Form.Visible = True Then
                 DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000-01", "Log.txt")
-                Dim result = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-
-                Dim strResult = result
+                Dim strResult = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 Dim url = view2.CoreWebView2.Source
 
                 ' The session is reused only if the login prompt is absent, the page is on the
@@ -57,9 +55,7 @@ RL0:
             If rc0 = 1 Then
                 DebugPrint("ClassSbiE::GetIPOPOSubscribeStatus R:000-02", "Log.txt")
 
-                Dim result = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
-
-                Dim strResult = result
+                Dim strResult = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
 
                 ' The home page is recognised only when all three texts are present. Anything else
                 ' gets a home click first.
@@ -80,8 +76,7 @@ RL0:
                     Await Sleep(m_option_sleep)
 
                     '' 現在の画面イメージを取得する
-                    result = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
-                    strResult = result
+                    strResult = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerText;")
 
                 End If
 
@@ -102,8 +97,7 @@ RL0:
                 End If
 
                 '' 現在の画面イメージを取得する
-                result = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
-                strResult = result
+                strResult = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
 
                 ' This re-reads the page after the clicks above. If the domestic stock text is
                 ' still missing, the code falls back to a full login.
@@ -187,14 +181,11 @@ RL0:
             ' menu is found by its link text, with no code filter.
             If Await WaitForSbiIpoListT() Then
                 ''リストをスキャンし、該当銘柄があったら購入ボタンを画面クリックする
-                Dim is_clicked = Await ClickSbiIpoActionT(CStr(aCode), "^申[し]?込(?:む)?$")
-
-                is_boshuu = is_clicked
+                is_boshuu = Await ClickSbiIpoActionT(CStr(aCode), "^申[し]?込(?:む)?$")
             Else
 
                 ''新ルーチンを利用する
-                Dim isClicked = Await ClickSbiIpoActionT("", "IPO・PO取引トップ|新規上場株式ブックビルディング|購入意思表示")
-                is_boshuu = isClicked
+                is_boshuu = Await ClickSbiIpoActionT("", "IPO・PO取引トップ|新規上場株式ブックビルディング|購入意思表示")
 
             End If
 
@@ -232,12 +223,12 @@ RL0:
             ' floor, e.g. 20000 gives 10000 and 1500 gives 1000.
             Dim s As Long = timeGetTime()
 
-            Dim timeoutMsec_ As Integer
+            Dim timeoutMsec As Integer
 
             If m_option_timeout > 0 Then
-                timeoutMsec_ = Math.Max(1000, CInt(m_option_timeout * 0.5))
+                timeoutMsec = Math.Max(1000, CInt(m_option_timeout * 0.5))
             Else
-                timeoutMsec_ = 5000
+                timeoutMsec = 5000
             End If
 
             Do
@@ -256,7 +247,7 @@ RL0:
                 End Select
                 ' No state was seen in time. ReturnCd 8 sends the code to the one-more-check
                 ' branch below.
-                If timeGetTime() - s > timeoutMsec_ Then
+                If timeGetTime() - s > timeoutMsec Then
                     ReturnCd = 8
                     Exit Do
                 End If
@@ -276,15 +267,13 @@ RL0:
                 ' button again.
                 GoTo rl2
             ElseIf ReturnCd = 8 Then
-                Dim resultS As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                Dim strResult = resultS
+                Dim strResult As String = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                 '' 2021/03/27 更新点 ここから↓
                 '' ReturnCdをElse句で処理するつもりだったので
-                resultS = Await view2.CoreWebView2.ExecuteScriptAsync($"document.querySelectorAll('#suryo_amount').length;")
+                rc0 = Await view2.CoreWebView2.ExecuteScriptAsync($"document.querySelectorAll('#suryo_amount').length;")
                 ' Option Strict Off converts the JSON count text to a number. Exactly one
                 ' #suryo_amount means the input form appeared late.
-                rc0 = resultS
                 If rc0 = 1 Then
                     DebugPrint("ClassSBIPCE::OrderIPOPOT R:007-1 IPO申込入力画面を検出", "Log.txt")
                     GoTo rl3
@@ -394,14 +383,12 @@ rl3:
             ' of 1e9 or more. It returns 0 when #kakaku is absent.
             Dim stockJson As String = Await view2.CoreWebView2.ExecuteScriptAsync(
         "(() => { const s=document.querySelector('#kakaku'); if(!s) return 0; const p=Array.from(s.options).map(o=>Number(o.value)).filter(v=>Number.isFinite(v) && v>0 && v<1000000000); return p.length ? Math.max(...p) : 0; })()")
-            Dim stock As String = stockJson
             Dim strZandakaku As String
             Dim strUnit As String
-            Dim gyo_suu() As String
-            Dim sw As String
+            Dim inputFields() As String
 
             ' Quotes are stripped in case the result arrives as a JSON string.
-            strZandakaku = Replace(stock, """", "")
+            strZandakaku = Replace(stockJson, """", "")
             ' The account is chosen by visible text. Any other type leaves the page's default
             ' selection.
             If a口座type = "ジュニアNISA" Then
@@ -426,11 +413,9 @@ rl3:
 
                 Dim strResult = Await view2.CoreWebView2.ExecuteScriptAsync($"var e=document.querySelector('body');e.innerText;")
 
-                Dim strResult2 As String = strResult
-
                 ' The unit is the number between "売買単位/" and either 株 or 口.
-                Dim st1 = cutoff(strResult2, "売買単位/", "株", 1, 0, 0)
-                Dim st2 = cutoff(strResult2, "売買単位/", "口", 1, 0, 0)
+                Dim st1 = cutoff(strResult, "売買単位/", "株", 1, 0, 0)
+                Dim st2 = cutoff(strResult, "売買単位/", "口", 1, 0, 0)
                 If IsNumeric(st1) Then
                     strUnit = st1
                 ElseIf IsNumeric(st2) Then
@@ -493,16 +478,15 @@ rl3:
             js.AppendLine("})()")
             Dim resultj = Await view2.CoreWebView2.ExecuteScriptAsync(js.ToString)
             Dim ipoInputResult As String = JsonConvert.DeserializeObject(Of String)(resultj)
-            sw = ipoInputResult
             ' Nothing means the script returned no string.
-            If sw Is Nothing OrElse Not sw.StartsWith("OK|") Then
-                errmess = "失敗(申込入力を中断: " & If(sw, "画面応答なし") & ")"
+            If ipoInputResult Is Nothing OrElse Not ipoInputResult.StartsWith("OK|") Then
+                errmess = "失敗(申込入力を中断: " & If(ipoInputResult, "画面応答なし") & ")"
                 result = -1
                 GoTo rtn
             End If
 
-            gyo_suu = sw.Split("|"c)
-            If gyo_suu.Length <> 4 Then
+            inputFields = ipoInputResult.Split("|"c)
+            If inputFields.Length <> 4 Then
                 errmess = "失敗(入力値の確認結果が不正です)"
                 result = -1
                 GoTo rtn
@@ -512,10 +496,10 @@ rl3:
             'DOMエレメントのチェック
             ' ========================================
 
-            Dim strPriceText As String = gyo_suu(2)
-            Dim strName As String = gyo_suu(3)
-            ' gyo_suu(3) holds the point count echoed by the script, so it must be numeric.
-            If gyo_suu(1) <> a株数.ToString OrElse Not IsNumeric(strName) Then
+            Dim strPriceText As String = inputFields(2)
+            Dim strPoint As String = inputFields(3)
+            ' inputFields(3) holds the point count echoed by the script, so it must be numeric.
+            If inputFields(1) <> a株数.ToString OrElse Not IsNumeric(strPoint) Then
                 errmess = "失敗(入力値の設定確認に失敗)"
                 result = -1
                 GoTo rtn
@@ -525,7 +509,7 @@ rl3:
             ' 入力画面から次の画面へ遷移するまで待つ
             ' ========================================
 
-            Dim notMoved As Boolean = False
+            Dim moved As Boolean = False
             Dim s2 As Long = timeGetTime()
 
 big1:
@@ -535,19 +519,19 @@ big1:
     "(() => { const text = (document.body?.innerText || '').replace(/\s/g, ''); const buttons = Array.from(document.querySelectorAll('button, input[type=submit], input[type=button]')); const apply = buttons.some(b => { const label = (b.innerText || b.value || '').trim(); const r = b.getBoundingClientRect(); return label.includes('申込') && r.width > 0 && r.height > 0; }); return text.includes('IPO申込確認') && apply ? 'READY' : 'WAIT'; })()")
             Select Case JsonConvert.DeserializeObject(Of String)(readyJson)
                 Case "READY"
-                    notMoved = True
+                    moved = True
                     GoTo big2
             End Select
 
             ' 一定時間以内に遷移が完了するかチェック
             If timeGetTime() - s2 > If(ClassBase.m_option_timeout > 0, ClassBase.m_option_timeout, 30000) Then
-            ElseIf True Then
+            Else
                 Await Task.Delay(250)
                 GoTo big1
             End If
 
 big2:
-            If notMoved = True Then
+            If moved = True Then
                 ReturnCd = 1
             Else
                 ReturnCd = 8
@@ -608,7 +592,7 @@ big2:
             ' "1000".
             Dim confirmCore As String = Regex.Replace(If(strT, ""), "[\s,，]", "")
             Dim shareText As String = a株数.ToString()
-            Dim hasShareCount = confirmCore.Contains(CStr(aCode))
+            Dim hasCode = confirmCore.Contains(CStr(aCode))
             ' Up to 20 non-digit characters may separate the label from the count.
             Dim hasShares = Regex.IsMatch(confirmCore, "(?:申込)?株数[^0-9]{0,20}" & Regex.Escape(shareText))
             Dim priceCore As String = Regex.Replace(If(strPriceText, ""), "[\s,，]", "")
@@ -618,10 +602,10 @@ big2:
             If aIPOPoint = 0 Then
                 hasPoint = Regex.IsMatch(confirmCore, "(?:使用)?IPOチャレンジポイント.{0,60}(?:使用しない|未使用)")
             Else
-                hasPoint = Regex.IsMatch(confirmCore, "IPOチャレンジポイント.{0,60}使用する.{0,30}" & Regex.Escape(If(strName, "")) & "(?:pt|ポイント)?")
+                hasPoint = Regex.IsMatch(confirmCore, "IPOチャレンジポイント.{0,60}使用する.{0,30}" & Regex.Escape(If(strPoint, "")) & "(?:pt|ポイント)?")
             End If
 
-            If Not hasShareCount OrElse Not hasShares OrElse Not hasPrice OrElse Not hasPoint Then
+            If Not hasCode OrElse Not hasShares OrElse Not hasPrice OrElse Not hasPoint Then
                 errmess = "失敗(確認画面の銘柄・株数・価格・ポイントが一致しません)"
                 result = -1
                 GoTo rtn
@@ -653,7 +637,7 @@ big2:
 
             Dim finalTimeout As Integer
             If m_option_timeout > 0 Then
-                finalTimeout = CInt(m_option_timeout)
+                finalTimeout = m_option_timeout
             Else
                 finalTimeout = 30000
             End If

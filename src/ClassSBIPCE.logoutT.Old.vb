@@ -34,9 +34,9 @@ Partial Public Class ClassSBIPCE
                            "document.querySelector('a.slc-nav-link[href*=""ActionID=logout""]').click();")
                     Await EdgeComplete(確認文, 0, 0)
                     Await Sleep(m_option_sleep)
-                    Dim w As String = Await view2.CoreWebView2.ExecuteScriptAsync(
+                    Dim body As String = Await view2.CoreWebView2.ExecuteScriptAsync(
                     "document.querySelector('body').innerText;")
-                    If InStr(w, "SBI証券をご利用いただきありがとうございました。", CompareMethod.Text) <> 0 Then
+                    If InStr(body, "SBI証券をご利用いただきありがとうございました。", CompareMethod.Text) <> 0 Then
                         Exit While
                     End If
                 Else
