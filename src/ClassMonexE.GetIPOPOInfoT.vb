@@ -18,21 +18,16 @@ Partial Public Class ClassMonexE
         Dim ret As Integer
         Dim i As Integer
         Dim msg As String
-        Dim pocode同順 As String = ""
-        Dim maxrow1 As Integer
-        Dim cells1(,) As String
-        Dim topics1(,) As String
-        Dim maxcol1 As Integer
-        Dim msg1 As String
         Dim maxrow As Integer
+        Dim cellHref(,) As String
+        Dim url As String
         Dim maxindex As Integer
-        Dim ms As String
-        Dim string1D(,) As String
+        Dim cellText(,) As String
 
         Try
 
-            ReDim string1D(1000, 20)
-            ReDim cells1(1000, 20)
+            ReDim cellText(1000, 20)
+            ReDim cellHref(1000, 20)
 
             DebugPrint("ClassMonexE::GetIPOPOInfoT R:000", "Log.txt")
 
@@ -50,10 +45,10 @@ Partial Public Class ClassMonexE
 
 
                     msg = view2.CoreWebView2.DocumentTitle
-                    msg1 = view2.CoreWebView2.Source
+                    url = view2.CoreWebView2.Source
                     ' The session counts as possibly signed in only when the page is not the login
                     ' page and is under monex.co.jp/pc/.
-                    If msg <> "ログイン／マネックス証券" And InStr(msg1, "monex.co.jp/pc/") > 0 Then
+                    If msg <> "ログイン／マネックス証券" And InStr(url, "monex.co.jp/pc/") > 0 Then
                         ret = 1
                     End If
 
@@ -100,8 +95,7 @@ Partial Public Class ClassMonexE
                 Await Sleep(m_option_sleep)
 
                 msg = Await view2.ExecuteScriptAsync("document.getElementsByTagName('a').length;")
-                maxrow = CInt(msg)
-                maxindex = maxrow
+                maxindex = CInt(msg)
 
                 For i = 0 To maxindex
 
@@ -128,12 +122,12 @@ Partial Public Class ClassMonexE
                     ' Only the first table on the detail page is parsed.
                     html = ConvHTML(Await view2.ExecuteScriptAsync("tbl=document.getElementsByTagName('table')[0];tbl.outerHTML;"))
 
-                    GetTableCells(Me.html, string1D, cells1, maxrow1)
+                    GetTableCells(Me.html, cellText, cellHref, maxrow)
 
-                    For l = 1 To maxrow1
+                    For l = 1 To maxrow
                         ' Each row becomes "first cell,second cell", e.g. "■■■" then a line such
                         ' as "A,B" for each row.
-                        mess &= vbCrLf & string1D(l, 1) & "," & Trimt(string1D(l, 2))
+                        mess &= vbCrLf & cellText(l, 1) & "," & Trimt(cellText(l, 2))
                     Next
 
                     ' Returning to the list keeps index i pointing into the same anchor list.

@@ -18,18 +18,18 @@ Partial Public Class ClassMonexE
                 Await InitializeAsync()
             End If
 
-            Dim ii As Integer
+            Dim logined As Integer
 
-            ii = 0
+            logined = 0
             If Form.Visible = True Then
                 ' A visible form on a site page other than the login page may already be logged
                 ' in. MY PAGE is opened to confirm this before the login is skipped.
                 If view2.CoreWebView2.DocumentTitle <> "ログイン／マネックス証券" And InStr(view2.CoreWebView2.Source, "monex.co.jp/pc/") > 0 Then
-                    ii = 1
+                    logined = 1
                 End If
             End If
 
-            If ii = 1 Then
+            If logined = 1 Then
                 Await DispatchByText("a", "MY PAGE", 1)
                 Await EdgeComplete("footer_common", 0, 0)
                 Await Sleep(m_option_sleep)
@@ -39,11 +39,11 @@ Partial Public Class ClassMonexE
                 ' Only a logged-in page shows "最終ログイン", so a page without it forces a fresh login.
                 If InStr(bodyText, "最終ログイン") = 0 Then
                     ' ログインしていない
-                    ii = 0
+                    logined = 0
                 End If
             End If
 
-            If ii = 0 Then
+            If logined = 0 Then
                 'ログインしていない場合
                 Await LoginT()
                 If ReturnCd = 8 Or ReturnCd = -1 Then 'ユーザーエラー

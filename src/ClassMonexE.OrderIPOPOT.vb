@@ -11,8 +11,6 @@ Partial Public Class ClassMonexE
     Public Async Function OrderIPOPOT(a区分, aCode, a株数, avalue, aIPOPoint, a電話番号) As Task Implements IClassMonexE.OrderIPOPOT
         DebugPrint("ClassMonexE::OrderIPOPOT R:000", "Log.txt")
         mess = ""
-        Dim buff(1000, 20) As String
-        Dim ary(1000, 20) As String
         Dim i As Integer
         Dim j As Integer
         Dim k As Integer
@@ -232,8 +230,7 @@ L_050:
             If InStr(html, "errormessage", CompareMethod.Text) > 0 Then
                 DebugPrint("ClassMonexE::OrderIPOPOT R:009-4", "Log.txt")
                 s = Await view2.ExecuteScriptAsync("document.getElementsByClassName('errormessage')[0].innerText;")
-                p = s
-                p = Replace(p, Chr(34), "")
+                p = Replace(s, Chr(34), "")
                 errmess = "失敗(" + p + ")"
                 DebugPrint(errmess)
                 result = -1
@@ -323,8 +320,7 @@ L_050:
             If InStr(html, "errormessage", CompareMethod.Text) > 0 Then
                 DebugPrint("OrderIPOPO R:011-2", "Log.txt")
                 s = Await view2.ExecuteScriptAsync("document.getElementsByClassName('errormessage')[0].innerText;")
-                p = s
-                p = Replace(p, Chr(34), "")
+                p = Replace(s, Chr(34), "")
                 errmess = "失敗(" + p + ")"
                 result = -1
                 GoTo L_END

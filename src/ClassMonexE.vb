@@ -13,8 +13,6 @@ Partial Public Class ClassMonexE
         'ログイン処理（EDGE版）2022/12/23
         '********************************
 
-        Dim check_user As String
-
         ' When AssignForm returns False, InitializeAsync is skipped and the current view is
         ' checked as it is.
         If AssignForm("マネックス", m_userid, m_pass, m_meigi, Me) = False Then GoTo 2
@@ -62,13 +60,12 @@ Partial Public Class ClassMonexE
             Dim s As New Stopwatch
             s.Restart()
 
-            Dim idx As Object = Nothing
-            Dim html_tmp As Object
+            Dim enteredId As Object = Nothing
+            Dim x As Object
 Again2:
-            Dim fromJSON2 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-            html = fromJSON2
-            html_tmp = InStr(html, "loginid", CompareMethod.Text)
-            If html_tmp <> 0 Then
+            html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+            x = InStr(html, "loginid", CompareMethod.Text)
+            If x <> 0 Then
                 DebugPrint("ClassMonexE::LoginT R:002-1", "Log.txt")
             Else
 
@@ -92,11 +89,11 @@ Again2:
 7:          If CompareHTML(html, "loginid") Then
 
                 DebugPrint("ClassMonexE::LoginT R:003", "Log.txt")
-                Dim checkflg As Boolean = False
+                Dim usePasskey As Boolean = False
                 ' Both fields set to PASSKEY skips credential entry and goes straight to passkey
                 ' sign-in.
                 If m_userid = "PASSKEY" And m_pass = "PASSKEY" Then
-                    checkflg = True
+                    usePasskey = True
                     GoTo D
                 End If
 
@@ -106,39 +103,36 @@ Again2:
                 For i = 0 To 10
                     ' SerializeObject turns the id into a quoted, escaped JavaScript string
                     ' literal, so quotes or backslashes in it cannot break the script.
-                    Dim res = Await view2.ExecuteScriptAsync("document.getElementsByName('loginid')[0].value=" & JsonConvert.SerializeObject(m_userid) & ";")
+                    Await view2.ExecuteScriptAsync("document.getElementsByName('loginid')[0].value=" & JsonConvert.SerializeObject(m_userid) & ";")
 
                     'パスワード入力
                     Await Sleep(m_option_sleep)
-                    res = Await view2.ExecuteScriptAsync("document.getElementsByName('passwd')[0].value=" & JsonConvert.SerializeObject(m_pass) & ";")
+                    Await view2.ExecuteScriptAsync("document.getElementsByName('passwd')[0].value=" & JsonConvert.SerializeObject(m_pass) & ";")
 
                     Await Sleep(m_option_sleep)
 
                     'id入力チェック
-                    Dim idxx = Await view2.ExecuteScriptAsync("document.getElementsByName('loginid')[0].value;")
-                    idx = idxx
+                    enteredId = Await view2.ExecuteScriptAsync("document.getElementsByName('loginid')[0].value;")
                     ' ExecuteScriptAsync returns its result as JSON, so a string comes back
                     ' wrapped in double quotes; removing them lets the value be compared with
                     ' m_userid.
-                    idx = Replace(idx, Chr(34), "") '2022/12/15
+                    enteredId = Replace(enteredId, Chr(34), "") '2022/12/15
 
                     'パスワード入力チェック
-                    Dim idy = Await view2.ExecuteScriptAsync("document.getElementsByName('passwd')[0].value;")
-                    Dim idz As Object
-                    idz = idy
-                    idz = Replace(idz, Chr(34), "") '2022/12/15
+                    Dim enteredPass As Object = Await view2.ExecuteScriptAsync("document.getElementsByName('passwd')[0].value;")
+                    enteredPass = Replace(enteredPass, Chr(34), "") '2022/12/15
 
                     ' Option Compare Text makes this comparison case-insensitive. When no attempt
                     ' matches, the loop ends after its eleventh pass and login is still clicked.
-                    If m_userid = idx And idz = m_pass Then
+                    If m_userid = enteredId And enteredPass = m_pass Then
                         Exit For
                     End If
                 Next
 
                 ' The button is found by its text and clicked from a 500 ms timer, so a button
                 ' that renders late is still clicked; the timer is cleared only after a click.
-                Dim content3 As String = "(()=>{let t=setInterval(()=>{let b=[...document.querySelectorAll('button')].find(x=>x.textContent.trim()==='ログイン');if(b){b.click();clearInterval(t);}},500);})();"
-                Await view2.ExecuteScriptAsync(content3)
+                Dim clickLogin As String = "(()=>{let t=setInterval(()=>{let b=[...document.querySelectorAll('button')].find(x=>x.textContent.trim()==='ログイン');if(b){b.click();clearInterval(t);}},500);})();"
+                Await view2.ExecuteScriptAsync(clickLogin)
 
                 Await EdgeComplete("", 0, 0)
                 If ReturnCd = 8 Then
@@ -152,8 +146,7 @@ Again2:
                 End If
 
                 Await Sleep(m_option_sleep)
-8:              Dim fromHTML0 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                html = fromHTML0
+8:              html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
 
                 If InStr(html, "[認証する]をクリックしてください", CompareMethod.Text) <> 0 Then
 
@@ -162,8 +155,7 @@ Again2:
 
 13:                 Do
                         Try
-                            Dim fromHTML8 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                            html = fromHTML8
+                            html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                             If InStr(html, "[認証する]をクリックしてください", CompareMethod.Text) <> 0 Then
                                 Await Sleep(m_option_sleep)
                             Else
@@ -180,10 +172,9 @@ Again2:
 
                 End If
 
-                Dim fromHTML = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                html = fromHTML
-                html_tmp = InStr(html, "btn_logout", CompareMethod.Text)
-                If html_tmp <> 0 Then
+                html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+                x = InStr(html, "btn_logout", CompareMethod.Text)
+                If x <> 0 Then
                     DebugPrint("ClassMonexE::LoginT R:003-3", "Log.txt")
                     GoTo D
                 ElseIf m_option_timeout < s.ElapsedMilliseconds Then
@@ -198,7 +189,7 @@ Again2:
                     ReturnCd = -1
                     GoTo 9
                 ElseIf InStr(html, "パスキーでのみログインが設定されています", CompareMethod.Text) > 0 Then
-                    checkflg = True
+                    usePasskey = True
                     DebugPrint("ClassMonexE::LoginT パスキーでのみログインが設定されています", "Log.txt")
                     GoTo D
                 ElseIf InStr(html, "未読の事前交付書面", CompareMethod.Text) > 0 Then
@@ -221,18 +212,17 @@ Again2:
                     GoTo 8
                 End If
 
-D:              If checkflg = True Then
-                    Dim a = Await view2.ExecuteScriptAsync("document.getElementById(""passkeys"").click();")
+D:              If usePasskey = True Then
+                    Await view2.ExecuteScriptAsync("document.getElementById(""passkeys"").click();")
                     Await EdgeComplete("", 0, 0)
                     Await Sleep(m_option_sleep)
                     Await EdgeComplete("", 0, 0)
 
                     Await Sleep(m_option_sleep)
 
-16:                 Dim fromHTML8 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                    html = fromHTML8
-                    html_tmp = InStr(html, "btn_logout", CompareMethod.Text)
-                    If html_tmp <> 0 Then
+16:                 html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+                    x = InStr(html, "btn_logout", CompareMethod.Text)
+                    If x <> 0 Then
                         DebugPrint("ClassMonexE::LoginT R:003-3", "Log.txt")
                         GoTo E
                     ElseIf m_option_timeout < s.ElapsedMilliseconds Then
@@ -257,8 +247,7 @@ D:              If checkflg = True Then
                     End If
                 End If
 
-E:              Dim fromHTML9 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                html = fromHTML9
+E:              html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 If CompareHTML(html, "btn_logout") = False Then
                     DebugMsgBox("何らかの原因でログインに失敗しました。ご確認の上、再度お試し下さい。", MsgBoxStyle.OkOnly, "")
                     mess = "システムエラー(ログイン)"

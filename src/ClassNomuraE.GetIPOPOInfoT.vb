@@ -18,11 +18,11 @@ Partial Public Class ClassNomuraE
 
         Try
             'ユーザー登録してないよう促すメッセージがでている時の対応
-            If AssignForm("野村", m_userid, m_pass, m_meigi, Me) = False Then GoTo label_FuncEnd
+            If AssignForm("野村", m_userid, m_pass, m_meigi, Me) = False Then GoTo label_AfterInit
             Await InitializeAsync()
 ' Reached whether AssignForm succeeds or fails; on failure only InitializeAsync is skipped and the
 ' method carries on.
-label_FuncEnd:
+label_AfterInit:
             'システム特有のエラーチェック
             If a区分 <> "IPO" Then
                 errmess = "区分コードエラー"

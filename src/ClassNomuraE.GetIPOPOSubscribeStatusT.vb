@@ -16,26 +16,11 @@ Partial Public Class ClassNomuraE
     ''' <remarks></remarks>
     Public Async Function GetIPOPOSubscribeStatusT(ByVal a区分 As String) As Task
 
-        Dim i As Integer
-        Dim key(,) As String
-        Dim chk(,) As String
-        Dim sTime As DateTime
-        Dim Edge As String = "" ' EDGEブラウザの入力値
-        Dim Edge_val As String = ""  ' EDGEブラウザの表示値
-        Dim wd_startDate As Object
-        Dim wd_readyCode As Object
+        Dim wd_lotteryResult As Object
+        Dim wd_code As Object
         Dim wd_subscribeStatus As Object
-        Dim code As String
-        Dim readyCode As String
-        Dim subscribeStatus As String
 
         DebugPrint("ClassNomuraE::GetIPOPOSubscribeStatusT R:000")
-
-        '戻り値 初期化
-        ReDim key(1000, 20)
-
-        '戻り値 初期化
-        ReDim chk(1000, 20)
 
         ErrCd = 0
         errmess = ""
@@ -131,7 +116,6 @@ Partial Public Class ClassNomuraE
                 'htmlのtableタグ内のtrタグ分ループ
                 Dim tr_length As Object
                 Dim Loop_i As Object
-                Dim i2 As Object
                 tr_length = Await view2.ExecuteScriptAsync("document.querySelector('#tiles\\.RmfTrdStkIpoLst > div:nth-child(5) > div > table > tbody').getElementsByTagName('tr').length;")
 
                 DebugPrint("ClassNomuraE::GetIPOPOSubscribeStatus R:003-1 tr_length=" & tr_length)
@@ -144,39 +128,38 @@ Partial Public Class ClassNomuraE
                     ' getElementsByTagName is zero-based, so issue Loop_i has its code row at
                     ' index Loop_i*2 and its result row at Loop_i*2+1. For Loop_i = 1, those are
                     ' indexes 2 and 3.
-                    wd_readyCode = Await view2.ExecuteScriptAsync("document.querySelector('#tiles\\.RmfTrdStkIpoLst > div:nth-child(5) > div > table > tbody').getElementsByTagName('tr')[" & Loop_i * 2 & "].getElementsByTagName('td')[1].getElementsByClassName('txt-code')[0].innerText;")
-                    wd_startDate = Await view2.ExecuteScriptAsync("document.querySelector('#tiles\\.RmfTrdStkIpoLst > div:nth-child(5) > div > table > tbody').getElementsByTagName('tr')[" & Loop_i * 2 + 1 & "].getElementsByTagName('td')[1].innerText;")
+                    wd_code = Await view2.ExecuteScriptAsync("document.querySelector('#tiles\\.RmfTrdStkIpoLst > div:nth-child(5) > div > table > tbody').getElementsByTagName('tr')[" & Loop_i * 2 & "].getElementsByTagName('td')[1].getElementsByClassName('txt-code')[0].innerText;")
+                    wd_lotteryResult = Await view2.ExecuteScriptAsync("document.querySelector('#tiles\\.RmfTrdStkIpoLst > div:nth-child(5) > div > table > tbody').getElementsByTagName('tr')[" & Loop_i * 2 + 1 & "].getElementsByTagName('td')[1].innerText;")
                     wd_subscribeStatus = Await view2.ExecuteScriptAsync("document.querySelector('#tiles\\.RmfTrdStkIpoLst > div:nth-child(5) > div > table > tbody').getElementsByTagName('tr')[" & Loop_i * 2 + 1 & "].getElementsByTagName('td')[2].innerText;")
 
                     '整形
-                    wd_readyCode = Trim(wd_readyCode)
+                    wd_code = Trim(wd_code)
                     ' Trim runs before the quotes are removed, so it only strips space outside the
                     ' JSON quotes.
-                    wd_startDate = Trim(wd_startDate)
+                    wd_lotteryResult = Trim(wd_lotteryResult)
                     wd_subscribeStatus = Trim(wd_subscribeStatus)
-                    wd_readyCode = wd_readyCode.replace("""", "")
-                    wd_startDate = wd_startDate.replace("""", "")
-                    wd_startDate = wd_startDate.replace("\n", "_")
+                    wd_code = wd_code.replace("""", "")
+                    wd_lotteryResult = wd_lotteryResult.replace("""", "")
+                    wd_lotteryResult = wd_lotteryResult.replace("\n", "_")
                     wd_subscribeStatus = wd_subscribeStatus.replace("""", "")
                     wd_subscribeStatus = wd_subscribeStatus.replace("\n", "_")
 
-                    If wd_readyCode = "null" Then
-                        wd_readyCode = "null"
+                    If wd_code = "null" Then
                         DebugPrint("ClassNomuraE::GetIPOPOSubscribeStatus tmp_code = null")
                     Else
                         ' An empty result cell means there is no lottery outcome yet, so the
                         ' status cell decides the entry instead.
-                        If wd_startDate <> "" Then
+                        If wd_lotteryResult <> "" Then
                             '抽選結果
-                            DebugPrint("ClassNomuraE::GetIPOPOSubscribeStatus tmp_抽選結果当選数量 = " & wd_startDate)
+                            DebugPrint("ClassNomuraE::GetIPOPOSubscribeStatus tmp_抽選結果当選数量 = " & wd_lotteryResult)
                             ' The order of these checks matters. "繰上当選なし" also contains "当選" and
                             ' "なし", so it must be tested first. "なし" must also be tested before
                             ' "当選".
-                            If InStr(wd_startDate, "繰上当選なし") Then
-                                Plist = Plist & wd_readyCode & "," & "繰上なし" & vbNewLine
-                            ElseIf InStr(wd_startDate, "なし") Then
-                                Plist = Plist & wd_readyCode & "," & "落選" & vbNewLine
-                            ElseIf InStr(wd_startDate, "補欠") Then
+                            If InStr(wd_lotteryResult, "繰上当選なし") Then
+                                Plist = Plist & wd_code & "," & "繰上なし" & vbNewLine
+                            ElseIf InStr(wd_lotteryResult, "なし") Then
+                                Plist = Plist & wd_code & "," & "落選" & vbNewLine
+                            ElseIf InStr(wd_lotteryResult, "補欠") Then
 
                                 ' nth-child is one-based, so Loop_i*2+2 is the same result row as
                                 ' index Loop_i*2+1. This reads its first cell. For Loop_i = 1,
@@ -194,21 +177,21 @@ Partial Public Class ClassNomuraE
 
 
                                 If wd_subscribeStatus = "--" Then
-                                    Plist = Plist & wd_readyCode & "," & "補欠" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "補欠" & vbNewLine
                                 ElseIf wd_subscribeStatus = "購入未申込" Then
-                                    Plist = Plist & wd_readyCode & "," & "補欠" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "補欠" & vbNewLine
                                 ElseIf wd_subscribeStatus = "購入_未申込" Then
-                                    Plist = Plist & wd_readyCode & "," & "補欠" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "補欠" & vbNewLine
                                 ElseIf InStr(wd_subscribeStatus, "購入") <> 0 And InStr(wd_subscribeStatus, "未申込") <> 0 Then
-                                    Plist = Plist & wd_readyCode & "," & "補欠" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "補欠" & vbNewLine
                                 ElseIf wd_subscribeStatus = "当選せず" Then
-                                    Plist = Plist & wd_readyCode & "," & "落選" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "落選" & vbNewLine
                                 Else
                                     ' Text that matches none of the cases above is stored as the
                                     ' status unchanged.
-                                    Plist = Plist & wd_readyCode & "," & wd_subscribeStatus & vbNewLine
+                                    Plist = Plist & wd_code & "," & wd_subscribeStatus & vbNewLine
                                 End If
-                            ElseIf InStr(wd_startDate, "当選") Then
+                            ElseIf InStr(wd_lotteryResult, "当選") Then
                                 wd_subscribeStatus = Await view2.ExecuteScriptAsync("document.querySelector('#tiles\\.RmfTrdStkIpoLst > div:nth-child(5) > div > table > tbody > tr:nth-child(" & Loop_i * 2 + 2 & ") > td:nth-child(1)').innerText;")
                                 wd_subscribeStatus = wd_subscribeStatus.replace("""", "")
                                 wd_subscribeStatus = wd_subscribeStatus.replace("\n", "_")
@@ -218,24 +201,24 @@ Partial Public Class ClassNomuraE
                                 End If
 
                                 If wd_subscribeStatus = "--" Then
-                                    Plist = Plist & wd_readyCode & "," & "当選" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "当選" & vbNewLine
                                 ElseIf wd_subscribeStatus = "購入未申込" Then
-                                    Plist = Plist & wd_readyCode & "," & "当選" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "当選" & vbNewLine
                                 ElseIf wd_subscribeStatus = "購入_未申込" Then
-                                    Plist = Plist & wd_readyCode & "," & "当選" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "当選" & vbNewLine
                                 ElseIf InStr(wd_subscribeStatus, "購入") <> 0 And InStr(wd_subscribeStatus, "未申込") <> 0 Then
-                                    Plist = Plist & wd_readyCode & "," & "当選" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "当選" & vbNewLine
                                 ElseIf wd_subscribeStatus = "当選せず" Then
-                                    Plist = Plist & wd_readyCode & "," & "落選" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "落選" & vbNewLine
                                 Else
-                                    Plist = Plist & wd_readyCode & "," & wd_subscribeStatus & vbNewLine
+                                    Plist = Plist & wd_code & "," & wd_subscribeStatus & vbNewLine
                                 End If
-                            ElseIf InStr(wd_startDate, "購入辞退") Then
-                                Plist = Plist & wd_readyCode & "," & "購入辞退" & vbNewLine
-                            ElseIf InStr(wd_startDate, "落選") Then
-                                Plist = Plist & wd_readyCode & "," & "落選" & vbNewLine
+                            ElseIf InStr(wd_lotteryResult, "購入辞退") Then
+                                Plist = Plist & wd_code & "," & "購入辞退" & vbNewLine
+                            ElseIf InStr(wd_lotteryResult, "落選") Then
+                                Plist = Plist & wd_code & "," & "落選" & vbNewLine
                             Else
-                                Plist = Plist & wd_readyCode & "," & wd_startDate & vbNewLine
+                                Plist = Plist & wd_code & "," & wd_lotteryResult & vbNewLine
                             End If
 
                         Else
@@ -243,14 +226,14 @@ Partial Public Class ClassNomuraE
                             DebugPrint("ClassNomuraE::GetIPOPOSubscribeStatus tmp_銘柄状態 = " & wd_subscribeStatus)
                             If InStr(wd_subscribeStatus, "抽選申込") Then
                                 If InStr(wd_subscribeStatus, "受付中") Then
-                                    Plist = Plist & wd_readyCode & "," & "申込中" & vbNewLine
+                                    Plist = Plist & wd_code & "," & "申込中" & vbNewLine
                                 Else
                                     wd_subscribeStatus = Replace(wd_subscribeStatus, vbLf, "")
-                                    Plist = Plist & wd_readyCode & "," & wd_subscribeStatus & vbNewLine
+                                    Plist = Plist & wd_code & "," & wd_subscribeStatus & vbNewLine
                                 End If
                             Else
                                 wd_subscribeStatus = Replace(wd_subscribeStatus, vbLf, "")
-                                Plist = Plist & wd_readyCode & "," & wd_subscribeStatus & vbNewLine
+                                Plist = Plist & wd_code & "," & wd_subscribeStatus & vbNewLine
                             End If
                         End If
 

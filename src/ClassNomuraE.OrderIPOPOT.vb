@@ -11,7 +11,7 @@ Partial Public Class ClassNomuraE
 	'［画面項目名］　：　ＩＰＯ／ＰＯ
 	Public Async Function OrderIPOPOT(a区分, aCode, a株数, avalue, aIPOPoint) As Task
 		Dim ret1 As Integer
-		Dim ret2, white, buf As String
+		Dim ret2, title, buf As String
 		Dim ret3 As Integer
 
 		DebugPrint("ClassNomuraE::OrderIPOPOt R:000", "Log.txt")
@@ -20,12 +20,12 @@ Partial Public Class ClassNomuraE
 			If AssignForm("野村", m_userid, m_pass, m_meigi, Me) Then Await InitializeAsync()
 			ret1 = 0
 			If Form.Visible Then
-				white = view2.CoreWebView2.DocumentTitle
+				title = view2.CoreWebView2.DocumentTitle
 				buf = view2.CoreWebView2.Source
 
 				' Reuse the open session only when the page is not the login page and the URL is
 				' under the trading site; a hidden form always leads to a fresh login.
-				If white <> "ログイン | 野村證券" And InStr(buf, "https://hometrade.nomura.co.jp/web/", CompareMethod.Text) > 0 Then
+				If title <> "ログイン | 野村證券" And InStr(buf, "https://hometrade.nomura.co.jp/web/", CompareMethod.Text) > 0 Then
 					ret1 = 1
 				Else
 					ret1 = 0
@@ -73,8 +73,8 @@ Partial Public Class ClassNomuraE
 			' backslash-n. Remove both escaped and raw breaks so "IPO" and the code sit next to
 			' each other.
 			ret2 = Replace(ret2, "\n", "")
-			ret2 = Replace(ret2, Chr(10), "")
-			ret2 = Replace(ret2, Chr(13), "")
+			ret2 = Replace(ret2, vbLf, "")
+			ret2 = Replace(ret2, vbCr, "")
 			ret2 = Replace(ret2, vbCrLf, "")
 			ret3 = InStr(ret2, "IPO（新規公開株式）銘柄")
 

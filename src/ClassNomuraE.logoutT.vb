@@ -18,10 +18,10 @@ Partial Public Class ClassNomuraE
                     Await InitializeAsync()
                 End If
                 If Form.Visible Then
-                    Dim ret = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').outerHTML;")
+                    Dim bodyHtml = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').outerHTML;")
                     ' ExecuteScriptAsync returns the HTML as a JSON string, so quotes are
                     ' stripped before matching.
-                    Dim s1 = Replace(ConvHTML(ret), """", "")
+                    Dim s1 = Replace(ConvHTML(bodyHtml), """", "")
                     Dim url As String = ""
                     url = view2.CoreWebView2.Source
                     'ログインページ

@@ -18,7 +18,7 @@ Partial Public Class ClassNomuraE
             ' ReturnCd stays 1.
             If CompareHTML(html, "btn-hd-logout") Then
                 ReturnCd = 1
-                GoTo Label_0000
+                GoTo Exit_Function
             End If
         End If
         DebugPrint("ClassNomuraE::LoginT R:001", "Log.txt")
@@ -39,12 +39,12 @@ Partial Public Class ClassNomuraE
             ' login screen.
             If ReturnCd = 8 Then
                 mess = "システムエラー(Login画面表示)"
-                GoTo Label_0000
+                GoTo Exit_Function
             End If
 
             If ReturnCd = 9 Then
                 mess = "Timeout(Login画面表示)"
-                GoTo Label_0000
+                GoTo Exit_Function
             End If
 
             DebugPrint("ClassNomuraE::LoginT R:003", "Log.txt")
@@ -58,7 +58,7 @@ Partial Public Class ClassNomuraE
                 '次のパスワード入力画面表示
                 If isPasskey Then
                     'パスキーで認証
-                    Dim pass_e = False
+                    Dim passkeyReady = False
                     ' The button gets 11 checks, one m_option_sleep apart, to appear and become
                     ' enabled.
                     For i = 0 To 10
@@ -66,16 +66,16 @@ Partial Public Class ClassNomuraE
                         ' in quotes; InStr matches it where an equality test would not.
                         txt = Await view2.ExecuteScriptAsync("var e=document.getElementById('fidoAuthDisplay'); e && !e.disabled ? '1' : '0';")
                         If InStr(txt, "1") > 0 Then
-                            pass_e = True
+                            passkeyReady = True
                             Exit For
                         End If
                         Await Sleep(m_option_sleep)
                     Next
-                    If pass_e = False Then
+                    If passkeyReady = False Then
                         DebugMsgBox("パスキーでのログインに失敗しました", MsgBoxStyle.OkOnly, "")
                         mess = "失敗(パスキーでのログイン)"
                         ReturnCd = -1
-                        GoTo Label_0000
+                        GoTo Exit_Function
                     End If
                     Await view2.ExecuteScriptAsync("document.getElementById('fidoAuthDisplay').click();")
                     Try
@@ -104,14 +104,14 @@ Partial Public Class ClassNomuraE
                                 DebugMsgBox("パスキーでのログインに失敗しました", MsgBoxStyle.OkOnly, "")
                                 mess = "失敗(パスキーでのログイン)"
                                 ReturnCd = -1
-                                GoTo Label_0000
+                                GoTo Exit_Function
                             End If
                         End While
                     Catch ex As Exception
                         DebugMsgBox("パスキーでのログインに失敗しました", MsgBoxStyle.OkOnly, "")
                         mess = "失敗(パスキーでのログイン)"
                         ReturnCd = -1
-                        GoTo Label_0000
+                        GoTo Exit_Function
                     End Try
                 Else
                     If m_isAccount Then
@@ -152,7 +152,7 @@ Partial Public Class ClassNomuraE
                                     Sleep(m_option_sleep)
                                 End Try
                             Loop
-                            If CompareHTML(html, "btn-hd-logout") Then ReturnCd = 1 : GoTo Label_0000
+                            If CompareHTML(html, "btn-hd-logout") Then ReturnCd = 1 : GoTo Exit_Function
                         End If
                         If InStr(html, "ユーザーネーム又はパスワードが正しくありません") > 0 Then
                             DebugMsgBox("ユーザーネーム又はパスワードが正しくありません。ご確認の上、再度お試し下さい。", MsgBoxStyle.OkOnly, "")
@@ -162,7 +162,7 @@ Partial Public Class ClassNomuraE
                             mess = "システムエラー(ログイン)"
                             ReturnCd = -1
                         End If
-                        GoTo Label_0000
+                        GoTo Exit_Function
                     Else
                         ReturnCd = 1
                     End If
@@ -170,7 +170,7 @@ Partial Public Class ClassNomuraE
             Else
                 ' The page has neither a password field nor a usable passkey button. ReturnCd
                 ' stays 1 only if the page already shows the logout marker.
-                If InStr(CStr(loginhtml), "btn-hd-logout") = 0 Then
+                If InStr(loginhtml, "btn-hd-logout") = 0 Then
                     mess = "失敗(メンテナンス中の可能性あり)"
                     ReturnCd = -1
                 End If
@@ -182,7 +182,7 @@ Partial Public Class ClassNomuraE
             errmess = "システムエラー(" + ex.Message + ")"
         End Try
 ' Every path, including errors, ends here, so FinishSWL is always set to 1.
-Label_0000:
+Exit_Function:
         DebugPrint("ClassNomuraE::LoginT R:005", "Log.txt")
         FinishSWL = 1
         Return
