@@ -22,8 +22,7 @@ Partial Public Class ClassKabucomE2
             '---------------------------------------------------------
             ' ブラウザサービス初期化
             '---------------------------------------------------------
-            Dim blnRvs As Boolean = AssignForm("三菱UFJ eスマート", m_userid, m_pass, m_meigi, Me)
-            If blnRvs Then
+            If AssignForm("三菱UFJ eスマート", m_userid, m_pass, m_meigi, Me) Then
                 Await InitializeAsync()
             End If
 

@@ -12,58 +12,29 @@ Partial Public Class ClassKabucomE2
     ''' login.
     ''' </summary>
     Public Async Function GetIPOPOSubscribeStatusT(ByVal a区分 As String) As Task
-        Dim row As Integer
-        Dim column As Integer
         Dim ir As Integer
-        Dim c1 As String
-        Dim pos(,) As String
-        Dim j As Integer
-        Dim BukkenCount As Integer
+        Dim p_text(,) As String
 
         'ポータイン
-        Dim p_cells(,) As String
+        Dim p_href(,) As String
         Dim table_row As Integer
-        Dim p_list(,) As String
         Dim p_seq() As String
-        Dim p_name() As String
-        Dim p_stockcode() As String
-        Dim p_status() As String
-        Dim p_stage() As String
         Dim p_url() As String
         Dim p_sort() As String
-        Dim p_tsort() As String
-        Dim p_clearurl() As String
-        Dim p_clearsort() As String
-        Dim p_cleartsort() As String
         Dim FindSW As Integer
 
         Dim s1 As String
         Dim s2 As String
-        Dim List() As String
         Dim i As Integer
-        Dim converted_html As String
         Dim temp As String
-        Dim pos1, pos2 As Integer
-        Dim span, subspan As String
-        Dim delspan As String
-        Dim o As String
-        Dim r1 As String
-        Dim sTime As String
-        Dim tmp() As String
-        Dim temp1() As String
-        Dim seq() As String
-        Dim name() As String
         Dim LinkStr As String
-        Dim result As String
         Dim today As Date
-        Dim sa As Integer
         Dim sDate As String
         Dim url As String
         Dim txt As String
 
-        ReDim p_cells(1000, 20)
-        ReDim pos(1000, 20)
-        ReDim p_list(1000, 20)
+        ReDim p_href(1000, 20)
+        ReDim p_text(1000, 20)
         ModuleUnion.ErrCd = 0
         errmess = ""
         Me.Plist = ""
@@ -76,10 +47,10 @@ Partial Public Class ClassKabucomE2
             DebugPrint("ClassKabucomE2::GetIPOPOSubscribeStatusT R:001", "Log.txt")
             If ModuleUnion.Form.Visible = True Then
                 html = Await ModuleUnion.view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-                o = ModuleUnion.view2.CoreWebView2.Source
+                url = ModuleUnion.view2.CoreWebView2.Source
                 ' The session counts as live only when the page is not the login screen and the
                 ' URL is on .kabu.co.jp.
-                If (InStr(Me.html, "お客様ログイン画面", vbTextCompare) = 0) And (InStr(o, ".kabu.co.jp/", vbTextCompare) > 0) Then
+                If (InStr(Me.html, "お客様ログイン画面", vbTextCompare) = 0) And (InStr(url, ".kabu.co.jp/", vbTextCompare) > 0) Then
                     FindSW = 1
                 End If
             End If
@@ -141,7 +112,7 @@ Retry:
             Me.html = Replace(Replace(Me.html, "\t", ""), "&amp;", "&")
 
             '申込詳細データ切り出し
-            GetTableCells(Me.html, pos, p_cells, table_row)
+            GetTableCells(Me.html, p_text, p_href, table_row)
 
             ' These arrays are re-created on each pass from Retry, so indexes restart at 1 for
             ' every result page.
@@ -160,7 +131,7 @@ Retry:
                 today = today.AddMonths(-3)
                 sDate = today.ToString("yyyy/MM/dd")
 
-                temp = pos(i, 5)
+                temp = p_text(i, 5)
                 ' Only characters 1-4, 6-7 and 9-10 are kept, so any one-character separators give
                 ' "yyyy/MM/dd". Zero-padded fixed width lets the string comparison below follow
                 ' date order.
@@ -172,24 +143,24 @@ Retry:
                     GoTo st_list
                 End If
 
-                p_seq(FindSW) = cutoff(pos(i, 1), "（", "/", 1, 0, 0)
+                p_seq(FindSW) = cutoff(p_text(i, 1), "（", "/", 1, 0, 0)
 
-                If Len(p_seq(FindSW)) <> 4 Then p_seq(FindSW) = cutoff(pos(i, 1), " （", "/", 1, 0, 0)
+                If Len(p_seq(FindSW)) <> 4 Then p_seq(FindSW) = cutoff(p_text(i, 1), " （", "/", 1, 0, 0)
 
                 ' A seq that is not 4 characters becomes "0000". Its status stays empty and is
                 ' listed as "－".
                 If Len(p_seq(FindSW)) <> 4 Then
                     p_seq(FindSW) = "0000"
                 Else
-                    p_sort(FindSW) = pos(i, 6)
+                    p_sort(FindSW) = p_text(i, 6)
 
                     If p_sort(FindSW) = "抽選結果" Then
-                        p_url(FindSW) = LinkStr + Mid(p_cells(i, 6), 3)
+                        p_url(FindSW) = LinkStr + Mid(p_href(i, 6), 3)
                     End If
                 End If
 
                 If InStr(p_sort(FindSW), vbCrLf) > 0 Then
-                    p_sort(FindSW) = Replace(pos(i, 6), vbCrLf, "")
+                    p_sort(FindSW) = Replace(p_text(i, 6), vbCrLf, "")
                 End If
             Next i
 

@@ -19,7 +19,7 @@ Partial Public Class ClassKabucomE2
         End If
         Dim _３セットデータ(100) As String
 
-        Dim vj As Integer
+        Dim flg As Integer
 Title:
         Try
 
@@ -31,13 +31,13 @@ GetMeisai:
                 html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
                 Dim myUrl As String = view2.CoreWebView2.Source
                 ' The current session is reused only when the form is visible, the URL is on
-                ' kabu.co.jp and no login screen is shown; otherwise vj stays 0 and a login
+                ' kabu.co.jp and no login screen is shown; otherwise flg stays 0 and a login
                 ' follows.
                 If InStr(html, "お客様ログイン画面", CompareMethod.Text) = 0 And InStr(myUrl, ".kabu.co.jp/", CompareMethod.Text) > 0 Then
-                    vj = 1
+                    flg = 1
                 End If
             End If
-            If vj = 1 Then
+            If flg = 1 Then
                 DebugPrint("ClassKabucomE2:: OrderAllCancelIPOPO R:001", "Log.txt")
 
                 Await DispatchByHTML("a", "*マイページ*", 1)
@@ -50,10 +50,10 @@ GetMeisai:
                 ' If the page after the my-page click lacks "SearchWord", the session is treated
                 ' as lost and a login follows.
                 If InStr(html, "SearchWord") = 0 Then
-                    vj = 0
+                    flg = 0
                 End If
             End If
-            If vj = 0 Then
+            If flg = 0 Then
                 'Login/0:中断,1:成功,-1:失敗,8:略(完了扱い),9:TimeOut
                 DebugPrint("ClassKabucomE2:: OrderAllCancelIPOPO R:002", "Log.txt")
 
@@ -69,7 +69,6 @@ GetMeisai:
                 Await Sleep(ClassBase.m_option_sleep)
             End If
 
-            errmess = ""
             errmess = ""
 
             'ページＯＫ

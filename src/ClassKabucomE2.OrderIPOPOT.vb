@@ -24,7 +24,7 @@ Partial Public Class ClassKabucomE2
         Dim SW As Integer
         Dim URL As String
         Dim col, colmax As Integer
-        Dim start, Final As Integer
+        Dim Final As Integer
 
         result = 1
         mess = ""
@@ -127,10 +127,8 @@ Partial Public Class ClassKabucomE2
                 Await view2.ExecuteScriptAsync("document.getElementsByName('Kakaku')[0].value='" & avalue & "';")
             End If
 
-            Dim buf = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td').length;")
-            Final = buf
-            start = Final - 1
-            For j = 0 To start
+            Final = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td').length;")
+            For j = 0 To Final - 1
                 n = Await view2.ExecuteScriptAsync("document.getElementsByTagName('td')[" & j & "].innerText;")
                 ' ExecuteScriptAsync returns JSON, so the text arrives wrapped in double quotes;
                 ' matching with the quotes requires the cell text to be exactly 目論見書.
@@ -146,8 +144,7 @@ Partial Public Class ClassKabucomE2
             ' The document links are in the cell after the label cell.
             sb1.AppendLine("td=document.getElementsByTagName('td')[" & j + 1 & "];")
             sb1.AppendLine("a=td.getElementsByTagName('a').length;")
-            Dim buf2 = Await view2.ExecuteScriptAsync(sb1.ToString)
-            colmax = buf2
+            colmax = Await view2.ExecuteScriptAsync(sb1.ToString)
             For col = 0 To colmax - 1
                 ' The href is read before the click, because the click navigates away.
                 URL = Await view2.ExecuteScriptAsync("td=document.getElementsByTagName('td')[" & j + 1 & "];td.getElementsByTagName('a')[" & col & "].href;")

@@ -36,8 +36,7 @@ Partial Public Class ClassKabucomE2
         ' This runs even if logout failed. Every matching entry is blanked rather than removed, so
         ' the list length and other positions stay the same.
         If Accounts IsNot Nothing Then
-            Dim count As Integer = Accounts.Count
-            For i As Integer = 1 To count
+            For i As Integer = 1 To Accounts.Count
                 If Accounts(i - 1) = account Then
                     Accounts(i - 1) = ""
                 End If

@@ -10,12 +10,12 @@ Partial Public Class ClassMizuhoE
     Inherits ClassBase
 
     Public Async Function GetIPOPOInfoT(ByVal a区分 As String) As Task
-        Dim html As String
-        Dim wx As Integer
+        Dim url As String
+        Dim aLogin As Integer
         Dim body As String
-        Dim ZZrec(1000, 20), rec(1000, 20) As String
-        Dim column, Lp, Lp2, Lim As Integer
-        Dim kk As String
+        Dim cells(1000, 20), hrefs(1000, 20) As String
+        Dim rowCount, Lp, Lp2, Lim As Integer
+        Dim 銘柄名 As String
         Dim ss As String
 
         DebugPrint("GetIPOPOInfoT R:001", "Log.txt")
@@ -31,18 +31,18 @@ Partial Public Class ClassMizuhoE
             End If
 
             'ログインしているかを調べる
-            wx = 0
+            aLogin = 0
             If Form.Visible Then
                 body = view2.CoreWebView2.DocumentTitle
-                html = view2.CoreWebView2.Source
+                url = view2.CoreWebView2.Source
                 ' The session counts as signed in only when the page is not the sign-in page and
                 ' the address is on the member site.
-                If body <> "ログイン｜みずほ証券ネット倶楽部" And InStr(html, "https://mnc.mizuho-sc.com/web", CompareMethod.Text) > 0 Then
-                    wx = 1
+                If body <> "ログイン｜みずほ証券ネット倶楽部" And InStr(url, "https://mnc.mizuho-sc.com/web", CompareMethod.Text) > 0 Then
+                    aLogin = 1
                 End If
             End If
 
-            If wx = 1 Then
+            If aLogin = 1 Then
                 Await DispatchByText("a", "ホーム", 1)
 
                 Await EdgeComplete("", 0, 0)
@@ -57,12 +57,12 @@ Partial Public Class ClassMizuhoE
                 ' absence forces a fresh sign-in.
                 If InStr(body, "前回ログイン日時", CompareMethod.Text) = 0 Then
                     '出ていない場合
-                    wx = 0
+                    aLogin = 0
                 End If
             End If
 
             'ログインする
-            If wx = 0 Then
+            If aLogin = 0 Then
 
                 Await LoginT()
 
@@ -110,15 +110,13 @@ Partial Public Class ClassMizuhoE
 
                 tbl = Await view2.ExecuteScriptAsync("document.querySelector('h2.headMod04').innerText;")
 
-                kk = tbl
-
-                kk = trimx_noLcase(kk, 0)
+                銘柄名 = trimx_noLcase(tbl, 0)
 
                 tbl = Await view2.ExecuteScriptAsync("document.querySelector('table.tblMod01.mgt10t').outerHTML;")
 
                 ' The outerHTML arrives as a JSON string, so a tab appears as the two characters
                 ' \t and is removed.
-                GetTableCells(Replace(Replace(ConvHTML(tbl), "\t", ""), "?", ""), ZZrec, rec, column)
+                GetTableCells(Replace(Replace(ConvHTML(tbl), "\t", ""), "?", ""), cells, hrefs, rowCount)
 
                 If Lp = 1 Then
                     mess = "■■■"
@@ -126,15 +124,15 @@ Partial Public Class ClassMizuhoE
                     mess = mess & vbCrLf & "■■■"
                 End If
 
-                mess = mess & vbCrLf & "銘柄," & kk
+                mess = mess & vbCrLf & "銘柄," & 銘柄名
 
-                For Lp2 = 1 To column
+                For Lp2 = 1 To rowCount
 
                     If Lp2 = 3 Or Lp2 = 4 Then
                         ' Fields 3 and 4 are quoted so a comma in the value stays in one field.
-                        mess = mess & vbCrLf & ZZrec(Lp2, 1) & ",""" & ZZrec(Lp2, 2) & """"
+                        mess = mess & vbCrLf & cells(Lp2, 1) & ",""" & cells(Lp2, 2) & """"
                     Else
-                        mess = mess & vbCrLf & ZZrec(Lp2, 1) & "," & ZZrec(Lp2, 2)
+                        mess = mess & vbCrLf & cells(Lp2, 1) & "," & cells(Lp2, 2)
                     End If
                 Next
 

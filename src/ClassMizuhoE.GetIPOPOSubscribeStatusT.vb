@@ -17,9 +17,6 @@ Partial Public Class ClassMizuhoE
 
 
     Public Async Function GetIPOPOSubscribeStatusT(ByVal a区分 As String) As Task
-        Dim FilePath2 = New String(1000, 20) {} '
-        Dim FilePath3 = New String(1000, 20) {} '
-
         DebugPrint("GetIPOPOSubscribeStatusT R:001")
         ErrCd = 0
         errmess = ""
@@ -29,28 +26,27 @@ Partial Public Class ClassMizuhoE
             If AssignForm("みずほ", m_userid, m_pass, m_meigi, Me) Then
                 Await ModuleUnion.InitializeAsync()
             End If
-            Dim EF = 0
+            Dim aLogin = 0
             If Form.Visible = True Then
-                Dim title480 = view2.CoreWebView2.DocumentTitle
+                Dim title = view2.CoreWebView2.DocumentTitle
                 Dim URL = view2.CoreWebView2.Source
                 ' Reuse the open session only when the form is visible, the page is not the login
                 ' page and the URL is on the site.
-                If title480 <> "ログイン｜みずほ証券ネット倶楽部" And InStr(URL, "https://mnc.mizuho-sc.com/web") > 0 Then EF = 1
+                If title <> "ログイン｜みずほ証券ネット倶楽部" And InStr(URL, "https://mnc.mizuho-sc.com/web") > 0 Then aLogin = 1
             End If
 
-            If EF = 1 Then
+            If aLogin = 1 Then
                 '　ホームボタン押下
                 Await DispatchByText("a", "ホーム", 1)
                 Await EdgeComplete("", 0, 0)
                 Await ModuleUnion.Sleep(m_option_sleep)
 
-                Dim script0 As String = "document.querySelector('body').innerText;"
-                Dim res0 = Await view2.CoreWebView2.ExecuteScriptAsync(script0)
+                Dim bodyText = Await view2.CoreWebView2.ExecuteScriptAsync("document.querySelector('body').innerText;")
                 ' Returning home without the last-login text means the session has lapsed, so sign
                 ' in again.
-                If InStr(res0, "前回ログイン日時") = 0 Then EF = 0
+                If InStr(bodyText, "前回ログイン日時") = 0 Then aLogin = 0
             End If
-            If EF = 0 Then
+            If aLogin = 0 Then
                 Await LoginT()
                 ' Exit Try rather than return, so FinishSW is still set below.
                 If ModuleUnion.ReturnCd = 8 Or ModuleUnion.ReturnCd = -1 Then
@@ -182,10 +178,7 @@ Partial Public Class ClassMizuhoE
     End Function
 
     Public Async Function Check_ErrorDisplay() As Task
-        Dim txt0 As String
-        txt0 = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.getElementById('error_display');e.innerText;")
-        Dim parent = Me
-        parent.txt = txt0
+        txt = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.getElementById('error_display');e.innerText;")
 
         ' The result comes back JSON-quoted, so quotes are stripped before testing for an empty
         ' message.

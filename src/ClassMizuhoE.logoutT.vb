@@ -7,9 +7,7 @@ Partial Public Class ClassMizuhoE
         DebugPrint("ClassMizuhoE::LogoutT R:000", "Log.txt")
         ' Without both stored credentials, no browser step runs.
         If m_userid <> "" AndAlso m_pass <> "" Then
-            Dim rc As Boolean
-            rc = AssignForm("みずほ", m_userid, m_pass, m_meigi, Me)
-            If rc Then Await InitializeAsync()
+            If AssignForm("みずほ", m_userid, m_pass, m_meigi, Me) Then Await InitializeAsync()
             If Form.Visible Then
                 ' Errors from the click or the wait are ignored, and the account is still cleared
                 ' below.

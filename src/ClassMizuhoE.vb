@@ -29,7 +29,7 @@ Partial Public Class ClassMizuhoE
         If AssignForm("みずほ", m_userid, m_pass, m_meigi, Me) = False Then GoTo Pos_001
         Await InitializeAsync() 'ブラウザーの初期化
 ' The verification loops also jump here on a script error, so login restarts from the logged-in
-' check, with ReturnCd back to 1 and loc back to 0.
+' check, with ReturnCd back to 1 and retryCount back to 0.
 Pos_001:
         Me.DebugPrint($"ClassMizuhoE::LoginT R:000", "Log.txt")
         ReturnCd = 1
@@ -39,8 +39,8 @@ Pos_001:
             ' ExecuteScriptAsync returns the body as a JSON-encoded string, so quotes in the HTML
             ' arrive escaped and any marker searched for must not contain double quotes. Option
             ' Compare Text makes InStr case-insensitive.
-            Dim qhtml = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-            If Not InStr(view2.CoreWebView2.Source, "mizuho-sc.com") = 0 And CompareHTML(qhtml, "rmfCmnCauSysLgoAction.do") Then
+            Dim bodyHtml = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+            If Not InStr(view2.CoreWebView2.Source, "mizuho-sc.com") = 0 And CompareHTML(bodyHtml, "rmfCmnCauSysLgoAction.do") Then
                 ReturnCd = 1
                 GoTo Pos_999
             End If
@@ -63,9 +63,9 @@ Pos_002:
                 GoTo Pos_999
             End If
             Me.DebugPrint($"ClassMizuhoE::LoginT R:003", "Log.txt")
-            Dim hhtml = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
-            If CompareHTML(hhtml, "passwd2") Then
-                Dim loc As Integer = 0
+            Dim bodyHtml = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
+            If CompareHTML(bodyHtml, "passwd2") Then
+                Dim retryCount As Integer = 0
                 ' Option Compare Text makes this comparison case-insensitive, so PASSKEY in any
                 ' casing in both fields selects passkey login.
                 If m_userid = "PASSKEY" And m_pass = "PASSKEY" Then
@@ -110,7 +110,7 @@ Pos_002:
                 Await Sleep(m_option_sleep)
                 ' After the first check, up to 10 re-checks run from Label0001. The 11th miss
                 ' without the marker and without the password error fails as a system error.
-                loc = 0
+                retryCount = 0
 Label0001:
                 Me.DebugPrint($"ClassMizuhoE::LoginT R:004", "Log.txt")
                 html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
@@ -209,12 +209,12 @@ Label0002:
                         ReturnCd = -1
                     Else
                         Me.DebugPrint($"ClassMizuhoE::LoginT R:010", "Log.txt")
-                        If 10 <= loc Then
+                        If 10 <= retryCount Then
                             DebugMsgBox($"何らかの原因でログインに失敗しました。ご確認の上、再度お試し下さい。", MsgBoxStyle.OkOnly, "")
                             mess = "システムエラー(ログイン)"
                             ReturnCd = -1
                         Else
-                            loc += 1
+                            retryCount += 1
                             Await EdgeComplete("", 0, 0)
                             Await Sleep(m_option_sleep)
                             GoTo Label0001
@@ -225,7 +225,7 @@ Label0002:
                     ReturnCd = 1
                 End If
             Else
-                If InStr(hhtml, "rmfCmnCauSysLgoAction.do") = 0 Then '現在の位置がログイン画面のままなら、reLogin
+                If InStr(bodyHtml, "rmfCmnCauSysLgoAction.do") = 0 Then '現在の位置がログイン画面のままなら、reLogin
                     Me.DebugPrint($"ClassMizuhoE::LoginT R:012", "Log.txt")
                     mess = "失敗(メンテナンス中の可能性あり)"
                     ReturnCd = -1
