@@ -87,11 +87,11 @@ GetNewMeisai:
             '新規公開株（ＩＰＯ）をクリック
             Await DispatchByText("a", "新規公開株（IPO）", 1)
             Await EdgeComplete("新規公開株（IPO）メニュー", 0, 0)
-            Threading.Thread.Sleep(Me.m_option_sleep)
+            Threading.Thread.Sleep(m_option_sleep)
 
             Await DispatchByText("a", "新規公開株申込照会", 1)
             Await EdgeComplete("新規公開株（らくらくＢＢ）　申込照会", 0, 0)
-            Threading.Thread.Sleep(Me.m_option_sleep)
+            Threading.Thread.Sleep(m_option_sleep)
 
             html = Await view2.CoreWebView2.ExecuteScriptAsync("var e=document.querySelector('body');e.outerHTML;")
             html = ConvHTML(html)
@@ -121,7 +121,7 @@ GetAcceptance:
                 Await view2.ExecuteScriptAsync("e=document.querySelector('input[name=""update""]');var evt = document.createEvent('MouseEvents');evt.initEvent('click', false, true);e.dispatchEvent(evt);")
                 Await EdgeComplete("受付番号", 0, 0)
 
-                Threading.Thread.Sleep(Me.m_option_sleep)
+                Threading.Thread.Sleep(m_option_sleep)
 
                 If ReturnCd = 8 Then
                     result = -2

@@ -6,7 +6,6 @@ Imports System.Threading
 Imports System.Windows.Forms.Application
 Imports SHDocVw
 Imports System.Environment
-Imports ralvoBex.clsWebPage
 Imports Microsoft
 Imports Newtonsoft.Json
 Imports Newtonsoft
